@@ -1,0 +1,76 @@
+Namespace MessageQueue
+
+    Friend Class MessageQueueAdapter
+        Private myQueueSMS As garmeLin.SMS
+        Private myGsm As SerialDevice.SerialModem 'myGSMCore
+
+
+        Friend Sub New(ByRef pGsm As garmeLin.SMS)
+            myQueueSMS = pGsm
+            myGsm = myQueueSMS.Engine
+        End Sub
+
+        Friend Sub AddQueuedMessage(ByVal ID As Integer, ByVal MessageID As Integer, ByVal Number As String, ByVal Message As String, ByVal SetDate As Date, ByVal PDUType As String, ByVal PDULength As Integer, ByVal PDUMessage As String, ByVal UDHLength As Integer, ByVal Reftyp As Integer, ByVal PartCounttyp As Integer)
+            Dim p1 As New MessageRecords.MessageRecord(ID, MessageID, Number, Message, SetDate, PDUType, PDULength, PDUMessage, UDHLength, Reftyp, PartCounttyp)
+
+            ' Entries are keyed by the ID as text. Any failure of Add is swallowed, so a record
+            ' that could not be added leaves no trace.
+            Try
+                myGsm._pendingCommands.Add(p1, ID.ToString)
+
+                p1 = Nothing
+            Catch ex As System.Exception
+            End Try
+        End Sub
+
+        Friend Sub AddMessage(ByVal ID As Integer, ByVal Number As String, ByVal OrgText As String, ByVal Text As String, ByVal StoreTime As Date, ByVal PDUMessage As String, ByVal Typ As Integer)
+            Try
+                Dim m1 As New garmeLin.Message(myQueueSMS, ID, Number, Text, StoreTime, PDUMessage, Typ, OrgText)
+                ' Completed messages use the same keying by ID text. A failure to construct or add
+                ' the message is swallowed.
+                myGsm._completedCommands.Add(m1, ID.ToString)
+                If m1 IsNot Nothing Then
+                    m1 = Nothing
+                End If
+            Catch ex As System.Exception
+            End Try
+        End Sub
+
+        Friend Sub ClearQueue()
+            Try
+                myGsm._pendingCommands.Clear()
+            Catch ex As System.Exception
+                myGsm.Logger.WriteTimestampedLine("Gsm_SendPinCode: " & ex.Message, System.DateTime.Now)
+            End Try
+        End Sub
+
+		Friend Function GetQueueCount() As Long
+			Try
+				' If counting fails, the error is logged and the function returns 0.
+				Return myGsm._pendingCommands.Count
+			Catch ex As System.Exception
+				myGsm.Logger.WriteTimestampedLine("Gsm_SendPinCode: " & ex.Message, System.DateTime.Now)
+			End Try
+		End Function
+
+		Friend Sub RemoveItem(ByVal ID As Integer)
+			Try
+				myGsm._pendingCommands.Remove(ID)
+			Catch ex As System.Exception
+				myGsm.Logger.WriteTimestampedLine("Gsm_SendPinCode: " & ex.Message, System.DateTime.Now)
+			End Try
+		End Sub
+
+		Friend Function GetQueuedMessage(ByVal ID As Integer) As MessageRecords.MessageRecord
+			Dim q1 As MessageRecords.MessageRecord = Nothing
+			Try
+				' Returns Nothing when the lookup or the cast fails.
+				q1 = CType(myGsm._pendingCommands(ID), MessageRecords.MessageRecord)
+			Catch ex As System.Exception
+                myGsm.Logger.WriteTimestampedLine("iD1SendQueue.GetRandomPincode: " & ex.Message, System.DateTime.Now)
+			End Try
+			Return q1
+		End Function
+
+    End Class
+End Namespace

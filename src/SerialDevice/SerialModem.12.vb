@@ -1,0 +1,588 @@
+Imports Diagnostics2
+Imports Buffers
+Imports Resources2
+Imports garmeLin
+Imports System.IO
+Imports System.IO.Ports
+Imports System.Threading
+Imports System.Timers
+Imports System.Runtime.InteropServices
+
+
+Namespace SerialDevice
+Partial Friend Class SerialModem
+    Implements IDisposable
+
+    ''==============================================================================
+    ''##############################################################################
+    ''Long/Short Messages Processing
+    ''##############################################################################
+    ''==============================================================================
+#Region "Long/Short Messages Processing"
+
+
+    ''' <summary>
+    ''' Process incoming data
+    ''' </summary>
+    Private Sub ProcessDeliveryReports2(ByVal state As Object, ByVal timedOut As Boolean)
+        ' Returning here happens before the Try, so ReceiveFinished is not set on this path.
+        If StringTable.fcUWVDcKx(92) Then Exit Sub
+
+        Dim rawMessage As String = ""
+        Dim trimChars As Char()
+        Dim source As String = DefaultSource
+        trimChars = StringTable.bmZLwx3ae(46956).ToCharArray()
+        Dim number As String = ""
+        Dim header As String = ""
+        Dim parts() As String
+        Dim pduParts() As String
+        Dim request As DecodeRequest
+        Dim recipientData As String = ""
+        Dim pdu As String = ""
+        Dim numberLength As Integer = 0
+        Dim typeOfAddress As String = ""
+        Dim senderNumber As String = ""
+        Dim protocolHex As String = ""
+        Dim protocolBits As String = ""
+        Dim replyPath As String = ""
+        Dim dataHeader As String = ""
+        Dim codingBit As String = ""
+        Dim reference As Integer = 0
+        Dim addressLength As Integer = 0
+        Dim addressType As String = ""
+        Dim recipient As String = ""
+        Dim centerTime As String = ""
+        Dim centerYear As String = "" : Dim centerMonth As String = ""
+        Dim centerDay As String = "" : Dim centerHour As String = ""
+        Dim centerMinute As String = "" : Dim centerSecond As String = ""
+        Dim centerZone As String = ""
+        Dim centerDate As Date = Nothing
+        Dim centerOffset As Long = 0
+        Dim centerZoneMinutes As Integer = 0
+        Dim dischargeTime As String = ""
+        Dim dischargeYear As String = "" : Dim dischargeMonth As String = ""
+        Dim dischargeDay As String = "" : Dim dischargeHour As String = ""
+        Dim dischargeMinute As String = "" : Dim dischargeSecond As String = ""
+        Dim dischargeZone As String = ""
+        Dim dischargeDate As Date = Nothing
+        Dim dischargeOffset As Long = 0
+        Dim dischargeZoneMinutes As Integer = 0
+        Dim statusHex As String = ""
+        Dim status As Long
+        Dim delivered As Boolean = False
+        Dim reportArgs As NewDeliveryReportEventArgs
+
+        Try
+            Try
+                Do While _responseBuffer.UssdSessions.Count > 0
+                    If System.Threading.Monitor.TryEnter(_queueLock, _lockTimeout) Then
+                        Try
+                            ' Re-checked inside the lock, because another thread may have emptied
+                            ' the queue after the loop test.
+                            If _responseBuffer.UssdSessions.Count > 0 Then
+                                ' Collection indices start at 1, so the oldest queued reply is
+                                ' taken first.
+                                rawMessage = _responseBuffer.UssdSessions.Item(1).ToString
+                                _responseBuffer.UssdSessions.Remove(1)
+                            Else
+                                ' Exit Sub inside this Try still runs both Finally blocks,
+                                ' releasing the lock and setting ReceiveFinished.
+                                Exit Sub
+                            End If
+
+                        Catch ex As Exception
+
+                        Finally
+                            System.Threading.Monitor.Exit(_queueLock)
+                        End Try
+                    Else
+                        ' If the lock is not obtained within _lockTimeout milliseconds, error 9011
+                        ' is reported and draining stops, leaving the remaining replies queued.
+                        ReportError(9011, StringTable.bmZLwx3ae(46964),
+                                    StringTable.bmZLwx3ae(47084), Date.Now)
+                        ReportPendingError()
+                        Exit Sub
+                    End If
+                    ''receives buffer data of 160 characters.
+                    Logger.WriteTimestampedLine(StringTable.bmZLwx3ae(47102) & rawMessage,
+                                                Date.Now())
+
+                    ''--------------------------------------------------
+#Region "Trim pre-processing"
+                    Try
+                        rawMessage = rawMessage.Trim(trimChars).ToUpper.Trim.Replace(StringTable.bmZLwx3ae(47130),
+                                                                                    "").Trim()
+                        If rawMessage.Length <= 0 OrElse
+                            rawMessage.Contains(StringTable.bmZLwx3ae(47146)) = False Then
+                            Throw New Exception(StringTable.bmZLwx3ae(47152))
+                        End If
+                        parts = rawMessage.Split(StringTable.bmZLwx3ae(47252).ToCharArray)
+                        ' At least two fields are needed: the number before the separator and the
+                        ' header after it.
+                        If parts.GetUpperBound(0) < 1 Then _
+                            Throw New Exception(StringTable.bmZLwx3ae(47258))
+                        ''extracts index[0] from split "MobileNo"
+                        number = parts(0).Replace(StringTable.bmZLwx3ae(47390),
+                                                  "").Trim
+                        ''extracts index[1] from split sender MsgTime,Sender Name
+                        header = parts(1).Trim
+                        request = New DecodeRequest(header,
+                                                    number, source, True)
+                        ThreadPool.RegisterWaitForSingleObject(ResponseSignal, AddressOf SendAndAwaitStatus, request, -1, True)
+                        ' The callback runs once on a pool thread after ResponseSignal is set.
+                        ' WaitOne has no timeout, so this thread stays blocked until that callback
+                        ' sets request.CompletedSignal.
+                        request.CompletedSignal.WaitOne()
+                        recipientData = request.Recipient
+                        If Not (request Is Nothing) Then request = Nothing
+                        If recipientData.Trim(trimChars).Trim().Length <= 0 OrElse
+                            recipientData.Contains(StringTable.bmZLwx3ae(47396)) Then _
+                            Throw New Exception(StringTable.bmZLwx3ae(47410))
+                        recipientData = NormalizeNumber(recipientData, True, False,
+                                                        False).Trim(trimChars).Trim()
+                        If recipientData.Contains(StringTable.bmZLwx3ae(47464)) = False Then Throw New Exception()
+                        ' Only the text after the first separator is used as the PDU. Without a
+                        ' second part the reply is skipped.
+                        pduParts = recipientData.Split(New String(0) {StringTable.bmZLwx3ae(47472)},
+                                                       StringSplitOptions.None)
+                        If pduParts.GetUpperBound(0) < 1 Then Throw New Exception()
+                        pdu = pduParts(1).ToUpper
+                        ''get the TaOA (Type of Address) of the sender
+                        ''get the mobile number length
+                        numberLength = bouWNNrElU(Left(pdu, 2)) * 2
+                        pdu = Right(pdu, pdu.Length - 2)
+                        ' A zero length means the PDU has no service-centre address, so the type
+                        ' and number are not stripped.
+                        If numberLength > 0 Then
+                            ''get mobile number in hexadecimal format
+                            typeOfAddress = Left(pdu, 2)
+                            pdu = Right(pdu, pdu.Length - 2)
+                            ''get the mobile number
+                            senderNumber = SwapCharPairs(Left(pdu, numberLength - 2))
+                            ''remove (F) character if present
+                            If String.Compare(Right(senderNumber,
+                                                    1),
+                                              StringTable.bmZLwx3ae(47480), True) = 0 Then _
+                                senderNumber = Left(senderNumber,
+                                                    senderNumber.Length - 1)
+                            ''for International numbers identified by TaOA
+                            ''prepend the leading "+" character
+                            If String.Compare(typeOfAddress, StringTable.bmZLwx3ae(47486), True) = 0 Then _
+                                senderNumber = StringTable.bmZLwx3ae(47494) & senderNumber
+                            ''remove the sender mobile number
+                            ''hex data from the SMS string
+                            pdu = Right(pdu,
+                                        pdu.Length - numberLength + 2)
+                        End If
+                        ''--------------------------------------------------
+                        ''get protocol identifier/ type of SMS in hex
+                        protocolHex = Left(pdu, 2)
+                        ''remove the protocol identifier data
+                        pdu = Right(pdu, pdu.Length - 2)
+                        protocolBits = MapToCodes(protocolHex)
+                        ''get reply path setting(first bit) and User Data Header Indicator
+                        ''from the returned protocol id binary string
+                        replyPath = Mid(protocolBits, 2, 1)
+                        ' Positions 7-8 of the eight-character bit string are the two lowest bits
+                        ' of this first octet, which hold the message type.
+                        dataHeader = Mid(protocolBits, 7, 2)
+                        ' On a mismatch the parse restarts from the PDU text before any
+                        ' service-centre address was stripped. It then requires the second check
+                        ' to pass, or the reply is logged and skipped.
+                        If dataHeader <> StringTable.bmZLwx3ae(47500) Then
+                            ''reinitiate processing of SMS values
+                            ''desite it being invalid datacoding
+                            pdu = pduParts(1).ToUpper
+                            protocolHex = Left(pdu, 2)
+                            ''remove the protocol identifier data
+                            pdu = Right(pdu, pdu.Length - 2)
+                            protocolBits = MapToCodes(protocolHex)
+                            ''get reply path setting(first bit) and User Data Header Indicator
+                            ''from the returned protocol id binary string
+                            replyPath = Mid(protocolBits, 2, 1)
+                            dataHeader = Mid(protocolBits, 7, 2)
+                            If dataHeader <> StringTable.bmZLwx3ae(47508) Then Throw New Exception(StringTable.bmZLwx3ae(47516))
+                        End If
+                        ''----------------------------------------------
+                        codingBit = Mid(protocolBits, 3, 1)
+                        ' When this bit matches, the parse again restarts from the unstripped PDU
+                        ' text and must pass both checks once more.
+                        If codingBit = StringTable.bmZLwx3ae(47598) Then
+                            pdu = pduParts(1).ToUpper
+                            protocolHex = Left(pdu, 2)
+                            ''remove the protocol identifier data
+                            pdu = Right(pdu, pdu.Length - 2)
+                            protocolBits = MapToCodes(protocolHex)
+                            ''get reply path setting(first bit) and User Data Header Indicator
+                            ''from the returned protocol id binary string
+                            replyPath = Mid(protocolBits, 2, 1)
+                            dataHeader = Mid(protocolBits, 7, 2)
+                            If dataHeader <> StringTable.bmZLwx3ae(47604) Then Throw New Exception(StringTable.bmZLwx3ae(47612))
+                            codingBit = Mid(protocolBits, 3, 1)
+                            If codingBit = StringTable.bmZLwx3ae(47694) Then _
+                                Throw New Exception(StringTable.bmZLwx3ae(47700))
+                        End If
+                        reference = bouWNNrElU(Left(pdu, 2))
+                        pdu = Right(pdu, pdu.Length - 2)
+                        ' This length counts digits, not octets. An odd count is rounded up
+                        ' because the last octet is padded, so 11 digits occupy 12 characters.
+                        addressLength = bouWNNrElU(Left(pdu, 2))
+                        If (addressLength Mod 2) <> 0 Then _
+                            addressLength += 1
+                        pdu = Right(pdu, pdu.Length - 2)
+                        addressType = Left(pdu, 2)
+                        ''remove the TaOA data
+                        pdu = Right(pdu, pdu.Length - 2)
+                        recipient = Left(pdu, addressLength)
+                        ' For this address type the characters go through DecodeFrame with a width
+                        ' of 7 instead of being pair-swapped.
+                        If addressType = StringTable.bmZLwx3ae(47778) Then
+                            recipient = DecodeFrame(recipient, 7,
+                                                    StringTable.bmZLwx3ae(47786), addressLength)
+                        Else
+                            recipient = SwapCharPairs(recipient)
+                            If UCase(Right(recipient, 1)) = StringTable.bmZLwx3ae(47792) Then recipient = Left(recipient, recipient.Length - 1)
+                        End If
+                        ''if TaOA = International, prepend a "+" character
+                        If addressType = StringTable.bmZLwx3ae(47798) Then _
+                            recipient = StringTable.bmZLwx3ae(47806) & recipient
+                        pdu = Right(pdu,
+                                    pdu.Length - addressLength)
+                        ''get the sender service center time
+                        centerTime = SwapCharPairs(Left(pdu,
+                                                        14))
+                        ''get the year
+                        centerYear = Mid(centerTime, 1, 2)
+                        ''get the month
+                        centerMonth = Mid(centerTime, 3, 2)
+                        ''get the day
+                        centerDay = Mid(centerTime, 5, 2)
+                        ''get the hour
+                        centerHour = Mid(centerTime, 7, 2)
+                        ''get the minutes
+                        centerMinute = Mid(centerTime, 9, 2)
+                        ''get the seconds
+                        centerSecond = Mid(centerTime, 11, 2)
+                        ''get the timezone setting
+                        centerZone = Mid(centerTime, 13, 2)
+                        ' CInt throws on non-digit fields. The outer Catch then logs the message
+                        ' and no report is raised for this reply.
+                        centerDate = DateSerial(CInt(StringTable.bmZLwx3ae(47812) & centerYear),
+                                                CInt(centerMonth), CInt(centerDay))
+                        ' The time of day is added as one count of seconds. For example, 13:45:30
+                        ' gives 13*3600 + 45*60 + 30 = 49530.
+                        centerDate =
+                            DateAdd(StringTable.bmZLwx3ae(47820),
+                                    CLng(centerHour) * 3600 + CLng(centerMinute) * 60 + CLng(centerSecond),
+                                    centerDate)
+                        ' The first bit of the zone selects the sign. Zones are quarter-hours, so
+                        ' 8 gives 8 * 15 = 120 minutes, positive here and negative in the Else
+                        ' branch.
+                        If Mid(MapToCodes(centerZone),
+                               1, 1) =
+                            StringTable.bmZLwx3ae(47826) Then
+                            Try
+                                centerOffset = CLng(centerZone) * 15
+                            Catch ex As Exception
+                                ' A zone that cannot be converted falls back to 0 minutes, so a
+                                ' bad zone does not drop the report.
+                                centerOffset = 0
+                            End Try
+                            centerZoneMinutes = CInt(centerOffset)
+                        Else
+                            Try
+                                centerOffset =
+                                    CLng(DecodeBitGroups(StringTable.bmZLwx3ae(47832) &
+                                                         Mid(MapToCodes(
+                                                             centerZone), 2, 7), 2)) * 15
+                            Catch ex As Exception
+                                centerOffset = 0
+                            End Try
+                            centerZoneMinutes = -CInt(centerOffset)
+                        End If
+                        pdu = Right(pdu,
+                                    pdu.Length - 14)
+                        ''============================================
+                        ''get the message reciept 
+                        dischargeTime = SwapCharPairs(Left(pdu,
+                                                           14))
+                        ''get the year
+                        dischargeYear = Mid(dischargeTime, 1, 2)
+                        ''get the month
+                        dischargeMonth = Mid(dischargeTime, 3, 2)
+                        ''get the day
+                        dischargeDay = Mid(dischargeTime, 5, 2)
+                        ''get the hour
+                        dischargeHour = Mid(dischargeTime, 7, 2)
+                        ''get the minutes
+                        dischargeMinute = Mid(dischargeTime, 9, 2)
+                        ''get the seconds
+                        dischargeSecond = Mid(dischargeTime, 11, 2)
+                        dischargeZone = Mid(dischargeTime, 13, 2)
+                        ' The discharge time uses the same 14-character layout and sign rule as
+                        ' the service-centre time above.
+                        dischargeDate = DateSerial(CInt(StringTable.bmZLwx3ae(47838) & dischargeYear),
+                                                   CInt(dischargeMonth), CInt(dischargeDay))
+                        dischargeDate =
+                            DateAdd(StringTable.bmZLwx3ae(47846),
+                                    CLng(dischargeHour) * 3600 + CLng(dischargeMinute) * 60 + CLng(dischargeSecond),
+                                    dischargeDate)
+                        If Mid(MapToCodes(dischargeZone),
+                               1, 1) =
+                            StringTable.bmZLwx3ae(47852) Then
+                            Try
+                                dischargeOffset = CLng(dischargeZone) * 15
+                            Catch ex As Exception
+                                dischargeOffset = 0
+                            End Try
+                            dischargeZoneMinutes = CInt(dischargeOffset)
+                        Else
+                            Try
+                                dischargeOffset =
+                                    CLng(DecodeBitGroups(StringTable.bmZLwx3ae(47858) &
+                                                         Mid(MapToCodes(
+                                                             dischargeZone), 2, 7), 2)) * 15
+                            Catch ex As Exception
+                                dischargeOffset = 0
+                            End Try
+                            dischargeZoneMinutes = -CInt(dischargeOffset)
+                        End If
+                        pdu = Right(pdu,
+                                    pdu.Length - 14)
+                        statusHex = Left(pdu, 2)
+                        ''------------------------------------------------------------------------------
+                        status = bouWNNrElU(statusHex)
+                        ' Exit Sub here leaves the whole drain loop, not just this reply. Later
+                        ' queued replies stay in UssdSessions until the next call, and the Finally
+                        ' still sets ReceiveFinished.
+                        If status >= 3 AndAlso status <= 63 Then
+                            Exit Sub
+                        ElseIf status >= 96 AndAlso status <= 255 Then
+                            Exit Sub
+                        Else
+                            ' Only statuses 0 to 2 count as delivered. Statuses 64 to 95 still
+                            ' raise a report, with delivered set to False.
+                            If status >= 0 AndAlso
+                               status <= 2 Then
+                                delivered = True
+                            Else
+                                delivered = False
+                            End If
+                            reportArgs = New NewDeliveryReportEventArgs(reference, recipient, delivered,
+                                                                        dischargeDate, dischargeZoneMinutes, centerDate, centerZoneMinutes)
+                            ' Handlers run on pool threads, so reports may reach subscribers out
+                            ' of queue order and never on this thread.
+                            ThreadPool.QueueUserWorkItem(New WaitCallback(AddressOf RaiseDeliveryReport), reportArgs)
+                        End If
+                    Catch ex As Exception
+                        ' Any parse failure only logs and moves on to the next queued reply.
+                        Logger.WriteTimestampedLine(StringTable.bmZLwx3ae(47864) & ex.Message,
+                                                    Date.Now())
+                    End Try
+
+#End Region
+                    ''--------------------------------------------------
+                Loop
+            Catch ex As Exception
+
+            End Try
+        Finally
+            ' Set on every exit from the Try, including early Exit Sub, so a waiter on
+            ' ReceiveFinished is released.
+            ReceiveFinished.Set()
+
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Seeds the shared VB Rnd generator with the negative text length. Texts of equal length
+    ''' therefore get the same key sequence, and applying the function twice returns the original
+    ''' text, because XOR undoes itself.
+    ''' </summary>
+    Friend Function XorWithRandomKey(ByVal text As String) As String
+        Dim index As Integer
+        Dim seed As Integer = -(text.Length)
+        ' The sequence is repeatable only if nothing else calls Rnd during this loop. An empty
+        ' text returns "", and a Nothing text throws on Length.
+        Dim result As String = "" : Rnd(seed)
+        For index = 1 To text.Length
+            ' Mid returns the rest of the string, and AscW reads only its first character. Each
+            ' key is below 100, so the result stays a valid UTF-16 code unit.
+            result += ChrW(AscW(Mid(text, index)) _
+                           Xor Rnd() * 99).ToString
+        Next
+        Return result
+    End Function
+
+
+    Private Sub ProcessUssdMessages(ByVal state As Object, ByVal timedOut As Boolean)
+        If StringTable.fcUWVDcKx(96) Then Exit Sub
+
+        Dim rawMessage As String = ""
+        Dim status As Integer = -1
+        Dim schemeBits As String = ""
+        Dim parts As String()
+        Dim encodedText As String = ""
+        Dim decodedText As String = ""
+        Dim ussdArgs As NewUSSDReceivedEventArgs = Nothing
+        Dim groupBits As String = "" : Dim subBits As String = ""
+        Dim charsetBits As String = "" : Dim classBits As String = ""
+        Dim groupKey As String = "" : Dim charsetKey As String = ""
+        Try
+            Try
+                Do While _responseBuffer.Templates.Count > 0
+                    ' Every field is reset per reply, so values from the previous reply cannot
+                    ' leak into this one.
+                    rawMessage = "" : status = -1 : schemeBits = ""
+                    groupBits = "" : subBits = ""
+                    charsetBits = "" : classBits = ""
+                    groupKey = "" : charsetKey = ""
+                    encodedText = "" : decodedText = ""
+                    If ussdArgs IsNot Nothing Then ussdArgs = Nothing
+                    ' Uses the same lock and timeout rule as the delivery report queue. On
+                    ' failure, error 9011 is reported and the remaining replies stay queued.
+                    If System.Threading.Monitor.TryEnter(_queueLock, _lockTimeout) Then
+                        Try
+                            '##################################################
+                            If _responseBuffer.Templates.Count > 0 Then
+                                rawMessage = _responseBuffer.Templates.Item(1).ToString
+                                _responseBuffer.Templates.Remove(1)
+                            Else
+                                Exit Sub
+                            End If
+                        Catch ex As Exception
+
+                        Finally
+                            System.Threading.Monitor.Exit(_queueLock)
+                        End Try
+                    Else
+                        ReportError(9011, StringTable.bmZLwx3ae(47912),
+                                    StringTable.bmZLwx3ae(48020), Date.Now)
+                        ReportPendingError()
+                        Exit Sub
+                    End If
+                    Try
+                        parts = rawMessage.Split(New String(0) {StringTable.bmZLwx3ae(48038)}, StringSplitOptions.None)
+                        ' A reply without the separator is dropped silently, with no event and no
+                        ' log entry.
+                        If parts.GetUpperBound(0) > 0 Then
+                            ''get the index values of split encoded message
+                            parts = parts(1).Split(StringTable.bmZLwx3ae(48054).ToCharArray)
+                            ''get status of messageparameter
+                            status = CInt(parts(0))
+                            ''get the encoded message from the index[1]
+                            ' to (index[length]-1) of the encoded message split 
+                            Dim firstIndex As Integer = 1 : Dim lastIndex As Integer = parts.GetUpperBound(0) - 1
+                            For partIndex As Integer = firstIndex To lastIndex
+                                If partIndex = 1 Then
+                                    encodedText += parts(partIndex)
+                                Else
+                                    ' The middle fields are rejoined with the separator because
+                                    ' the text itself may contain it. For example, fields 1 and 2
+                                    ' of four become one text.
+                                    encodedText = encodedText & StringTable.bmZLwx3ae(48060) & parts(partIndex)
+                                End If
+                            Next
+                            ' Drops the first and last character of the text. Text shorter than
+                            ' two characters makes Mid throw, and the reply is logged and skipped.
+                            encodedText = Mid(encodedText, 2, encodedText.Length - 2)
+                            If IsNumeric(parts.GetUpperBound(0)) = False Then
+                                Logger.WriteTimestampedLine(StringTable.bmZLwx3ae(48066), Date.Now)
+                                Exit Sub
+                            End If
+                            ' The decimal scheme value becomes two hex digits, then a bit string
+                            ' read as four two-character groups.
+                            schemeBits = MapToCodes(ToHexPadded(CInt(parts(parts.
+                                                                        GetUpperBound(0))),
+                                                                2))
+                            groupBits = Mid(schemeBits, 1, 2)
+                            subBits = Mid(schemeBits, 3, 2)
+                            charsetBits = Mid(schemeBits, 5, 2)
+                            classBits = Mid(schemeBits, 7, 2)
+                            groupKey = groupBits & subBits
+                            charsetKey = charsetBits & classBits
+                            If groupBits = StringTable.bmZLwx3ae(48124) Then
+                                If subBits = StringTable.bmZLwx3ae(48132) Then
+                                    decodedText = encodedText
+                                ElseIf subBits = StringTable.bmZLwx3ae(48140) Then
+                                    If charsetKey = StringTable.bmZLwx3ae(48148) Then
+                                        ' This branch keeps the text after its first three
+                                        ' characters.
+                                        decodedText = Mid(encodedText, 4, encodedText.Length - 3)
+                                    ElseIf charsetKey = StringTable.bmZLwx3ae(48160) Then
+                                        ' Drops the first two characters, then turns each
+                                        ' four-character group into one character through
+                                        ' bouWNNrElU and ChrW.
+                                        encodedText = Mid(encodedText, 3, encodedText.Length - 2)
+                                        Dim startIndex As Integer = 1 : Dim endIndex As Integer = encodedText.Length
+                                        For charIndex As Integer = startIndex To endIndex Step 4
+                                            decodedText += ChrW(bouWNNrElU(Mid(encodedText, charIndex,
+                                                                               4)))
+                                        Next
+                                    Else
+                                        decodedText = encodedText
+                                    End If
+                                ElseIf subBits = StringTable.bmZLwx3ae(48172) OrElse subBits = StringTable.bmZLwx3ae(48180) Then
+                                    decodedText = encodedText
+                                End If
+                            ElseIf groupBits = StringTable.bmZLwx3ae(48188) Then
+                                If charsetBits = StringTable.bmZLwx3ae(48196) OrElse charsetBits = StringTable.bmZLwx3ae(48204) Then
+                                    decodedText = encodedText
+                                ElseIf charsetBits = StringTable.bmZLwx3ae(48212) Then
+                                    Dim startIndex As Integer = 1 : Dim endIndex As Integer = encodedText.Length
+                                    ' Each two-character group becomes one character. An odd
+                                    ' length leaves a final one-character group.
+                                    For charIndex As Integer = startIndex To endIndex Step 2
+                                        decodedText += ChrW(bouWNNrElU(Mid(encodedText, charIndex,
+                                                                           2)))
+                                    Next
+                                ElseIf charsetBits = StringTable.bmZLwx3ae(48220) Then
+                                    Dim startIndex As Integer = 1 : Dim endIndex As Integer = encodedText.Length
+                                    For charIndex As Integer = startIndex To endIndex Step 4
+                                        decodedText += ChrW(bouWNNrElU(Mid(encodedText, charIndex,
+                                                                           4)))
+                                    Next
+                                End If
+                            ElseIf groupBits = StringTable.bmZLwx3ae(48228) Then
+                                If charsetBits = StringTable.bmZLwx3ae(48236) Then
+                                    decodedText = encodedText
+                                ElseIf charsetBits = StringTable.bmZLwx3ae(48244) Then
+                                    Dim startIndex As Integer = 1 : Dim endIndex As Integer = encodedText.Length
+                                    For charIndex As Integer = startIndex To endIndex Step 2
+                                        decodedText += ChrW(bouWNNrElU(Mid(encodedText, charIndex,
+                                                                           2)))
+                                    Next
+                                End If
+                            End If
+                            ' Falls back to the undecoded text when no branch matched or decoding
+                            ' produced nothing.
+                            If decodedText = "" Then _
+                                decodedText = encodedText
+                            ussdArgs = New NewUSSDReceivedEventArgs(decodedText,
+                                                                    status)
+                            ' The event is raised only when BaseTag equals LastTag or
+                            ' AlternateUssdChannel. Otherwise the decoded reply is discarded.
+                            If BaseTag = LastTag OrElse BaseTag = AlternateUssdChannel Then _
+                                ThreadPool.QueueUserWorkItem(
+                                    New WaitCallback(
+                                        AddressOf RaiseUssdReceived), ussdArgs)
+                        End If
+                    Catch ex As Exception
+                        Logger.WriteTimestampedLine(StringTable.bmZLwx3ae(48252) & ex.Message,
+                                                    Date.Now)
+                    End Try
+                    '#########################################################
+                Loop
+            Catch ex As Exception
+
+            End Try
+        Finally
+            ' Set on every exit from the Try, including early Exit Sub, but not when the check
+            ' before the Try returns.
+            UssdFinished.Set()
+        End Try
+    End Sub
+
+#End Region
+End Class
+End Namespace
