@@ -75,7 +75,7 @@ Partial Friend Class SerialModem ' COMMUNICATION WITH PORT
         ' Check line connection
         If _isInitialized = False Then
 
-            If Not OpenLine(DefaultSource) Then
+            If Not SelectMode(DefaultSource) Then
                 Return False
             Else
                 If LastError2 <> 0 Then ' someone is not releasing the port

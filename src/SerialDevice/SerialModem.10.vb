@@ -14,7 +14,7 @@ Partial Friend Class SerialModem
     ''' </summary>
     Private Sub ProcessReceivedMessages(ByVal e As Object, ByVal timedOut As Boolean)
         Dim messageArgs As garmeLin.NewMessageReceivedEventArgs = Nothing
-        Dim trimChars As Char() = Resources2.StringTable.bmZLwx3ae(44158).ToCharArray
+        Dim trimChars As Char() = Resources2.StringTable.GetString(44158).ToCharArray
         Dim timeStamp As Date
         Dim part As TimedMessageRecords.TimedMessageRecord
         Dim record As TimedMessageRecords.TimedMessageRecord
@@ -103,12 +103,12 @@ Partial Friend Class SerialModem
                         Monitor.Exit(Me._queueLock)
                     End Try
                 Else
-                    ReportError(9011, Resources2.StringTable.bmZLwx3ae(44166), Resources2.StringTable.bmZLwx3ae(44278), System.DateTime.Now)
+                    ReportError(9011, Resources2.StringTable.GetString(44166), Resources2.StringTable.GetString(44278), System.DateTime.Now)
                     Me.ReportPendingError()
                     Exit Sub
                 End If
 
-                Me.Logger.WriteTimestampedLine(Resources2.StringTable.bmZLwx3ae(44296) & rawMessage, System.DateTime.Now)
+                Me.Logger.WriteTimestampedLine(Resources2.StringTable.GetString(44296) & rawMessage, System.DateTime.Now)
 
                 Try
 
@@ -116,15 +116,15 @@ Partial Friend Class SerialModem
 
                     ' Text is normalised to upper case with the string table separator removed, so
                     ' later hex and bit comparisons are case-free.
-                    rawMessage = rawMessage.Trim(trimChars).ToUpper.Trim.Replace(Resources2.StringTable.bmZLwx3ae(44324), "").Trim
+                    rawMessage = rawMessage.Trim(trimChars).ToUpper.Trim.Replace(Resources2.StringTable.GetString(44324), "").Trim
 
                     ' These throws land in the per-message Catch, which logs and moves on to the
                     ' next queued item.
-                    If Not rawMessage.Contains(Resources2.StringTable.bmZLwx3ae(44338)) Then
+                    If Not rawMessage.Contains(Resources2.StringTable.GetString(44338)) Then
                         Throw New Exception()
                     End If
 
-                    parts = rawMessage.Split(New String() {Resources2.StringTable.bmZLwx3ae(44346)}, StringSplitOptions.None)
+                    parts = rawMessage.Split(New String() {Resources2.StringTable.GetString(44346)}, StringSplitOptions.None)
 
                     If parts.GetUpperBound(0) < 1 Then
                         Throw New Exception()
@@ -134,18 +134,18 @@ Partial Friend Class SerialModem
                     ' The length octet counts octets, including the type octet, so it is doubled
                     ' into hex characters. For example, "07" gives 14 characters: 2 for the type
                     ' and 12 for the swapped digits.
-                    smscLength = CInt(HexToLong(Left(pdu, 2)) * 2)
+                    smscLength = CInt(ParseHex(Left(pdu, 2)) * 2)
                     pdu = Right(pdu, pdu.Length - 2)
 
                     If smscLength > 0 Then
                         smscType = Left(pdu, 2)
                         pdu = Right(pdu, pdu.Length - 2)
                         smscNumber = SwapCharPairs(Left(pdu, smscLength - 2))
-                        If String.Compare(Right(smscNumber, 1), Resources2.StringTable.bmZLwx3ae(44354), True) = 0 Then
+                        If String.Compare(Right(smscNumber, 1), Resources2.StringTable.GetString(44354), True) = 0 Then
                             smscNumber = Left(smscNumber, smscNumber.Length - 1)
                         End If
-                        If String.Compare(smscType, Resources2.StringTable.bmZLwx3ae(44360), True) = 0 Then
-                            smscNumber = Resources2.StringTable.bmZLwx3ae(44368) & smscNumber
+                        If String.Compare(smscType, Resources2.StringTable.GetString(44360), True) = 0 Then
+                            smscNumber = Resources2.StringTable.GetString(44368) & smscNumber
                         End If
                         ' This removes only smscLength - 2, because the type octet was already
                         ' taken off above.
@@ -164,7 +164,7 @@ Partial Friend Class SerialModem
                     ' If the type bits do not match, the first octet is read again from the very
                     ' start of the PDU, as if no service centre prefix were present. The smsc
                     ' values parsed above stay set.
-                    If messageType <> Resources2.StringTable.bmZLwx3ae(44374) Then
+                    If messageType <> Resources2.StringTable.GetString(44374) Then
 
                         pdu = parts(1).ToUpper
                         firstOctet = Left(pdu, 2)
@@ -174,13 +174,13 @@ Partial Friend Class SerialModem
                         udhi = Mid(firstOctetBits, 2, 1)
                         messageType = Mid(firstOctetBits, 7, 2)
 
-                        If messageType <> Resources2.StringTable.bmZLwx3ae(44382) Then
-                            Throw New Exception(Resources2.StringTable.bmZLwx3ae(44390))
+                        If messageType <> Resources2.StringTable.GetString(44382) Then
+                            Throw New Exception(Resources2.StringTable.GetString(44390))
                         End If
 
                     End If
 
-                    addressLength = CInt(HexToLong(Left(pdu, 2)))
+                    addressLength = CInt(ParseHex(Left(pdu, 2)))
 
                     ' The length counts digits (semi-octets). An odd count is rounded up to whole
                     ' octets. For example, 11 digits take 12 hex characters. The filler nibble is
@@ -199,22 +199,22 @@ Partial Friend Class SerialModem
 
                     ' One value of the type's first hex character sends the address through the
                     ' 7-bit decoder instead of the digit pair swap.
-                    If Mid(addressType, 1, 1) = Resources2.StringTable.bmZLwx3ae(44468) Then
+                    If Mid(addressType, 1, 1) = Resources2.StringTable.GetString(44468) Then
 
-                        sender = DecodeFrame(sender, 7, Resources2.StringTable.bmZLwx3ae(44474), addressLengthRef)
+                        sender = DecodeFrame(sender, 7, Resources2.StringTable.GetString(44474), addressLengthRef)
 
                     Else
 
                         sender = SwapCharPairs(sender)
 
-                        If String.Compare(Right(sender, 1), Resources2.StringTable.bmZLwx3ae(44480), True) = 0 Then
+                        If String.Compare(Right(sender, 1), Resources2.StringTable.GetString(44480), True) = 0 Then
                             sender = Left(sender, sender.Length - 1)
                         End If
 
                     End If
 
-                    If String.Compare(addressType, Resources2.StringTable.bmZLwx3ae(44486), True) = 0 Then
-                        sender = Resources2.StringTable.bmZLwx3ae(44494) & sender
+                    If String.Compare(addressType, Resources2.StringTable.GetString(44486), True) = 0 Then
+                        sender = Resources2.StringTable.GetString(44494) & sender
                     End If
 
                     pdu = Right(pdu, pdu.Length - addressLength)
@@ -233,45 +233,45 @@ Partial Friend Class SerialModem
 
                     ' Only the coding groups accepted here decide the alphabet. Any other group
                     ' throws, and so does a reserved alphabet.
-                    If codingGroup = Resources2.StringTable.bmZLwx3ae(44500) _
-                        OrElse codingGroup & codingBits = Resources2.StringTable.bmZLwx3ae(44508) Then
+                    If codingGroup = Resources2.StringTable.GetString(44500) _
+                        OrElse codingGroup & codingBits = Resources2.StringTable.GetString(44508) Then
 
-                        If codingGroup = Resources2.StringTable.bmZLwx3ae(44520) Then
+                        If codingGroup = Resources2.StringTable.GetString(44520) Then
 
-                            If Mid(codingBits, 1, 1) = Resources2.StringTable.bmZLwx3ae(44528) Then
-                                Throw New Exception(Resources2.StringTable.bmZLwx3ae(44534))
+                            If Mid(codingBits, 1, 1) = Resources2.StringTable.GetString(44528) Then
+                                Throw New Exception(Resources2.StringTable.GetString(44534))
                             End If
 
                             Select Case alphabetBits
 
-                                Case Resources2.StringTable.bmZLwx3ae(44644)
+                                Case Resources2.StringTable.GetString(44644)
                                     encoding = 7
 
-                                Case Resources2.StringTable.bmZLwx3ae(44652)
+                                Case Resources2.StringTable.GetString(44652)
                                     encoding = 8
 
-                                Case Resources2.StringTable.bmZLwx3ae(44660)
+                                Case Resources2.StringTable.GetString(44660)
                                     encoding = 16
 
-                                Case Resources2.StringTable.bmZLwx3ae(44668)
-                                    Throw New Exception(Resources2.StringTable.bmZLwx3ae(44676))
+                                Case Resources2.StringTable.GetString(44668)
+                                    Throw New Exception(Resources2.StringTable.GetString(44676))
 
                             End Select
 
                         End If
 
-                        If codingGroup = Resources2.StringTable.bmZLwx3ae(44756) Then
+                        If codingGroup = Resources2.StringTable.GetString(44756) Then
 
-                            If Mid(alphabetBits, 1, 1) = Resources2.StringTable.bmZLwx3ae(44764) Then
-                                Throw New Exception(Resources2.StringTable.bmZLwx3ae(44770))
+                            If Mid(alphabetBits, 1, 1) = Resources2.StringTable.GetString(44764) Then
+                                Throw New Exception(Resources2.StringTable.GetString(44770))
                             End If
 
                             Select Case Mid(alphabetBits, 2, 1)
 
-                                Case Resources2.StringTable.bmZLwx3ae(44880)
+                                Case Resources2.StringTable.GetString(44880)
                                     encoding = 7
 
-                                Case Resources2.StringTable.bmZLwx3ae(44886)
+                                Case Resources2.StringTable.GetString(44886)
                                     encoding = 8
 
                             End Select
@@ -279,7 +279,7 @@ Partial Friend Class SerialModem
                         End If
 
                     Else
-                        Throw New Exception(Resources2.StringTable.bmZLwx3ae(44892))
+                        Throw New Exception(Resources2.StringTable.GetString(44892))
                     End If
 
                     If encoding <> 7 AndAlso encoding <> 8 AndAlso encoding <> 16 Then
@@ -300,13 +300,13 @@ Partial Friend Class SerialModem
 
                     ' Only two year digits are carried. A fixed string table prefix supplies the
                     ' leading digits, and the time of day is added as seconds.
-                    timeStamp = DateSerial(CInt(Resources2.StringTable.bmZLwx3ae(44974) & yearText), CInt(monthText), CInt(dayText))
+                    timeStamp = DateSerial(CInt(Resources2.StringTable.GetString(44974) & yearText), CInt(monthText), CInt(dayText))
 
                     timeStamp = DateAdd(DateInterval.Second, CLng(hourText) * 3600 _
                     + CLng(minuteText) * 60 _
                     + CLng(secondText), timeStamp)
 
-                    If Mid(MapToCodes(timeZoneText), 1, 1) = Resources2.StringTable.bmZLwx3ae(44982) Then
+                    If Mid(MapToCodes(timeZoneText), 1, 1) = Resources2.StringTable.GetString(44982) Then
 
                         Try
                             ' This reads the two swapped digits as a decimal count of quarter
@@ -317,7 +317,7 @@ Partial Friend Class SerialModem
                             offsetMinutes = 0
                         End Try
 
-                        timeZone = Resources2.StringTable.bmZLwx3ae(44988)
+                        timeZone = Resources2.StringTable.GetString(44988)
                         offsetValue = CInt(offsetMinutes)
 
                     Else
@@ -325,12 +325,12 @@ Partial Friend Class SerialModem
                         Try
                             ' This branch builds offsetValue as a negative number from the
                             ' remaining seven bits, again counted in quarter hours.
-                            offsetMinutes = CLng(DecodeBitGroups(Resources2.StringTable.bmZLwx3ae(44994) & Mid(MapToCodes(timeZoneText), 2, 7), 2)) * 15
+                            offsetMinutes = CLng(DecodeBitGroups(Resources2.StringTable.GetString(44994) & Mid(MapToCodes(timeZoneText), 2, 7), 2)) * 15
                         Catch ex As Exception
                             offsetMinutes = 0
                         End Try
 
-                        timeZone = Resources2.StringTable.bmZLwx3ae(45000)
+                        timeZone = Resources2.StringTable.GetString(45000)
                         offsetValue = -CInt(offsetMinutes)
 
                     End If
@@ -341,43 +341,43 @@ Partial Friend Class SerialModem
                     offsetRest = (offsetMinutes Mod 60).ToString
 
                     If offsetHours.Length < 2 Then
-                        offsetHours = Resources2.StringTable.bmZLwx3ae(45006) & offsetHours
+                        offsetHours = Resources2.StringTable.GetString(45006) & offsetHours
                     End If
 
                     If offsetRest.Length < 2 Then
-                        offsetRest = Resources2.StringTable.bmZLwx3ae(45012) & offsetRest
+                        offsetRest = Resources2.StringTable.GetString(45012) & offsetRest
                     End If
 
                     ' A zero offset uses a fixed label instead of a signed hours:minutes suffix.
-                    If offsetHours = Resources2.StringTable.bmZLwx3ae(45018) _
-                        AndAlso offsetRest = Resources2.StringTable.bmZLwx3ae(45026) Then
-                        timeZone = Resources2.StringTable.bmZLwx3ae(45034)
+                    If offsetHours = Resources2.StringTable.GetString(45018) _
+                        AndAlso offsetRest = Resources2.StringTable.GetString(45026) Then
+                        timeZone = Resources2.StringTable.GetString(45034)
                     Else
-                        timeZone = timeZone & offsetHours & Resources2.StringTable.bmZLwx3ae(45044) & offsetRest
+                        timeZone = timeZone & offsetHours & Resources2.StringTable.GetString(45044) & offsetRest
                     End If
 
                     timeStampText = WeekdayName(Weekday(timeStamp, FirstDayOfWeek.Sunday), True, FirstDayOfWeek.System) _
-                        & Resources2.StringTable.bmZLwx3ae(45050) _
+                        & Resources2.StringTable.GetString(45050) _
                         & dayText _
-                        & Resources2.StringTable.bmZLwx3ae(45058) _
+                        & Resources2.StringTable.GetString(45058) _
                         & MonthName(CInt(monthText), True) _
-                        & Resources2.StringTable.bmZLwx3ae(45064) _
+                        & Resources2.StringTable.GetString(45064) _
                         & yearText _
-                        & Resources2.StringTable.bmZLwx3ae(45074) _
+                        & Resources2.StringTable.GetString(45074) _
                         & hourText _
-                        & Resources2.StringTable.bmZLwx3ae(45080) _
+                        & Resources2.StringTable.GetString(45080) _
                         & minuteText _
-                        & Resources2.StringTable.bmZLwx3ae(45086) _
+                        & Resources2.StringTable.GetString(45086) _
                         & secondText _
-                        & Resources2.StringTable.bmZLwx3ae(45092) _
+                        & Resources2.StringTable.GetString(45092) _
                         & timeZone
 
                     pdu = Right(pdu, pdu.Length - 14)
 
-                    userDataLength = CInt(HexToLong(Left(pdu, 2)))
+                    userDataLength = CInt(ParseHex(Left(pdu, 2)))
                     pdu = Right(pdu, pdu.Length - 2)
 
-                    If udhi = Resources2.StringTable.bmZLwx3ae(45098) Then
+                    If udhi = Resources2.StringTable.GetString(45098) Then
 
                         ' 12 hex characters are six octets: header length, element id, element
                         ' length, reference, total parts and sequence number. Only this 8-bit
@@ -385,20 +385,20 @@ Partial Friend Class SerialModem
                         ' only logged.
                         userDataHeader = Mid(pdu, 1, 12)
 
-                        If Mid(userDataHeader, 1, 2) = Resources2.StringTable.bmZLwx3ae(45104) Then
+                        If Mid(userDataHeader, 1, 2) = Resources2.StringTable.GetString(45104) Then
 
-                            headerId = HexToLong(Mid(userDataHeader, 3, 2))
-                            headerLength = HexToLong(Mid(userDataHeader, 5, 2))
+                            headerId = ParseHex(Mid(userDataHeader, 3, 2))
+                            headerLength = ParseHex(Mid(userDataHeader, 5, 2))
 
                             ' Id 0 with length 3 is accepted, and so is any id from 192 to 223.
                             ' Anything else throws below.
                             If (headerId = 0 And headerLength = 3) Or (headerId >= 192 And headerId <= 223) Then
 
                                 pdu = Mid(pdu, 13, pdu.Length - 12)
-                                referenceNumber = CInt(HexToLong(Mid(userDataHeader, 7, 2)))
+                                referenceNumber = CInt(ParseHex(Mid(userDataHeader, 7, 2)))
 
-                                totalParts = CInt(HexToLong(Mid(userDataHeader, 9, 2)))
-                                sequenceNumber = CInt(HexToLong(Mid(userDataHeader, 11, 2)))
+                                totalParts = CInt(ParseHex(Mid(userDataHeader, 9, 2)))
+                                sequenceNumber = CInt(ParseHex(Mid(userDataHeader, 11, 2)))
 
                                 Select Case encoding
 
@@ -414,11 +414,11 @@ Partial Friend Class SerialModem
                                 End Select
 
                             Else
-                                Throw New Exception(Resources2.StringTable.bmZLwx3ae(45112))
+                                Throw New Exception(Resources2.StringTable.GetString(45112))
                             End If
 
                         Else
-                            Throw New Exception(Resources2.StringTable.bmZLwx3ae(45280))
+                            Throw New Exception(Resources2.StringTable.GetString(45280))
                         End If
 
                     Else
@@ -492,7 +492,7 @@ Partial Friend Class SerialModem
                             End Try
 
                         Else
-                            ReportError(9011, Resources2.StringTable.bmZLwx3ae(45384), Resources2.StringTable.bmZLwx3ae(45496), System.DateTime.Now)
+                            ReportError(9011, Resources2.StringTable.GetString(45384), Resources2.StringTable.GetString(45496), System.DateTime.Now)
                             Me.ReportPendingError()
                             Exit Sub
                         End If
@@ -538,7 +538,7 @@ Partial Friend Class SerialModem
                                     End Try
 
                                 Else
-                                    ReportError(9011, Resources2.StringTable.bmZLwx3ae(45514), Resources2.StringTable.bmZLwx3ae(45626), System.DateTime.Now)
+                                    ReportError(9011, Resources2.StringTable.GetString(45514), Resources2.StringTable.GetString(45626), System.DateTime.Now)
                                     Me.ReportPendingError()
                                     Exit Sub
                                 End If
@@ -586,7 +586,7 @@ Partial Friend Class SerialModem
 
                 Catch ex As Exception
 
-                    Me.Logger.WriteTimestampedLine(Resources2.StringTable.bmZLwx3ae(45644) & ex.Message, System.DateTime.Now)
+                    Me.Logger.WriteTimestampedLine(Resources2.StringTable.GetString(45644) & ex.Message, System.DateTime.Now)
 
                 End Try
 
@@ -613,7 +613,7 @@ Partial Friend Class SerialModem
                     Monitor.Exit(Me._partialMessagesLock)
                 End Try
             Else
-                ReportError(9011, Resources2.StringTable.bmZLwx3ae(45684), Resources2.StringTable.bmZLwx3ae(45796), System.DateTime.Now)
+                ReportError(9011, Resources2.StringTable.GetString(45684), Resources2.StringTable.GetString(45796), System.DateTime.Now)
                 Me.ReportPendingError()
             End If
 
@@ -648,12 +648,12 @@ Partial Friend Class SerialModem
                         report = DirectCast(Me._responseBuffer.Contacts(1), garmeLin.NewDeliveryReportEventArgs)
                         Me._responseBuffer.Contacts.Remove(1)
                     Catch ex As Exception
-                        Me.Logger.WriteTimestampedLine(Resources2.StringTable.bmZLwx3ae(45814) & ex.Message, System.DateTime.Now)
+                        Me.Logger.WriteTimestampedLine(Resources2.StringTable.GetString(45814) & ex.Message, System.DateTime.Now)
                     Finally
                         Monitor.Exit(Me._queueLock)
                     End Try
                 Else
-                    ReportError(9011, Resources2.StringTable.bmZLwx3ae(45864), Resources2.StringTable.bmZLwx3ae(45986), System.DateTime.Now)
+                    ReportError(9011, Resources2.StringTable.GetString(45864), Resources2.StringTable.GetString(45986), System.DateTime.Now)
                     Me.ReportPendingError()
                     Exit Sub
                 End If

@@ -17,7 +17,7 @@ Partial Friend Class SerialModem
     <MethodImpl(MethodImplOptions.NoInlining)> _
     Private Sub ProcessQueue2(ByVal e As Object, ByVal timedOut As Boolean)
         ' When entry 88 is unavailable nothing runs, and _queueDone is not set.
-        If StringTable.IsAvailable(88) Then
+        If StringTable.GetFlag(88) Then
 
             Dim firstOctetBits As String
             Dim delivered As Boolean

@@ -26,12 +26,12 @@ Partial Friend Class SerialModem
     ''' </summary>
     Private Sub ProcessDeliveryReports2(ByVal state As Object, ByVal timedOut As Boolean)
         ' Returning here happens before the Try, so ReceiveFinished is not set on this path.
-        If StringTable.fcUWVDcKx(92) Then Exit Sub
+        If StringTable.GetFlag(92) Then Exit Sub
 
         Dim rawMessage As String = ""
         Dim trimChars As Char()
         Dim source As String = DefaultSource
-        trimChars = StringTable.bmZLwx3ae(46956).ToCharArray()
+        trimChars = StringTable.GetString(46956).ToCharArray()
         Dim number As String = ""
         Dim header As String = ""
         Dim parts() As String
@@ -98,31 +98,31 @@ Partial Friend Class SerialModem
                     Else
                         ' If the lock is not obtained within _lockTimeout milliseconds, error 9011
                         ' is reported and draining stops, leaving the remaining replies queued.
-                        ReportError(9011, StringTable.bmZLwx3ae(46964),
-                                    StringTable.bmZLwx3ae(47084), Date.Now)
+                        ReportError(9011, StringTable.GetString(46964),
+                                    StringTable.GetString(47084), Date.Now)
                         ReportPendingError()
                         Exit Sub
                     End If
                     ''receives buffer data of 160 characters.
-                    Logger.WriteTimestampedLine(StringTable.bmZLwx3ae(47102) & rawMessage,
+                    Logger.WriteTimestampedLine(StringTable.GetString(47102) & rawMessage,
                                                 Date.Now())
 
                     ''--------------------------------------------------
 #Region "Trim pre-processing"
                     Try
-                        rawMessage = rawMessage.Trim(trimChars).ToUpper.Trim.Replace(StringTable.bmZLwx3ae(47130),
+                        rawMessage = rawMessage.Trim(trimChars).ToUpper.Trim.Replace(StringTable.GetString(47130),
                                                                                     "").Trim()
                         If rawMessage.Length <= 0 OrElse
-                            rawMessage.Contains(StringTable.bmZLwx3ae(47146)) = False Then
-                            Throw New Exception(StringTable.bmZLwx3ae(47152))
+                            rawMessage.Contains(StringTable.GetString(47146)) = False Then
+                            Throw New Exception(StringTable.GetString(47152))
                         End If
-                        parts = rawMessage.Split(StringTable.bmZLwx3ae(47252).ToCharArray)
+                        parts = rawMessage.Split(StringTable.GetString(47252).ToCharArray)
                         ' At least two fields are needed: the number before the separator and the
                         ' header after it.
                         If parts.GetUpperBound(0) < 1 Then _
-                            Throw New Exception(StringTable.bmZLwx3ae(47258))
+                            Throw New Exception(StringTable.GetString(47258))
                         ''extracts index[0] from split "MobileNo"
-                        number = parts(0).Replace(StringTable.bmZLwx3ae(47390),
+                        number = parts(0).Replace(StringTable.GetString(47390),
                                                   "").Trim
                         ''extracts index[1] from split sender MsgTime,Sender Name
                         header = parts(1).Trim
@@ -136,20 +136,20 @@ Partial Friend Class SerialModem
                         recipientData = request.Recipient
                         If Not (request Is Nothing) Then request = Nothing
                         If recipientData.Trim(trimChars).Trim().Length <= 0 OrElse
-                            recipientData.Contains(StringTable.bmZLwx3ae(47396)) Then _
-                            Throw New Exception(StringTable.bmZLwx3ae(47410))
+                            recipientData.Contains(StringTable.GetString(47396)) Then _
+                            Throw New Exception(StringTable.GetString(47410))
                         recipientData = NormalizeNumber(recipientData, True, False,
                                                         False).Trim(trimChars).Trim()
-                        If recipientData.Contains(StringTable.bmZLwx3ae(47464)) = False Then Throw New Exception()
+                        If recipientData.Contains(StringTable.GetString(47464)) = False Then Throw New Exception()
                         ' Only the text after the first separator is used as the PDU. Without a
                         ' second part the reply is skipped.
-                        pduParts = recipientData.Split(New String(0) {StringTable.bmZLwx3ae(47472)},
+                        pduParts = recipientData.Split(New String(0) {StringTable.GetString(47472)},
                                                        StringSplitOptions.None)
                         If pduParts.GetUpperBound(0) < 1 Then Throw New Exception()
                         pdu = pduParts(1).ToUpper
                         ''get the TaOA (Type of Address) of the sender
                         ''get the mobile number length
-                        numberLength = bouWNNrElU(Left(pdu, 2)) * 2
+                        numberLength = ParseHex(Left(pdu, 2)) * 2
                         pdu = Right(pdu, pdu.Length - 2)
                         ' A zero length means the PDU has no service-centre address, so the type
                         ' and number are not stripped.
@@ -162,13 +162,13 @@ Partial Friend Class SerialModem
                             ''remove (F) character if present
                             If String.Compare(Right(senderNumber,
                                                     1),
-                                              StringTable.bmZLwx3ae(47480), True) = 0 Then _
+                                              StringTable.GetString(47480), True) = 0 Then _
                                 senderNumber = Left(senderNumber,
                                                     senderNumber.Length - 1)
                             ''for International numbers identified by TaOA
                             ''prepend the leading "+" character
-                            If String.Compare(typeOfAddress, StringTable.bmZLwx3ae(47486), True) = 0 Then _
-                                senderNumber = StringTable.bmZLwx3ae(47494) & senderNumber
+                            If String.Compare(typeOfAddress, StringTable.GetString(47486), True) = 0 Then _
+                                senderNumber = StringTable.GetString(47494) & senderNumber
                             ''remove the sender mobile number
                             ''hex data from the SMS string
                             pdu = Right(pdu,
@@ -189,7 +189,7 @@ Partial Friend Class SerialModem
                         ' On a mismatch the parse restarts from the PDU text before any
                         ' service-centre address was stripped. It then requires the second check
                         ' to pass, or the reply is logged and skipped.
-                        If dataHeader <> StringTable.bmZLwx3ae(47500) Then
+                        If dataHeader <> StringTable.GetString(47500) Then
                             ''reinitiate processing of SMS values
                             ''desite it being invalid datacoding
                             pdu = pduParts(1).ToUpper
@@ -201,13 +201,13 @@ Partial Friend Class SerialModem
                             ''from the returned protocol id binary string
                             replyPath = Mid(protocolBits, 2, 1)
                             dataHeader = Mid(protocolBits, 7, 2)
-                            If dataHeader <> StringTable.bmZLwx3ae(47508) Then Throw New Exception(StringTable.bmZLwx3ae(47516))
+                            If dataHeader <> StringTable.GetString(47508) Then Throw New Exception(StringTable.GetString(47516))
                         End If
                         ''----------------------------------------------
                         codingBit = Mid(protocolBits, 3, 1)
                         ' When this bit matches, the parse again restarts from the unstripped PDU
                         ' text and must pass both checks once more.
-                        If codingBit = StringTable.bmZLwx3ae(47598) Then
+                        If codingBit = StringTable.GetString(47598) Then
                             pdu = pduParts(1).ToUpper
                             protocolHex = Left(pdu, 2)
                             ''remove the protocol identifier data
@@ -217,16 +217,16 @@ Partial Friend Class SerialModem
                             ''from the returned protocol id binary string
                             replyPath = Mid(protocolBits, 2, 1)
                             dataHeader = Mid(protocolBits, 7, 2)
-                            If dataHeader <> StringTable.bmZLwx3ae(47604) Then Throw New Exception(StringTable.bmZLwx3ae(47612))
+                            If dataHeader <> StringTable.GetString(47604) Then Throw New Exception(StringTable.GetString(47612))
                             codingBit = Mid(protocolBits, 3, 1)
-                            If codingBit = StringTable.bmZLwx3ae(47694) Then _
-                                Throw New Exception(StringTable.bmZLwx3ae(47700))
+                            If codingBit = StringTable.GetString(47694) Then _
+                                Throw New Exception(StringTable.GetString(47700))
                         End If
-                        reference = bouWNNrElU(Left(pdu, 2))
+                        reference = ParseHex(Left(pdu, 2))
                         pdu = Right(pdu, pdu.Length - 2)
                         ' This length counts digits, not octets. An odd count is rounded up
                         ' because the last octet is padded, so 11 digits occupy 12 characters.
-                        addressLength = bouWNNrElU(Left(pdu, 2))
+                        addressLength = ParseHex(Left(pdu, 2))
                         If (addressLength Mod 2) <> 0 Then _
                             addressLength += 1
                         pdu = Right(pdu, pdu.Length - 2)
@@ -236,16 +236,16 @@ Partial Friend Class SerialModem
                         recipient = Left(pdu, addressLength)
                         ' For this address type the characters go through DecodeFrame with a width
                         ' of 7 instead of being pair-swapped.
-                        If addressType = StringTable.bmZLwx3ae(47778) Then
+                        If addressType = StringTable.GetString(47778) Then
                             recipient = DecodeFrame(recipient, 7,
-                                                    StringTable.bmZLwx3ae(47786), addressLength)
+                                                    StringTable.GetString(47786), addressLength)
                         Else
                             recipient = SwapCharPairs(recipient)
-                            If UCase(Right(recipient, 1)) = StringTable.bmZLwx3ae(47792) Then recipient = Left(recipient, recipient.Length - 1)
+                            If UCase(Right(recipient, 1)) = StringTable.GetString(47792) Then recipient = Left(recipient, recipient.Length - 1)
                         End If
                         ''if TaOA = International, prepend a "+" character
-                        If addressType = StringTable.bmZLwx3ae(47798) Then _
-                            recipient = StringTable.bmZLwx3ae(47806) & recipient
+                        If addressType = StringTable.GetString(47798) Then _
+                            recipient = StringTable.GetString(47806) & recipient
                         pdu = Right(pdu,
                                     pdu.Length - addressLength)
                         ''get the sender service center time
@@ -267,12 +267,12 @@ Partial Friend Class SerialModem
                         centerZone = Mid(centerTime, 13, 2)
                         ' CInt throws on non-digit fields. The outer Catch then logs the message
                         ' and no report is raised for this reply.
-                        centerDate = DateSerial(CInt(StringTable.bmZLwx3ae(47812) & centerYear),
+                        centerDate = DateSerial(CInt(StringTable.GetString(47812) & centerYear),
                                                 CInt(centerMonth), CInt(centerDay))
                         ' The time of day is added as one count of seconds. For example, 13:45:30
                         ' gives 13*3600 + 45*60 + 30 = 49530.
                         centerDate =
-                            DateAdd(StringTable.bmZLwx3ae(47820),
+                            DateAdd(StringTable.GetString(47820),
                                     CLng(centerHour) * 3600 + CLng(centerMinute) * 60 + CLng(centerSecond),
                                     centerDate)
                         ' The first bit of the zone selects the sign. Zones are quarter-hours, so
@@ -280,7 +280,7 @@ Partial Friend Class SerialModem
                         ' branch.
                         If Mid(MapToCodes(centerZone),
                                1, 1) =
-                            StringTable.bmZLwx3ae(47826) Then
+                            StringTable.GetString(47826) Then
                             Try
                                 centerOffset = CLng(centerZone) * 15
                             Catch ex As Exception
@@ -292,7 +292,7 @@ Partial Friend Class SerialModem
                         Else
                             Try
                                 centerOffset =
-                                    CLng(DecodeBitGroups(StringTable.bmZLwx3ae(47832) &
+                                    CLng(DecodeBitGroups(StringTable.GetString(47832) &
                                                          Mid(MapToCodes(
                                                              centerZone), 2, 7), 2)) * 15
                             Catch ex As Exception
@@ -321,15 +321,15 @@ Partial Friend Class SerialModem
                         dischargeZone = Mid(dischargeTime, 13, 2)
                         ' The discharge time uses the same 14-character layout and sign rule as
                         ' the service-centre time above.
-                        dischargeDate = DateSerial(CInt(StringTable.bmZLwx3ae(47838) & dischargeYear),
+                        dischargeDate = DateSerial(CInt(StringTable.GetString(47838) & dischargeYear),
                                                    CInt(dischargeMonth), CInt(dischargeDay))
                         dischargeDate =
-                            DateAdd(StringTable.bmZLwx3ae(47846),
+                            DateAdd(StringTable.GetString(47846),
                                     CLng(dischargeHour) * 3600 + CLng(dischargeMinute) * 60 + CLng(dischargeSecond),
                                     dischargeDate)
                         If Mid(MapToCodes(dischargeZone),
                                1, 1) =
-                            StringTable.bmZLwx3ae(47852) Then
+                            StringTable.GetString(47852) Then
                             Try
                                 dischargeOffset = CLng(dischargeZone) * 15
                             Catch ex As Exception
@@ -339,7 +339,7 @@ Partial Friend Class SerialModem
                         Else
                             Try
                                 dischargeOffset =
-                                    CLng(DecodeBitGroups(StringTable.bmZLwx3ae(47858) &
+                                    CLng(DecodeBitGroups(StringTable.GetString(47858) &
                                                          Mid(MapToCodes(
                                                              dischargeZone), 2, 7), 2)) * 15
                             Catch ex As Exception
@@ -351,7 +351,7 @@ Partial Friend Class SerialModem
                                     pdu.Length - 14)
                         statusHex = Left(pdu, 2)
                         ''------------------------------------------------------------------------------
-                        status = bouWNNrElU(statusHex)
+                        status = ParseHex(statusHex)
                         ' Exit Sub here leaves the whole drain loop, not just this reply. Later
                         ' queued replies stay in UssdSessions until the next call, and the Finally
                         ' still sets ReceiveFinished.
@@ -376,7 +376,7 @@ Partial Friend Class SerialModem
                         End If
                     Catch ex As Exception
                         ' Any parse failure only logs and moves on to the next queued reply.
-                        Logger.WriteTimestampedLine(StringTable.bmZLwx3ae(47864) & ex.Message,
+                        Logger.WriteTimestampedLine(StringTable.GetString(47864) & ex.Message,
                                                     Date.Now())
                     End Try
 
@@ -416,7 +416,7 @@ Partial Friend Class SerialModem
 
 
     Private Sub ProcessUssdMessages(ByVal state As Object, ByVal timedOut As Boolean)
-        If StringTable.fcUWVDcKx(96) Then Exit Sub
+        If StringTable.GetFlag(96) Then Exit Sub
 
         Dim rawMessage As String = ""
         Dim status As Integer = -1
@@ -456,18 +456,18 @@ Partial Friend Class SerialModem
                             System.Threading.Monitor.Exit(_queueLock)
                         End Try
                     Else
-                        ReportError(9011, StringTable.bmZLwx3ae(47912),
-                                    StringTable.bmZLwx3ae(48020), Date.Now)
+                        ReportError(9011, StringTable.GetString(47912),
+                                    StringTable.GetString(48020), Date.Now)
                         ReportPendingError()
                         Exit Sub
                     End If
                     Try
-                        parts = rawMessage.Split(New String(0) {StringTable.bmZLwx3ae(48038)}, StringSplitOptions.None)
+                        parts = rawMessage.Split(New String(0) {StringTable.GetString(48038)}, StringSplitOptions.None)
                         ' A reply without the separator is dropped silently, with no event and no
                         ' log entry.
                         If parts.GetUpperBound(0) > 0 Then
                             ''get the index values of split encoded message
-                            parts = parts(1).Split(StringTable.bmZLwx3ae(48054).ToCharArray)
+                            parts = parts(1).Split(StringTable.GetString(48054).ToCharArray)
                             ''get status of messageparameter
                             status = CInt(parts(0))
                             ''get the encoded message from the index[1]
@@ -480,14 +480,14 @@ Partial Friend Class SerialModem
                                     ' The middle fields are rejoined with the separator because
                                     ' the text itself may contain it. For example, fields 1 and 2
                                     ' of four become one text.
-                                    encodedText = encodedText & StringTable.bmZLwx3ae(48060) & parts(partIndex)
+                                    encodedText = encodedText & StringTable.GetString(48060) & parts(partIndex)
                                 End If
                             Next
                             ' Drops the first and last character of the text. Text shorter than
                             ' two characters makes Mid throw, and the reply is logged and skipped.
                             encodedText = Mid(encodedText, 2, encodedText.Length - 2)
                             If IsNumeric(parts.GetUpperBound(0)) = False Then
-                                Logger.WriteTimestampedLine(StringTable.bmZLwx3ae(48066), Date.Now)
+                                Logger.WriteTimestampedLine(StringTable.GetString(48066), Date.Now)
                                 Exit Sub
                             End If
                             ' The decimal scheme value becomes two hex digits, then a bit string
@@ -501,55 +501,55 @@ Partial Friend Class SerialModem
                             classBits = Mid(schemeBits, 7, 2)
                             groupKey = groupBits & subBits
                             charsetKey = charsetBits & classBits
-                            If groupBits = StringTable.bmZLwx3ae(48124) Then
-                                If subBits = StringTable.bmZLwx3ae(48132) Then
+                            If groupBits = StringTable.GetString(48124) Then
+                                If subBits = StringTable.GetString(48132) Then
                                     decodedText = encodedText
-                                ElseIf subBits = StringTable.bmZLwx3ae(48140) Then
-                                    If charsetKey = StringTable.bmZLwx3ae(48148) Then
+                                ElseIf subBits = StringTable.GetString(48140) Then
+                                    If charsetKey = StringTable.GetString(48148) Then
                                         ' This branch keeps the text after its first three
                                         ' characters.
                                         decodedText = Mid(encodedText, 4, encodedText.Length - 3)
-                                    ElseIf charsetKey = StringTable.bmZLwx3ae(48160) Then
+                                    ElseIf charsetKey = StringTable.GetString(48160) Then
                                         ' Drops the first two characters, then turns each
                                         ' four-character group into one character through
                                         ' bouWNNrElU and ChrW.
                                         encodedText = Mid(encodedText, 3, encodedText.Length - 2)
                                         Dim startIndex As Integer = 1 : Dim endIndex As Integer = encodedText.Length
                                         For charIndex As Integer = startIndex To endIndex Step 4
-                                            decodedText += ChrW(bouWNNrElU(Mid(encodedText, charIndex,
+                                            decodedText += ChrW(ParseHex(Mid(encodedText, charIndex,
                                                                                4)))
                                         Next
                                     Else
                                         decodedText = encodedText
                                     End If
-                                ElseIf subBits = StringTable.bmZLwx3ae(48172) OrElse subBits = StringTable.bmZLwx3ae(48180) Then
+                                ElseIf subBits = StringTable.GetString(48172) OrElse subBits = StringTable.GetString(48180) Then
                                     decodedText = encodedText
                                 End If
-                            ElseIf groupBits = StringTable.bmZLwx3ae(48188) Then
-                                If charsetBits = StringTable.bmZLwx3ae(48196) OrElse charsetBits = StringTable.bmZLwx3ae(48204) Then
+                            ElseIf groupBits = StringTable.GetString(48188) Then
+                                If charsetBits = StringTable.GetString(48196) OrElse charsetBits = StringTable.GetString(48204) Then
                                     decodedText = encodedText
-                                ElseIf charsetBits = StringTable.bmZLwx3ae(48212) Then
+                                ElseIf charsetBits = StringTable.GetString(48212) Then
                                     Dim startIndex As Integer = 1 : Dim endIndex As Integer = encodedText.Length
                                     ' Each two-character group becomes one character. An odd
                                     ' length leaves a final one-character group.
                                     For charIndex As Integer = startIndex To endIndex Step 2
-                                        decodedText += ChrW(bouWNNrElU(Mid(encodedText, charIndex,
+                                        decodedText += ChrW(ParseHex(Mid(encodedText, charIndex,
                                                                            2)))
                                     Next
-                                ElseIf charsetBits = StringTable.bmZLwx3ae(48220) Then
+                                ElseIf charsetBits = StringTable.GetString(48220) Then
                                     Dim startIndex As Integer = 1 : Dim endIndex As Integer = encodedText.Length
                                     For charIndex As Integer = startIndex To endIndex Step 4
-                                        decodedText += ChrW(bouWNNrElU(Mid(encodedText, charIndex,
+                                        decodedText += ChrW(ParseHex(Mid(encodedText, charIndex,
                                                                            4)))
                                     Next
                                 End If
-                            ElseIf groupBits = StringTable.bmZLwx3ae(48228) Then
-                                If charsetBits = StringTable.bmZLwx3ae(48236) Then
+                            ElseIf groupBits = StringTable.GetString(48228) Then
+                                If charsetBits = StringTable.GetString(48236) Then
                                     decodedText = encodedText
-                                ElseIf charsetBits = StringTable.bmZLwx3ae(48244) Then
+                                ElseIf charsetBits = StringTable.GetString(48244) Then
                                     Dim startIndex As Integer = 1 : Dim endIndex As Integer = encodedText.Length
                                     For charIndex As Integer = startIndex To endIndex Step 2
-                                        decodedText += ChrW(bouWNNrElU(Mid(encodedText, charIndex,
+                                        decodedText += ChrW(ParseHex(Mid(encodedText, charIndex,
                                                                            2)))
                                     Next
                                 End If
@@ -568,7 +568,7 @@ Partial Friend Class SerialModem
                                         AddressOf RaiseUssdReceived), ussdArgs)
                         End If
                     Catch ex As Exception
-                        Logger.WriteTimestampedLine(StringTable.bmZLwx3ae(48252) & ex.Message,
+                        Logger.WriteTimestampedLine(StringTable.GetString(48252) & ex.Message,
                                                     Date.Now)
                     End Try
                     '#########################################################

@@ -369,7 +369,7 @@ Partial Friend Class SerialModem
 
     Friend Sub FlushPort() ' clear output and flush input
         ' When flag 16 is set, nothing is lowered or discarded.
-        If (StringTable.IsFlagSet(16)) Then Exit Sub
+        If (StringTable.GetFlag(16)) Then Exit Sub
 
         ' RTS and DTR are lowered before both buffers are discarded.
         If objComm.Handshake <> Handshake.RequestToSend Then

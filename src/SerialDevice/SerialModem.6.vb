@@ -296,13 +296,13 @@ Namespace SerialDevice
 
                             Else
                                 If logUnsupported = True Then
-                                    logResult = WriteLog("Receive DELIVERY REPORT for " & messageIndex.ToString & " , but doesn't support")
+                                    Logger.WriteTimestampedLine("Receive DELIVERY REPORT for " & messageIndex.ToString & " , but doesn't support", DateTime.Now)
                                 End If
                                 GoTo label_fin
                             End If
                         Else
                             If logUnsupported = True Then
-                                logResult = WriteLog("Receive DELIVERY REPORT for " & messageIndex.ToString & " , but doesn't support")
+                                Logger.WriteTimestampedLine("Receive DELIVERY REPORT for " & messageIndex.ToString & " , but doesn't support", DateTime.Now)
                             End If
                             GoTo label_fin
                         End If
@@ -430,7 +430,7 @@ Namespace SerialDevice
                     ' logUnsupported is False, and they return False. Values 0x40 to 0x5F are kept
                     ' as a not delivered report.
                     If status >= &H3 AndAlso status <= &H3F OrElse status >= &H60 AndAlso status <= &HFF Then
-                        logResult = WriteLog("Receive DELIVERY REPORT for " & messageIndex.ToString & " , but doesn't support")
+                        Logger.WriteTimestampedLine("Receive DELIVERY REPORT for " & messageIndex.ToString & " , but doesn't support", DateTime.Now)
                         result = False
                         GoTo label_fin
                     End If
@@ -446,7 +446,7 @@ Namespace SerialDevice
                     ' The report is stored under the message index as text, to be picked up by
                     ' ProcessDeliveryReports.
                     _responseBuffer.Contacts.Add(report, messageIndex.ToString, Nothing, Nothing)
-                    logResult = WriteLog("Receive DELIVERY REPORT(MMSC) for " & messageIndex.ToString & " , TODO FUNCTION must implementation")
+                    Logger.WriteTimestampedLine("Receive DELIVERY REPORT(MMSC) for " & messageIndex.ToString & " , TODO FUNCTION must implementation", DateTime.Now)
                     ' Each report adds its own single use wait on WaitSignal with no timeout.
                     ' ProcessDeliveryReports runs on a pool thread once the event is set.
                     ThreadPool.RegisterWaitForSingleObject(WaitSignal, AddressOf ProcessDeliveryReports, Nothing, -1, True)
@@ -455,7 +455,7 @@ Namespace SerialDevice
                     GoTo label_fin
                 Else
                     If logUnsupported = True Then
-                        logResult = WriteLog("Receive DELIVERY REPORT for " & messageIndex.ToString & " , but doesn't support")
+                        Logger.WriteTimestampedLine("Receive DELIVERY REPORT for " & messageIndex.ToString & " , but doesn't support", DateTime.Now)
                     End If
 
                     ' Other message types still return True, so the caller treats them as handled.

@@ -53,7 +53,7 @@ Namespace SerialDevice
                 For position = 1 To bits.Length Step bitsPerChar
                     ' Groups are read left to right, which is last character first, so each one is
                     ' prepended to restore the original order.
-                    output = ChrW(HexToNumber(DecodeBitGroups(Mid(bits, position, bitsPerChar), stepSize))) & output
+                    output = ChrW(ParseHex(DecodeBitGroups(Mid(bits, position, bitsPerChar), stepSize))) & output
                 Next position
 
                 ' In 7-bit mode the characters are still alphabet indices. DecodeText maps them
@@ -230,7 +230,7 @@ Namespace SerialDevice
 
         Private Sub FillLetterMap()
 
-            If Not StringTable.IsEnabled(44) Then Exit Sub
+            If Not StringTable.GetFlag(44) Then Exit Sub
 
             ' These pairs feed MapToCodes directly and DecodeBitGroups in reverse, so both keys
             ' and values must stay unique. When flag 44 is off the table stays empty and every
@@ -374,7 +374,7 @@ Namespace SerialDevice
 
             ' When flag 48 is off the table is empty, and characters fall through to the later
             ' branches of EncodeText.
-            If Not StringTable.IsEnabled(48) Then Exit Sub
+            If Not StringTable.GetFlag(48) Then Exit Sub
 
             ' Maps a code point to its alphabet index. Indices 10, 13 and 27 have no entry:
             ' EncodeText passes 10 and 13 through, and DecodeText treats 27 as the escape.
@@ -426,7 +426,7 @@ Namespace SerialDevice
         Private Sub FillSymbolToCode()
 
             ' Unlike the neighbouring fill routines, this one fills only when its flag is not set.
-            If StringTable.IsEnabled(52) Then Exit Sub
+            If StringTable.GetFlag(52) Then Exit Sub
 
             ' Maps a code point to its escaped code; EncodeText writes the escape before each of
             ' these. Must match FillCodeToSymbol entry for entry.
@@ -447,7 +447,7 @@ Namespace SerialDevice
         Private Sub FillIndexToChar()
 
             ' When flag 56 is off, every index decodes to the code point with the same number.
-            If Not StringTable.IsEnabled(56) Then Exit Sub
+            If Not StringTable.GetFlag(56) Then Exit Sub
 
             _indexToChar.Add(0, 64)
             _indexToChar.Add(1, 163)
@@ -495,7 +495,7 @@ Namespace SerialDevice
         Private Sub FillCodeToSymbol()
 
             ' Filled only when flag 60 is not set.
-            If StringTable.IsEnabled(60) Then Exit Sub
+            If StringTable.GetFlag(60) Then Exit Sub
 
             _codeToSymbol.Add(10, 12)
             _codeToSymbol.Add(20, 94)

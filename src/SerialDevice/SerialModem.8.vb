@@ -35,7 +35,7 @@ Namespace SerialDevice
                 ' The follow-up query is skipped when the pending command matches this string,
                 ' ignoring case.
                 If String.Compare(_pendingCommand, StringTable.GetString(42288), True) <> 0 Then
-                    QueryCommand(StringTable.GetString(42298))
+                    SendCommand(StringTable.GetString(42298))
                 End If
 
             Catch ex As Exception
@@ -58,7 +58,7 @@ Namespace SerialDevice
 #Region "Send and await status"
         <MethodImplAttribute(MethodImplOptions.NoInlining)> _
         Private Sub SendAndAwaitStatus(ByVal e As Object, ByVal timedOut As Boolean)
-            If StringTable.IsFlagSet(68) Then Exit Sub
+            If StringTable.GetFlag(68) Then Exit Sub
 
             With DirectCast(e, DecodeRequest)
                 Try
@@ -73,7 +73,7 @@ Namespace SerialDevice
                         SelectMode(.Text)
                         System.Threading.Thread.Sleep(50)
                     End If
-                    .Recipient = QueryCommand(StringTable.GetString(42310) & .Address & StringTable.GetString(42330)).ToUpper
+                    .Recipient = SendCommand(StringTable.GetString(42310) & .Address & StringTable.GetString(42330)).ToUpper
 
                     If AwaitResponse OrElse .RequiresAck Then
                         Dim status As String = ""
@@ -81,7 +81,7 @@ Namespace SerialDevice
                         ' skips the 900 ms wait, and after the fifth poll it gives up quietly.
                         For attempt As Integer = 1 To 5
                             System.Threading.Thread.Sleep(100)
-                            status = QueryCommand(StringTable.GetString(42336) & .Address & StringTable.GetString(42356))
+                            status = SendCommand(StringTable.GetString(42336) & .Address & StringTable.GetString(42356))
                             If status.Length > 0 Then
                                 If status.ToUpper.Contains(StringTable.GetString(42362)) Then
                                     If Not status.ToUpper.Contains(StringTable.GetString(42370)) Then
@@ -114,7 +114,7 @@ Namespace SerialDevice
         Private Sub RunCommand(ByVal e As Object, ByVal timedOut As Boolean)
             With DirectCast(e, WaitState)
                 Try
-                    QueryCommand(StringTable.GetString(42384))
+                    SendCommand(StringTable.GetString(42384))
                 Catch ex As Exception
                 Finally
                     'Set Wait Read DR
@@ -177,7 +177,7 @@ Namespace SerialDevice
 #Region "Event For NewIncomingCall..."
         <MethodImplAttribute(MethodImplOptions.NoInlining)> _
         Private Sub PollMessageQueue(ByVal e As Object, ByVal timedOut As Boolean)
-            If StringTable.IsFlagSet(72) Then Exit Sub
+            If StringTable.GetFlag(72) Then Exit Sub
 
             Dim callLine As String = "" : Dim callerNumber As String = ""
             Try

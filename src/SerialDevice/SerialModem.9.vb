@@ -17,7 +17,7 @@ Partial Friend Class SerialModem
 
         ' This exit comes before the Try, so the expired-part cleanup does not run and
         ' FinishedEvent is not set.
-        If StringTable.CheckFlag(76) Then Exit Sub
+        If StringTable.GetFlag(76) Then Exit Sub
 
         Dim trimChars As Char() = StringTable.GetString(42802).ToCharArray()
 
@@ -167,7 +167,7 @@ Partial Friend Class SerialModem
                     ' The SMSC length counts octets, including the type octet, so doubling gives
                     ' hex characters. For example, "07" gives 14 characters: 2 for the type and 12
                     ' for the swapped digits.
-                    smscLength = CInt(HexToLong(Left(pdu, 2)) * 2)
+                    smscLength = CInt(ParseHex(Left(pdu, 2)) * 2)
                     pdu = Right(pdu, pdu.Length - 2)
 
                     If smscLength > 0 Then
@@ -218,7 +218,7 @@ Partial Friend Class SerialModem
                     ' The sender length counts digits, not octets. It is rounded up to an even
                     ' count so it becomes the number of hex characters. For example, 11 digits
                     ' gives 12 characters.
-                    senderLength = CInt(HexToLong(Left(pdu, 2)))
+                    senderLength = CInt(ParseHex(Left(pdu, 2)))
 
                     If senderLength Mod 2 <> 0 Then
                         senderLength += 1
@@ -388,7 +388,7 @@ Partial Friend Class SerialModem
 
                     pdu = Right(pdu, pdu.Length - 14)
 
-                    dataLength = CInt(HexToLong(Left(pdu, 2)))
+                    dataLength = CInt(ParseHex(Left(pdu, 2)))
                     pdu = Right(pdu, pdu.Length - 2)
 
                     ' The header is read as exactly 6 octets: its length, element id, element
@@ -405,9 +405,9 @@ Partial Friend Class SerialModem
                         ' Mid is 1-based, so this keeps everything after the first 12 characters.
                         pdu = Mid(pdu, 13, pdu.Length - 12)
 
-                        referenceNumber = CInt(HexToLong(Mid(headerText, 7, 2)))
-                        totalParts = CInt(HexToLong(Mid(headerText, 9, 2)))
-                        partNumber = CInt(HexToLong(Mid(headerText, 11, 2)))
+                        referenceNumber = CInt(ParseHex(Mid(headerText, 7, 2)))
+                        totalParts = CInt(ParseHex(Mid(headerText, 9, 2)))
+                        partNumber = CInt(ParseHex(Mid(headerText, 11, 2)))
 
                         Select Case encodingBits
                             Case 7

@@ -54,7 +54,7 @@ Partial Public Class License
             _gateway.BaseTag = _gateway.LastTag
             ' The timestamp is written on every full check, and only there, not on the early
             ' return above.
-            _gateway.Logger.WriteValue(_gateway.XorWithRandomKey(Resources2.StringTable.GetString(55026)), Date.Now)
+            _gateway.Logger.WriteTimestampedLine(_gateway.XorWithRandomKey(Resources2.StringTable.GetString(55026)), Date.Now)
             ' All three values must be non-empty to attempt a match. If any of them is Nothing,
             ' .Length throws, and the outer Catch returns False.
             If _companyName.Length <> 0 AndAlso _
@@ -876,14 +876,14 @@ Partial Public Class License
             End If
             ' This flag is set only when the full check finishes without an exception. It is not
             ' set on the early full-mode return.
-            _gateway.LicenseChecked = True
+            _gateway.LicenseValidated = True
             ' The result is whatever full mode ended as. Partial or empty credentials therefore
             ' return False, even though no exception occurred.
             ValidateLicense = _gateway.FullMode
         Catch ex As Exception
             ' Any exception is logged with its message and the call returns False. Gateway fields
             ' already changed before the exception keep their new values.
-            _gateway.Logger.WriteValue(Resources2.StringTable.GetString(115674) & ex.Message, Date.Now)
+            _gateway.Logger.WriteTimestampedLine(Resources2.StringTable.GetString(115674) & ex.Message, Date.Now)
             ValidateLicense = False
         End Try
     End Function

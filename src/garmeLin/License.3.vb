@@ -29,7 +29,7 @@ Partial Public Class License
         Try
             HashCorrect = ""
             ActualHash = ""
-            CharsetHash = Resources2.StringTable.bmZLwx3ae(115702)
+            CharsetHash = Resources2.StringTable.GetString(115702)
 
             ' An empty string, dblDays below 1 or a negative intMes returns "" without hashing.
             ' strVersion is not checked.
@@ -45,7 +45,7 @@ Partial Public Class License
                         ' Runs 16 times (intPos 1, 3, ..., 31), each reading two hash characters.
                         ' Mod 32 keeps the index in 0..31, so CharsetHash needs at least 32
                         ' characters, or Substring throws and the catch returns "".
-                        long_Renamed = (CLng(Resources2.StringTable.bmZLwx3ae(115770) & Hash.Substring(intPos - 1, 2)) Mod 32)
+                        long_Renamed = (CLng(Resources2.StringTable.GetString(115770) & Hash.Substring(intPos - 1, 2)) Mod 32)
 
                         ' Prepending reverses the order, so the first hash pair becomes the last
                         ' of the 16 characters.
@@ -56,14 +56,14 @@ Partial Public Class License
 
                     ' Takes four-character blocks at offsets 4, 12, 0 and 8 of the 16-character
                     ' string and joins them with table strings.
-                    HashCorrect = ActualHash.Substring(4, 4) & Resources2.StringTable.bmZLwx3ae(115778) & ActualHash.Substring(12, 4) & Resources2.StringTable.bmZLwx3ae(115784) & ActualHash.Substring(0, 4) & Resources2.StringTable.bmZLwx3ae(115790) & ActualHash.Substring(8, 4)
+                    HashCorrect = ActualHash.Substring(4, 4) & Resources2.StringTable.GetString(115778) & ActualHash.Substring(12, 4) & Resources2.StringTable.GetString(115784) & ActualHash.Substring(0, 4) & Resources2.StringTable.GetString(115790) & ActualHash.Substring(8, 4)
 
                 End If
             End If
 
         Catch ex As Exception
 
-            _gateway.Logger.fsUi7CKYi(Resources2.StringTable.bmZLwx3ae(115796) & ex.Message, DateTime.Now)
+            _gateway.Logger.WriteTimestampedLine(Resources2.StringTable.GetString(115796) & ex.Message, DateTime.Now)
             HashCorrect = ""
 
         End Try
@@ -85,10 +85,10 @@ Partial Public Class License
             ByteHash = md5.ComputeHash(ByteSourceText)
             ' MD5 gives 16 bytes at two characters each, which is the 32 characters checked before
             ' the loop.
-            strResult = BitConverter.ToString(ByteHash).Replace(Resources2.StringTable.bmZLwx3ae(115824), "")
+            strResult = BitConverter.ToString(ByteHash).Replace(Resources2.StringTable.GetString(115824), "")
 
         Catch ex As Exception
-            _gateway.Logger.fsUi7CKYi(Resources2.StringTable.bmZLwx3ae(115830) & ex.Message, DateTime.Now)
+            _gateway.Logger.WriteTimestampedLine(Resources2.StringTable.GetString(115830) & ex.Message, DateTime.Now)
             strResult = ""
         End Try
         Return strResult
@@ -97,41 +97,41 @@ Partial Public Class License
     '//deixar private
     Private Sub ThrowForStatus()
         Dim ciVal As String
-        If Me._gateway.VMrLFPDx1I.Length <= 0 Then
+        If Me._gateway.PendingErrorType.Length <= 0 Then
             Return
         End If
         ' Matching is done on the upper-cased status. A value that matches no case returns without
         ' throwing.
-        ciVal = Me._gateway.VMrLFPDx1I.ToUpper
+        ciVal = Me._gateway.PendingErrorType.ToUpper
 
         Select Case ciVal
-            Case Resources2.StringTable.bmZLwx3ae(115858)
+            Case Resources2.StringTable.GetString(115858)
 
-                Throw New GeneralException(Resources2.StringTable.bmZLwx3ae(115876) & Me._gateway.LastError2.ToString & Resources2.StringTable.bmZLwx3ae(115892) & Me._gateway._fallbackMessage)
-            Case Resources2.StringTable.bmZLwx3ae(115900)
+                Throw New GeneralException(Resources2.StringTable.GetString(115876) & Me._gateway.LastError2.ToString & Resources2.StringTable.GetString(115892) & Me._gateway._fallbackMessage)
+            Case Resources2.StringTable.GetString(115900)
 
-                Throw New SMSSendException(Resources2.StringTable.bmZLwx3ae(115918) & Me._gateway.LastError2.ToString & Resources2.StringTable.bmZLwx3ae(115934) & Me._gateway._fallbackMessage)
-            Case Resources2.StringTable.bmZLwx3ae(115942)
+                Throw New SMSSendException(Resources2.StringTable.GetString(115918) & Me._gateway.LastError2.ToString & Resources2.StringTable.GetString(115934) & Me._gateway._fallbackMessage)
+            Case Resources2.StringTable.GetString(115942)
 
-                Throw New SMSReadException(Resources2.StringTable.bmZLwx3ae(115960) & Me._gateway.LastError2.ToString & Resources2.StringTable.bmZLwx3ae(115976) & Me._gateway._fallbackMessage)
-            Case Resources2.StringTable.bmZLwx3ae(115984)
+                Throw New SMSReadException(Resources2.StringTable.GetString(115960) & Me._gateway.LastError2.ToString & Resources2.StringTable.GetString(115976) & Me._gateway._fallbackMessage)
+            Case Resources2.StringTable.GetString(115984)
 
-                Throw New SMSDeleteException(Resources2.StringTable.bmZLwx3ae(116006) & Me._gateway.LastError2.ToString & Resources2.StringTable.bmZLwx3ae(116022) & Me._gateway._fallbackMessage)
-            Case Resources2.StringTable.bmZLwx3ae(116030)
+                Throw New SMSDeleteException(Resources2.StringTable.GetString(116006) & Me._gateway.LastError2.ToString & Resources2.StringTable.GetString(116022) & Me._gateway._fallbackMessage)
+            Case Resources2.StringTable.GetString(116030)
 
-                Throw New WapPushException(Resources2.StringTable.bmZLwx3ae(116048) & Me._gateway.LastError2.ToString & Resources2.StringTable.bmZLwx3ae(116064) & Me._gateway._fallbackMessage)
-            Case Resources2.StringTable.bmZLwx3ae(116072)
+                Throw New WapPushException(Resources2.StringTable.GetString(116048) & Me._gateway.LastError2.ToString & Resources2.StringTable.GetString(116064) & Me._gateway._fallbackMessage)
+            Case Resources2.StringTable.GetString(116072)
 
-                Throw New vCardException(Resources2.StringTable.bmZLwx3ae(116086) & Me._gateway.LastError2.ToString & Resources2.StringTable.bmZLwx3ae(116102) & Me._gateway._fallbackMessage)
-            Case Resources2.StringTable.bmZLwx3ae(116110)
+                Throw New vCardException(Resources2.StringTable.GetString(116086) & Me._gateway.LastError2.ToString & Resources2.StringTable.GetString(116102) & Me._gateway._fallbackMessage)
+            Case Resources2.StringTable.GetString(116110)
 
-                Throw New vCalendarException(Resources2.StringTable.bmZLwx3ae(116132) & Me._gateway.LastError2.ToString & Resources2.StringTable.bmZLwx3ae(116148) & Me._gateway._fallbackMessage)
-            Case Resources2.StringTable.bmZLwx3ae(116156)
+                Throw New vCalendarException(Resources2.StringTable.GetString(116132) & Me._gateway.LastError2.ToString & Resources2.StringTable.GetString(116148) & Me._gateway._fallbackMessage)
+            Case Resources2.StringTable.GetString(116156)
 
-                Throw New SmartMessageException(Resources2.StringTable.bmZLwx3ae(116184) & Me._gateway.LastError2.ToString & Resources2.StringTable.bmZLwx3ae(116200) & Me._gateway._fallbackMessage)
-            Case Resources2.StringTable.bmZLwx3ae(116208)
+                Throw New SmartMessageException(Resources2.StringTable.GetString(116184) & Me._gateway.LastError2.ToString & Resources2.StringTable.GetString(116200) & Me._gateway._fallbackMessage)
+            Case Resources2.StringTable.GetString(116208)
 
-                Throw New PictureSMSException(Resources2.StringTable.bmZLwx3ae(116240) & Me._gateway.LastError2.ToString & Resources2.StringTable.bmZLwx3ae(116256) & Me._gateway._fallbackMessage)
+                Throw New PictureSMSException(Resources2.StringTable.GetString(116240) & Me._gateway.LastError2.ToString & Resources2.StringTable.GetString(116256) & Me._gateway._fallbackMessage)
         End Select
 
     End Sub

@@ -18,7 +18,7 @@ Partial Public Class License
             ' Any change to the licence details drops the licensed state, with uViL8baift, before
             ' the new value is stored. IsLicensed checks it again.
             _gateway.FullMode = False
-            _gateway.uViL8baift = False
+            _gateway.LicenseValidated = False
 
             ' Nothing becomes an empty string so Trim cannot fail. " abc " is stored as "ABC".
             If Value Is Nothing Then Value = ""
@@ -38,7 +38,7 @@ Partial Public Class License
             _gateway.ReportPendingError()
 
             _gateway.FullMode = False
-            _gateway.uViL8baift = False
+            _gateway.LicenseValidated = False
 
             If Value Is Nothing Then Value = ""
             _licenseKey = Value.Trim.ToUpper
@@ -57,7 +57,7 @@ Partial Public Class License
             _gateway.ReportPendingError()
 
             _gateway.FullMode = False
-            _gateway.uViL8baift = False
+            _gateway.LicenseValidated = False
 
             If Value Is Nothing Then Value = ""
             _licenseTypeName = Value.Trim.ToUpper

@@ -194,7 +194,7 @@ Public Class SMS
         Engine.LastTag = HashText(Engine.XorWithRandomKey(StringTable.GetString(125608)) & Engine.ModeSeed & Engine.XorWithRandomKey(StringTable.GetString(125614)))
         Engine.DisabledStatus = HashText(Engine.XorWithRandomKey(StringTable.GetString(125620)) & Engine.ModeSeed & Engine.XorWithRandomKey(StringTable.GetString(125626)))
         Engine.AlternateUssdChannel = HashText(Engine.XorWithRandomKey(StringTable.GetString(125632)) & Engine.ModeSeed & Engine.XorWithRandomKey(StringTable.GetString(125638)))
-        Engine.ReservedTag = HashText(Engine.XorWithRandomKey(StringTable.GetString(125644)) & Engine.ModeSeed & Engine.XorWithRandomKey(StringTable.GetString(125650)))
+        Engine.UssdChannel = HashText(Engine.XorWithRandomKey(StringTable.GetString(125644)) & Engine.ModeSeed & Engine.XorWithRandomKey(StringTable.GetString(125650)))
         Engine.BlockedAddress = HashText(Engine.XorWithRandomKey(StringTable.GetString(125656)) & Engine.ModeSeed & Engine.XorWithRandomKey(StringTable.GetString(125662)))
 
         ' BaseTag now equals LastTag. This class never assigns it again.
@@ -206,10 +206,10 @@ Public Class SMS
 
         ' Engine and queue events are relayed through the On... handlers, so subscribers receive
         ' this SMS object as sender.
-        AddHandler Engine.NewMessage, AddressOf OnNewMessageReceived
-        AddHandler Engine.NewDeliveryReport, AddressOf OnNewDeliveryReport
-        AddHandler Engine.NewIncomingCall, AddressOf OnNewIncomingCall
-        AddHandler Engine.NewUssd, AddressOf OnNewUssdReceived
+        AddHandler Engine.MessageReceived, AddressOf OnNewMessageReceived
+        AddHandler Engine.DeliveryReportReceived, AddressOf OnNewDeliveryReport
+        AddHandler Engine.IncomingCall, AddressOf OnNewIncomingCall
+        AddHandler Engine.UssdReceived, AddressOf OnNewUssdReceived
 
         AddHandler objQueue.QueuedSmsSent, AddressOf OnQueueSmsSent
         AddHandler objQueue.QueuedWapPushSent, AddressOf OnQueueWapPushSent
@@ -743,7 +743,7 @@ Salida:     Me.RaisePendingException()
         Get
 
             Engine.ReportPendingError()
-            Timeout = Engine.TimeoutMs
+            Timeout = Engine.ResponseTimeoutMs
             Me.RaisePendingException()
 
         End Get
@@ -754,7 +754,7 @@ Salida:     Me.RaisePendingException()
             ' Connect again after a change.
             If Value >= 500 AndAlso Value <= 60000 Then
 
-                Engine.TimeoutMs = Value
+                Engine.ResponseTimeoutMs = Value
                 If Engine.objComm.IsOpen = True Then Engine.ClosePort()
                 _logWriter.WriteTimestampedLine(StringTable.GetString(126812) & Value.ToString & StringTable.GetString(126834), System.DateTime.Now)
 
@@ -2512,7 +2512,7 @@ Salida:     Me.RaisePendingException()
             Engine.ReportPendingError()
 
             ' The license is validated once, on first use, before the BaseTag checks.
-            If Engine.IsLicenseChecked = False Then Me._licenseInfo.ValidateLicense(True)
+            If Engine.LicenseValidated = False Then Me._licenseInfo.ValidateLicense(True)
 
             ' BaseTag equal to BlockedAddress or DisabledStatus refuses queueing with error 4020.
             If Engine.BaseTag = Engine.BlockedAddress OrElse Engine.BaseTag = Engine.DisabledStatus Then
@@ -2552,7 +2552,7 @@ Salida:     Me.RaisePendingException()
 
             Engine.ReportPendingError()
 
-            If Engine.IsLicenseChecked = False Then Me._licenseInfo.ValidateLicense(True)
+            If Engine.LicenseValidated = False Then Me._licenseInfo.ValidateLicense(True)
 
             ' The refusal uses 4041 here. Ports and number are checked only after this gate.
             If Engine.BaseTag = Engine.BlockedAddress OrElse Engine.BaseTag = Engine.DisabledStatus Then
@@ -2628,7 +2628,7 @@ Salida:     Me.RaisePendingException()
 
             Engine.ReportPendingError()
 
-            If Engine.IsLicenseChecked = False Then Me._licenseInfo.ValidateLicense(True)
+            If Engine.LicenseValidated = False Then Me._licenseInfo.ValidateLicense(True)
 
             ' Same gates as the direct send, with codes 4042 to 4045 in place of 4041 and 4039,
             ' 4040, 4038.

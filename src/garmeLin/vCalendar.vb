@@ -346,7 +346,7 @@ Partial Public Class vCalendar
             ' timedOut argument is always False.
             Dim objParameters As _
             New SendRequest(vDestination, vStartDateTime, vEndDateTime, vEventDuration, vDescription, _
-                                    vSummary, vLocation, _objSend.Index, _objSend.IsQueued, 2)
+                                    vSummary, vLocation, _objSend.Index, _objSend.DeliveryReportEnabled, 2)
 
             'Queue up the current user object
             ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
@@ -382,7 +382,7 @@ Partial Public Class vCalendar
         Public Function SendToQueue() As String Implements IvCalendar.SendToQueue
             Dim objParameters As _
             New SendRequest(vDestination, vStartDateTime, vEndDateTime, vEventDuration, vDescription, _
-                                vSummary, vLocation, _objSend.Index, _objSend.IsQueued, 2)
+                                vSummary, vLocation, _objSend.Index, _objSend.DeliveryReportEnabled, 2)
 
             'Queue up the current user object
             ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
@@ -414,7 +414,7 @@ Partial Public Class vCalendar
             ' differs.
             Dim objParameters As _
             New SendRequest(vDestination, vStartDateTime, vEndDateTime, vEventDuration, vDescription, _
-                                vSummary, vLocation, _objSend.Index, _objSend.IsQueued, CInt(Priority))
+                                vSummary, vLocation, _objSend.Index, _objSend.DeliveryReportEnabled, CInt(Priority))
 
             'Queue up the current user object
             ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
@@ -442,7 +442,7 @@ Partial Public Class vCalendar
         Public Function SendFile(ByVal vCalendarFile As String) As String Implements IvCalendar.SendFile
             Dim objParameters As _
                New FileSendRequest(vDestination, vCalendarFile, _
-                    _objSend.Index, _objSend.IsQueued, 2)
+                    _objSend.Index, _objSend.DeliveryReportEnabled, 2)
 
             'Queue up the current user object
             ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
@@ -472,7 +472,7 @@ Partial Public Class vCalendar
         Public Function SendFileToQueue(ByVal vCalendarFile As String) As String Implements IvCalendar.SendFileToQueue
             Dim objParameters As _
                New FileSendRequest(vDestination, vCalendarFile, _
-                    _objSend.Index, _objSend.IsQueued, 2)
+                    _objSend.Index, _objSend.DeliveryReportEnabled, 2)
 
             'Queue up the current user object
             ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
@@ -502,7 +502,7 @@ Partial Public Class vCalendar
         Public Function SendFileToQueue(ByVal vCalendarFile As String, ByVal Priority As QueuePriority) As String Implements IvCalendar.SendFileToQueue
             Dim objParameters As _
                New FileSendRequest(vDestination, vCalendarFile, _
-                    _objSend.Index, _objSend.IsQueued, CInt(Priority))
+                    _objSend.Index, _objSend.DeliveryReportEnabled, CInt(Priority))
 
             'Queue up the current user object
             ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
@@ -654,7 +654,7 @@ Partial Public Class vCalendar
 
             'Validate the license if it has not been validated yet
             If Not _objSend.LicenseValidated Then
-                _objSend.License.Validate(True)
+                _objSend.License.ValidateLicense(True)
             End If
 
             ' Sending is refused with error 8036 when BaseTag equals BlockedAddress or
@@ -699,12 +699,12 @@ Partial Public Class vCalendar
             If strResponse.Trim().Length <= 0 Then
                 ' Makes sure an empty response always produces a reported error: 8037 is set when
                 ' the engine recorded none.
-                If _objSend.ErrorNumber = 0 AndAlso _objSend.LastError2 = 0 Then
-                    _objSend.ErrorNumber = 8037
+                If _objSend.ErrorCode = 0 AndAlso _objSend.LastError2 = 0 Then
+                    _objSend.ErrorCode = 8037
                     _objSend.ErrorMessage = StringTable.GetString(134006)
                 End If
-                If _objSend.ErrorNumber > 0 Then
-                    _objSend.ReportError(_objSend.ErrorNumber, _objSend.ErrorDescription, StringTable.GetString(134050), System.DateTime.Now)
+                If _objSend.ErrorCode > 0 Then
+                    _objSend.ReportError(_objSend.ErrorCode, _objSend.ErrorMessage, StringTable.GetString(134050), System.DateTime.Now)
                 End If
             Else
                 blnStatus = True
@@ -715,7 +715,7 @@ Partial Public Class vCalendar
         Catch ex As Exception
             ' Exceptions are only logged, never rethrown. The caller sees them only as an unset
             ' result and whatever error state the engine holds.
-            _objSMS.ErrorManagementObject._AddLog(StringTable.GetString(134072) + ex.Message, System.DateTime.Now)
+            _objSMS._logWriter.WriteTimestampedLine(StringTable.GetString(134072) + ex.Message, System.DateTime.Now)
         Finally
             objParameters.IsPending = False
             _objSend.ResponseSignal.Set()
@@ -736,7 +736,7 @@ Partial Public Class vCalendar
 
             'Validate the license if it has not been validated yet
             If Not _objSend.LicenseValidated Then
-                _objSMS._licenseInfo.Validate(True)
+                _objSMS._licenseInfo.ValidateLicense(True)
             End If
 
             If _objSend.BaseTag = _objSend.BlockedAddress OrElse _objSend.BaseTag = _objSend.DisabledStatus Then
@@ -773,7 +773,7 @@ Partial Public Class vCalendar
                                                     objParameters._acknowledge)
 
         Catch ex As Exception
-            _objSMS.ErrorManagementObject._AddLog(StringTable.GetString(134308) + ex.Message, System.DateTime.Now)
+            _objSMS._logWriter.WriteTimestampedLine(StringTable.GetString(134308) + ex.Message, System.DateTime.Now)
         Finally
 
             ' This must stay in Finally, because the caller's loop spins until IsPending is False.
@@ -1227,20 +1227,20 @@ Partial Public Class vCalendar
             'Check to see if the file was sent
             If objParameters._fileResult.Trim.Length <= 0 Then
                 'An error has taken place
-                If _objSend.ErrorNumber = 0 AndAlso _objSend.LastError2 = 0 Then
+                If _objSend.ErrorCode = 0 AndAlso _objSend.LastError2 = 0 Then
                     ' Makes sure an unsent file always leaves an error: 8094 is used when the
                     ' engine recorded none.
-                    _objSend.ErrorNumber = 8094
+                    _objSend.ErrorCode = 8094
                     _objSend.ErrorMessage = StringTable.GetString(138450)
                 End If
-                If _objSend.ErrorNumber > 0 Then
-                    _objSend.ReportError(_objSend.ErrorNumber, _objSend.ErrorDescription, StringTable.GetString(138504), System.DateTime.Now)
+                If _objSend.ErrorCode > 0 Then
+                    _objSend.ReportError(_objSend.ErrorCode, _objSend.ErrorMessage, StringTable.GetString(138504), System.DateTime.Now)
                 End If
             Else
                 objParameters._succeeded = True
             End If
         Catch ex As Exception
-            _objSMS.ErrorManagementObject._AddLog(StringTable.GetString(138526) + ex.Message, System.DateTime.Now)
+            _objSMS._logWriter.WriteTimestampedLine(StringTable.GetString(138526) + ex.Message, System.DateTime.Now)
         Finally
             objParameters.IsPending = False
             _objSend.ResponseSignal.Set()
@@ -1490,7 +1490,7 @@ Partial Public Class vCalendar
                                 StringTable.GetString(141450), _
                                 System.DateTime.Now)
         Catch ex As Exception
-            _objSMS.ErrorManagementObject._AddLog(StringTable.GetString(141472) + ex.Message, System.DateTime.Now)
+            _objSMS._logWriter.WriteTimestampedLine(StringTable.GetString(141472) + ex.Message, System.DateTime.Now)
         Finally
             objParameters.IsPending = False
             _objSend.ResponseSignal.Set()
@@ -1502,8 +1502,8 @@ Partial Public Class vCalendar
         ' There is one exception type per engine ErrorType value; an empty or unmatched ErrorType
         ' throws nothing. Setters call this after storing or clearing their field, so a throw
         ' leaves the field already changed.
-        If _objSend.ErrorType.Length > 0 Then
-            Select Case _objSend.ErrorType.ToUpper()
+        If _objSend.PendingErrorType.Length > 0 Then
+            Select Case _objSend.PendingErrorType.ToUpper()
                 Case StringTable.GetString(141550)
                     Throw New GeneralException(StringTable.GetString(141568) + _objSend.LastError2.ToString() + StringTable.GetString(141584) + _objSend._fallbackMessage)
                 Case StringTable.GetString(141592)
