@@ -14,5 +14,11 @@ Friend Class MessageRecord
     Friend TotalParts As Integer
     Friend ReferenceNumber As Integer
     Friend SequenceNumber As Integer
+
+    Friend Sub New(ByVal Index As Integer, ByVal Length As Integer, ByVal Phone As String, ByVal Text As String, ByVal TimeStamp As DateTime, ByVal Smsc As String, _
+                   ByVal TimeZone As Integer, ByVal Sender As String, ByVal TotalParts As Integer, ByVal ReferenceNumber As Integer, ByVal SequenceNumber As Integer)
+        Me.Index = Index : Me.Length = Length : Me.Phone = Phone : Me.Text = Text : Me.TimeStamp = TimeStamp : Me.Smsc = Smsc
+        Me.TimeZone = TimeZone : Me.Sender = Sender : Me.TotalParts = TotalParts : Me.ReferenceNumber = ReferenceNumber : Me.SequenceNumber = SequenceNumber
+    End Sub
 End Class
 End Namespace

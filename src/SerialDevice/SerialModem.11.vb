@@ -6,17 +6,15 @@ Namespace SerialDevice
 Partial Friend Class SerialModem
     Implements IDisposable
 
-    Private _queueDone As AutoResetEvent
-
 #Region "Delivery Report processing"
 
     ''' <summary>
     ''' Takes queued delivery reports one at a time. Each is removed under _queueLock and parsed
-    ''' outside it. The outer Finally sets _queueDone on every exit path, including each Exit Sub.
+    ''' outside it. The outer Finally sets _deliveryReportEvent on every exit path, including each Exit Sub.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)> _
     Private Sub ProcessQueue2(ByVal e As Object, ByVal timedOut As Boolean)
-        ' When entry 88 is unavailable nothing runs, and _queueDone is not set.
+        ' When entry 88 is unavailable nothing runs, and _deliveryReportEvent is not set.
         If StringTable.GetFlag(88) Then
 
             Dim firstOctetBits As String
@@ -364,7 +362,7 @@ System.DateTime.Now)
 
             Catch ex As Exception
             Finally
-                _queueDone.Set()
+                _deliveryReportEvent.Set()
             End Try
 
         End If

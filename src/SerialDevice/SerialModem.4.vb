@@ -2,7 +2,6 @@ Namespace SerialDevice
 Partial Friend Class SerialModem
     Implements IDisposable
     Friend LicenseValidated As Boolean
-    Friend ErrorDetail As String
     Friend Function FetchPrimary() As String
         Dim url As String = ""
         Dim response As String = ""
@@ -154,7 +153,7 @@ Partial Friend Class SerialModem
         If ((Not IsActivated) OrElse (Not ActivationKey = "True")) Then
             Logger.WriteTimestampedLine("Get New Account Hex Call", Date.Now)
             If (Not EnsureReady()) Then
-                ReportError(DefaultErrorCode, ErrorDetail, "Attempt to call Web Service with bogus arguments.", Date.Now)
+                ReportError(DefaultErrorCode, DefaultErrorMessage, "Attempt to call Web Service with bogus arguments.", Date.Now)
                 Return VersionText
             End If
         End If
@@ -204,7 +203,7 @@ Partial Friend Class SerialModem
             If ((Not IsActivated) OrElse (Not ActivationKey = "True")) Then
                 Logger.WriteTimestampedLine("Check Account Credits has not been called.", Date.Now)
                 If (Not EnsureReady()) Then
-                    ReportError(DefaultErrorCode, ErrorDetail, "Attempt to call Web Service with bogus arguments.", Date.Now)
+                    ReportError(DefaultErrorCode, DefaultErrorMessage, "Attempt to call Web Service with bogus arguments.", Date.Now)
                     Return False
                 End If
             End If
@@ -232,7 +231,7 @@ Partial Friend Class SerialModem
         If ((Not IsActivated) OrElse (Not ActivationKey = "True")) Then
             Logger.WriteTimestampedLine("Get Signal Strength Call", Date.Now)
             If (Not EnsureReady()) Then
-                ReportError(DefaultErrorCode, ErrorDetail, "Attempt to call Web Service with bogus arguments.", Date.Now)
+                ReportError(DefaultErrorCode, DefaultErrorMessage, "Attempt to call Web Service with bogus arguments.", Date.Now)
                 Return RawLevel
             End If
         End If
@@ -296,7 +295,7 @@ Partial Friend Class SerialModem
         If ((Not IsActivated) OrElse (Not ActivationKey = "True")) Then
             Logger.WriteTimestampedLine("CheckAvailableCredits Call", Date.Now)
             If (Not EnsureReady()) Then
-                ReportError(DefaultErrorCode, ErrorDetail, "Attempt to call Web Service with bogus arguments.", Date.Now)
+                ReportError(DefaultErrorCode, DefaultErrorMessage, "Attempt to call Web Service with bogus arguments.", Date.Now)
                 Return ParsedName
             End If
         End If

@@ -6,8 +6,6 @@ Namespace SerialDevice
     Partial Friend Class SerialModem
         Implements IDisposable
 
-        Friend NotReadyMessage As String
-
         ''' <summary>
         ''' SendMessage advances this and wraps above 255 back to 1, so it always fits the one-octet
         ''' reference in the multipart header.
@@ -199,7 +197,7 @@ Namespace SerialDevice
 
                     If Not EnsureReady() Then
 
-                        LastError = NotReadyMessage
+                        LastError = DefaultErrorMessage
                         LastErrorCode = DefaultErrorCode
 
                         'Ende

@@ -7,11 +7,6 @@ Namespace SerialDevice
     Partial Friend Class SerialModem
         Implements IDisposable
 
-        Private _messageReceivedHandler As MessageReceivedHandler
-        Private _deliveryReportHandler As DeliveryReportHandler
-        Private _incomingCallHandler As IncomingCallHandler
-        Private _ussdReceivedHandler As UssdReceivedHandler
-
 #Region "Declarations..."
         Private Const ReadDelayMs As Integer = 1000
 #End Region
@@ -133,7 +128,7 @@ Namespace SerialDevice
             Try
                 ' Copied to a local so an unsubscribe between the check and Invoke cannot leave a
                 ' null. Subscriber exceptions are swallowed.
-                Dim handler As IncomingCallHandler = _incomingCallHandler
+                Dim handler As IncomingCallHandler = IncomingCallEvent
                 If handler IsNot Nothing Then handler.Invoke(DirectCast(e, garmeLin.NewIncomingCallEventArgs))
             Catch ex As Exception
             End Try
@@ -144,7 +139,7 @@ Namespace SerialDevice
             Try
                 ' Messages are dropped while BaseTag equals BlockedAddress.
                 If Me.BaseTag <> Me.BlockedAddress Then
-                    Dim handler As MessageReceivedHandler = _messageReceivedHandler
+                    Dim handler As MessageReceivedHandler = MessageReceivedEvent
                     If handler IsNot Nothing Then handler.Invoke(DirectCast(e, garmeLin.NewMessageReceivedEventArgs))
                 End If
             Catch ex As Exception
@@ -154,7 +149,7 @@ Namespace SerialDevice
         <MethodImplAttribute(MethodImplOptions.NoInlining)> _
         Private Sub RaiseDeliveryReport(ByVal e As Object)
             Try
-                Dim handler As DeliveryReportHandler = _deliveryReportHandler
+                Dim handler As DeliveryReportHandler = DeliveryReportReceivedEvent
                 If handler IsNot Nothing Then handler.Invoke(DirectCast(e, garmeLin.NewDeliveryReportEventArgs))
             Catch ex As Exception
             End Try
@@ -165,7 +160,7 @@ Namespace SerialDevice
             Try
                 ' USSD replies are also dropped while BaseTag equals DisabledStatus.
                 If Me.BaseTag <> Me.BlockedAddress AndAlso Me.BaseTag <> Me.DisabledStatus Then
-                    Dim handler As UssdReceivedHandler = _ussdReceivedHandler
+                    Dim handler As UssdReceivedHandler = UssdReceivedEvent
                     If handler IsNot Nothing Then handler.Invoke(DirectCast(e, garmeLin.NewUSSDReceivedEventArgs))
                 End If
             Catch ex As Exception

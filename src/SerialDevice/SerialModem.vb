@@ -134,6 +134,21 @@ Namespace SerialDevice
         Friend IsReceiving As Boolean
         Friend _sawPromptResponse As Boolean
         Friend CloseAfterSend As Boolean
+        ' Exception type for RaisePendingException; "" when nothing is pending
+        Friend PendingErrorType As String = ""
+        Friend ModeSeed As String = ""
+        ' Stand in for CR and LF in stored error text, as FileLogWriter writes them
+        Private Const CRRETURN As String = "Chr(13)"
+        Private Const LFRETURN As String = "Chr(10)"
+        ' The licence sets RegistrationState to RegisteredState once registered
+        Friend RegistrationState As Boolean = False
+        Friend ReadOnly RegisteredState As Boolean = True
+        Friend SelectedIndex As Integer
+        Friend EncodingBits As Integer = 7
+        Friend LongMessageMode As Integer
+        Friend DeliveryReportEnabled As Boolean
+        Friend SmartErrorCode As Long
+        Friend SmartErrorText As String = ""
 
 #Region "WAP PUSH"
         '-----------------------------------
@@ -202,6 +217,47 @@ Namespace SerialDevice
 
         Private _connected As Boolean
 
+        Friend Sub New()
+            _queueLock = New Collection
+            PartialMessagesLock = New Collection
+            _partialMessagesLock = PartialMessagesLock
+            PartialMessages = New Collection
+            _completedCommands = New Collection
+            _pendingCommands = New Collection
+            _responseBuffer = New Buffers.MessageBuckets
+            ResponseSignal = New AutoResetEvent(False)
+            ' The drain gates start open, so the first drain can run
+            _ceReadySignal = New AutoResetEvent(True)
+            _commandEvent = New AutoResetEvent(True)
+            FinishedEvent = New AutoResetEvent(True)
+            _deliveryReportEvent = New AutoResetEvent(True)
+            ReceiveFinished = New AutoResetEvent(True)
+            UssdFinished = New AutoResetEvent(True)
+            WaitSignal = New AutoResetEvent(True)
+            _commandTable = New Hashtable : _reverseLetterMap = New Hashtable : _charToIndex = New Hashtable
+            _messageTable = New Hashtable : _indexToChar = New Hashtable : _codeToSymbol = New Hashtable
+            FillLetterMap()
+            BuildReverseMap()
+            FillCharToIndex()
+            FillSymbolToCode()
+            FillIndexToChar()
+            FillCodeToSymbol()
+            _portName = "COM1" : _baudRate = 9600 : _parity = Parity.None : _dataBits = 8 : _stopBits = StopBits.One : _handshake = Handshake.None
+            objComm = New SerialPort
+            Try
+                ConfigurePort()
+            Catch ex As NotImplementedException
+                ' Mono's SerialPort has no ReceivedBytesThreshold
+            End Try
+            AddHandler objComm.DataReceived, AddressOf OnDataReceived
+            Version = FileVersionInfo.GetVersionInfo(Reflection.Assembly.GetExecutingAssembly.Location)
+            _messageText = IO.Path.GetDirectoryName(Version.FileName)
+            _lockTimeout = 60000 : ResponseTimeoutMs = 10000 : PollIntervalMs = 100 : MinSendIntervalMs = 100
+            DelayMs = 1000 : MaxRetries = 1 : PostOpenDelayMs = 1000 : MessageReference = 1
+            StatusCode = -1 : RawLevel = 99 : Percent = -1
+            _fallbackMessage = "" : ParsedStatus = "" : ParsedName = "" : ActivationKey = "" : StatusDetail = "" : _senderNumber = "" : _deviceId = ""
+        End Sub
+
         ' Applies the serial port settings
         Private Sub ConfigurePort()
             objComm.PortName = _portName
@@ -250,6 +306,7 @@ Namespace SerialDevice
                     PreviousErrorText = _fallbackMessage
                 End If
                 LastError2 = code
+                If code = 0 Then PendingErrorType = ""
                 ' CR and LF are swapped for markers so the stored text stays on one line.
                 _fallbackMessage = message.Replace(vbCr, CRRETURN).Replace(vbLf, LFRETURN)
                 LastErrorDetail = detail
@@ -305,6 +362,11 @@ Namespace SerialDevice
             Dim returned As String = HH.Trim
 
             Return returned
+        End Function
+
+        ' Value of 2 or 4 hex digits, either case; bad input throws
+        Friend Function ParseHex(ByVal hexText As String) As Long
+            Return Convert.ToInt64(hexText, 16)
         End Function
 
         Friend Function IsPortAvailable(ByVal portToFind As String) As Boolean

@@ -15,5 +15,12 @@ Friend Class TimedMessageRecord
     ''' This is the only field beyond MessageRecord's, and the two classes share no base type.
     ''' </summary>
     Friend ReceivedTimeStamp As DateTime
+
+    Friend Sub New(ByVal Index As Integer, ByVal Length As Integer, ByVal Phone As String, ByVal Text As String, ByVal TimeStamp As DateTime, ByVal Smsc As String, _
+                   ByVal TimeZone As Integer, ByVal Sender As String, ByVal TotalParts As Integer, ByVal ReferenceNumber As Integer, ByVal SequenceNumber As Integer)
+        Me.Index = Index : Me.Length = Length : Me.Phone = Phone : Me.Text = Text : Me.TimeStamp = TimeStamp : Me.Smsc = Smsc
+        Me.TimeZone = TimeZone : Me.Sender = Sender : Me.TotalParts = TotalParts : Me.ReferenceNumber = ReferenceNumber : Me.SequenceNumber = SequenceNumber
+        ReceivedTimeStamp = DateTime.Now
+    End Sub
 End Class
 End Namespace

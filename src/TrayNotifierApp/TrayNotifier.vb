@@ -36,6 +36,13 @@ Namespace TrayNotifierApp
 
         Private disposedValue As Boolean
 
+        Friend Sub New(ByVal foldersShown As Boolean, _
+                       ByVal source As String, ByVal target As String, ByVal fileVersion As System.Diagnostics.FileVersionInfo, _
+                       ByVal mode As String, ByVal modeFirst As String, ByVal modeSecond As String, _
+                       ByVal modeThird As String, ByVal modeFourth As String)
+            UpdateTrayInfo(foldersShown, source, target, fileVersion, mode, modeFirst, modeSecond, modeThird, modeFourth)
+        End Sub
+
         ''' <summary>
         ''' versionInfo must already be set by UpdateTrayInfo, because ProductName is read here for
         ''' the tooltip and balloon. The shown code only ever returns True.

@@ -15,7 +15,7 @@ Partial Public Class License
         Set(ByVal Value As String)
             _gateway.ReportPendingError()
 
-            ' Any change to the licence details drops the licensed state, with uViL8baift, before
+            ' Any change to the licence details drops the licensed state, with LicenseValidated, before
             ' the new value is stored. IsLicensed checks it again.
             _gateway.FullMode = False
             _gateway.LicenseValidated = False

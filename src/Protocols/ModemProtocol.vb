@@ -1,0 +1,4 @@
+Namespace Protocols
+    Friend Class ModemProtocol
+    End Class
+End Namespace
