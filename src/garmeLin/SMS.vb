@@ -3243,7 +3243,7 @@ Salida:     Me.RaisePendingException()
 #Region "Rutinas de Soporte - ""Support Routines"" "
 
 
-    Private Sub RaisePendingException()
+    Friend Sub RaisePendingException()
 
         ' An empty PendingErrorType means there is nothing to throw. The type is compared
         ' upper-cased against StringTable entries to pick the exception class. Each message

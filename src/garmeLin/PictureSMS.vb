@@ -1,0 +1,218 @@
+Option Explicit On 
+
+Imports System.IO
+Imports System.Threading
+Imports SerialDevice
+Imports Resources2
+
+Namespace garmeLin
+
+'Encapsulates a picture message class: a black-and-white picture with a text.
+Public Class PictureSMS
+    Implements IPictureSMS
+
+    'Will be the path of the bitmap, the destination and the text of the picture message.
+    Private vBitmapFile As String = ""
+    Private vDestination As String = ""
+    Private vText As String = ""
+
+    'Will be the engine used to send the picture message.
+    Private _objSend As SerialModem
+
+    'Will be the SMS object that owns this PictureSMS object.
+    Private _objSMS As SMS
+
+    Friend Sub New(ByRef SMS_Class As SMS)
+        _objSMS = SMS_Class
+        _objSend = _objSMS.Engine
+    End Sub
+
+    'Assigns (or retrieves) the path of the bitmap file, which must exist.
+    Public Property BitmapFile() As String Implements IPictureSMS.BitmapFile
+        Get
+            _objSend.ReportPendingError()
+            Return vBitmapFile
+        End Get
+        Set(ByVal Value As String)
+            _objSend.ReportPendingError()
+            If Value Is Nothing Then Value = ""
+            vBitmapFile = Value.Trim()
+            If vBitmapFile.Length > 0 AndAlso Not File.Exists(vBitmapFile) Then
+                vBitmapFile = ""
+                _objSend.ReportError(12002, "File not found: " + Value, "PictureSMS.BitmapFile", System.DateTime.Now)
+            End If
+            _CheckForError()
+        End Set
+    End Property
+
+    'Assigns (or retrieves) the destination of the picture message.
+    Public Property Destination() As String Implements IPictureSMS.Destination
+        Get
+            _objSend.ReportPendingError()
+            Return vDestination
+        End Get
+        Set(ByVal Value As String)
+            _objSend.ReportPendingError()
+            If Value Is Nothing Then Value = ""
+            vDestination = Value.Trim()
+            If vDestination.Length = 0 OrElse (Not _objSend.IsPrefixedNumber(vDestination) AndAlso Not _objSend.IsNumber(vDestination)) Then
+                vDestination = ""
+                _objSend.ReportError(12001, "Invalid destination number", "PictureSMS.Destination", System.DateTime.Now)
+            End If
+            _CheckForError()
+        End Set
+    End Property
+
+    'Assigns (or retrieves) the text of the picture message.
+    Public Property Text() As String Implements IPictureSMS.Text
+        Get
+            _objSend.ReportPendingError()
+            Return vText
+        End Get
+        Set(ByVal Value As String)
+            _objSend.ReportPendingError()
+            If Value Is Nothing Then Value = ""
+            vText = Value.Trim()
+            If vText.Length > 0 AndAlso Not _objSend._IsAValidText(Value) Then
+                vText = ""
+                _objSend.ReportError(12003, "Invalid text", "PictureSMS.Text", System.DateTime.Now)
+            End If
+            _CheckForError()
+        End Set
+    End Property
+
+    'Sends the picture message
+    Public Function Send() As String Implements IPictureSMS.Send
+        Return _Run(2, False)
+    End Function
+
+    'Sends the picture message to the SMS queue
+    Public Function SendToQueue() As String Implements IPictureSMS.SendToQueue
+        Return _Run(2, True)
+    End Function
+
+    'Sends the picture message to the SMS queue with the priority given
+    Public Function SendToQueue(ByVal Priority As QueuePriority) As String Implements IPictureSMS.SendToQueue
+        Return _Run(CInt(Priority), True)
+    End Function
+
+    'Waits for the engine, runs the request on a pool thread and returns its result
+    Private Function _Run(ByVal Priority As Integer, ByVal ToQueue As Boolean) As String
+        Dim objParameters As New SendRequest With {.BitmapFile = vBitmapFile, .Destination = vDestination, .Text = vText, _
+            ._validity = _objSend.Index, ._acknowledge = _objSend.DeliveryReportEnabled, ._priority = Priority, ._toQueue = ToQueue}
+
+        ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
+                        New WaitOrTimerCallback(AddressOf _SendTimeout), objParameters, -1, True)
+        Do While objParameters.IsPending
+            Thread.Sleep(1)
+            Call System.Windows.Forms.Application.DoEvents()
+        Loop
+        _CheckForError()
+        Return objParameters._response
+    End Function
+
+    'This sub will send the picture message, or add it to the SMS queue, and keep the response
+    Private Sub _SendTimeout(ByVal state As Object, ByVal timedOut As Boolean)
+        Dim objParameters As SendRequest = DirectCast(state, SendRequest)
+        Dim strPicture As String
+        Try
+            _objSend.ReportPendingError()
+
+            'Validate the license if it has not been validated yet
+            If Not _objSend.LicenseValidated Then
+                _objSend.License.ValidateLicense(True)
+            End If
+
+            If _objSend.BaseTag = _objSend.BlockedAddress OrElse _objSend.BaseTag = _objSend.DisabledStatus Then
+                _objSend.ReportError(12006, "Sending picture messages is not allowed", "PictureSMS.Send", System.DateTime.Now)
+                Exit Sub
+            End If
+
+            If objParameters.Destination.Length <= 0 Then
+                _objSend.ReportError(12007, "No destination number", "PictureSMS.Send", System.DateTime.Now)
+                Exit Sub
+            End If
+
+            'An empty picture has already been reported
+            strPicture = _GetPicture(objParameters)
+            If strPicture.Length <= 0 Then Exit Sub
+
+            'Picture messages go to port 5514, from the same port
+            If objParameters._toQueue Then
+                objParameters._response = _objSMS.objQueue.EnqueueSmartMessage(objParameters.Destination, strPicture, _
+                    objParameters._priority, objParameters._acknowledge, objParameters._validity, 5514, 5514, QueueItemKind.PictureSms)
+                Exit Sub
+            End If
+
+            objParameters._response = _objSend.SendSmartMessage(strPicture, objParameters.Destination, _
+                objParameters._validity, objParameters._acknowledge, 5514, 5514)
+
+            If objParameters._response.Length <= 0 Then
+                If _objSend.SmartErrorCode = 0 AndAlso _objSend.LastError2 = 0 Then
+                    _objSend.SmartErrorCode = 12008
+                    _objSend.SmartErrorText = "The picture message was not sent"
+                End If
+                If _objSend.SmartErrorCode > 0 Then
+                    _objSend.ReportError(_objSend.SmartErrorCode, _objSend.SmartErrorText, "PictureSMS.Send", System.DateTime.Now)
+                End If
+            End If
+        Catch ex As Exception
+            _objSMS._logWriter.WriteTimestampedLine("PictureSMS.Send: " + ex.Message, System.DateTime.Now)
+        Finally
+            objParameters.IsPending = False
+            _objSend.ResponseSignal.Set()
+        End Try
+    End Sub
+
+    'Builds the picture message as octets: version "0", the text item (type 0, Latin-1) and the
+    'OTA bitmap item (type 2): no info field, 72x28, depth 1, then one bit per pixel, 1 for black.
+    Private Function _GetPicture(ByVal objParameters As SendRequest) As String
+        Dim bytBitmap(255) As Byte
+        Dim strText As String = objParameters.Text
+        Dim strPicture As String = "0"
+
+        bytBitmap(1) = 72 : bytBitmap(2) = 28 : bytBitmap(3) = 1
+        Try
+            Using bmpPicture As New Bitmap(objParameters.BitmapFile)
+                If bmpPicture.Width > 72 OrElse bmpPicture.Height > 28 Then
+                    _objSend.ReportError(12005, "The bitmap is larger than 72x28", "PictureSMS.Send", System.DateTime.Now)
+                    Return ""
+                End If
+                For y As Integer = 0 To bmpPicture.Height - 1
+                    For x As Integer = 0 To bmpPicture.Width - 1
+                        If bmpPicture.GetPixel(x, y).GetBrightness() < 0.5 Then
+                            bytBitmap(4 + y * 9 + x \ 8) = bytBitmap(4 + y * 9 + x \ 8) Or CByte(128 >> (x Mod 8))
+                        End If
+                    Next
+                Next
+            End Using
+        Catch ex As Exception
+            _objSend.ReportError(12004, "The bitmap could not be read: " + objParameters.BitmapFile, "PictureSMS.Send", System.DateTime.Now)
+            Return ""
+        End Try
+
+        If _objSend.BaseTag = _objSend.LastTag Then
+            strText = _objSend.XorWithRandomKey(StringTable.GetString(129170)) + strText
+        End If
+
+        If strText.Length > 0 Then strPicture &= ChrW(0) & ChrW(strText.Length \ 256) & ChrW(strText.Length Mod 256) & strText
+        Return strPicture & ChrW(2) & ChrW(1) & ChrW(0) & New String(Array.ConvertAll(bytBitmap, Function(b) ChrW(b)))
+    End Function
+
+    'Will check to see if there are any errors that needs to be thrown out
+    Private Sub _CheckForError()
+        _objSMS.RaisePendingException()
+    End Sub
+
+    Private Class SendRequest
+        'The launched thread is done when the value of this variable is False.
+        Friend IsPending As Boolean = True
+        Friend BitmapFile, Destination, Text As String
+        Friend _validity, _priority As Integer
+        Friend _acknowledge, _toQueue As Boolean
+        Friend _response As String = ""
+    End Class
+
+End Class
+
+End Namespace
