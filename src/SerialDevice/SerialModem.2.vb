@@ -242,7 +242,7 @@ Partial Friend Class SerialModem
                                         & StringTable.GetString(2226), Date.Now)
 
             ' Mode, status refresh and monitoring start only after every check has passed.
-            Call SetOperatingMode(0)
+            Call ApplyIndicationSettings(0)
             Call RefreshStatus()
             Call StartMonitoring()
 

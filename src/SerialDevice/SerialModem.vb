@@ -255,6 +255,7 @@ Namespace SerialDevice
             _lockTimeout = 60000 : ResponseTimeoutMs = 10000 : PollIntervalMs = 100 : MinSendIntervalMs = 100
             DelayMs = 1000 : MaxRetries = 1 : PostOpenDelayMs = 1000 : MessageReference = 1
             StatusCode = -1 : RawLevel = 99 : Percent = -1
+            DefaultSource = "SM"
             _fallbackMessage = "" : ParsedStatus = "" : ParsedName = "" : ActivationKey = "" : StatusDetail = "" : _senderNumber = "" : _deviceId = ""
         End Sub
 
