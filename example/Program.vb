@@ -8,14 +8,15 @@ Module Program
         Console.WriteLine("About: " & gsm.About)
         Console.WriteLine("IsLicensed: " & gsm.License().IsLicensed)
 
-        gsm.Port = "COM3"
         gsm.BaudRate = BaudRate.BaudRate_19200
-        Console.WriteLine("Port " & gsm.Port & " at " & gsm.BaudRate.ToString())
+        gsm.SendRetry = 3
+        Console.WriteLine("Port " & gsm.Port & " at " & gsm.BaudRate.ToString() & ", " & gsm.SendRetry & " retries")
         gsm.Timeout = 5
         If gsm.IsError() Then Console.WriteLine("Timeout 5 refused: " & gsm.ErrorCode & " " & gsm.ErrorDescription)
 
         AddHandler gsm.QueueSMSSending, Sub(s, e) Console.WriteLine("Sending " & e.QueueMessageKey & " to " & e.DestinationNumber)
         AddHandler gsm.QueueSMSSent, Sub(s, e) Console.WriteLine("Sent " & e.QueueMessageKey & ": " & e.SendResult & " (" & e.ErrorCode & ")")
+        gsm.Queue().Enabled = False
         Dim key As String = gsm.SendSMSToQueue("+4917012345678", "Hello from the queue")
         Console.WriteLine("Queued as " & key & ", " & gsm.Queue().Count & " waiting")
         gsm.Queue().Enabled = True
