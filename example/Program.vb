@@ -7,6 +7,9 @@ Module Program
         gsm.LogType = LogType.ErrorEventLog
         Console.WriteLine("About: " & gsm.About)
         Console.WriteLine("IsLicensed: " & gsm.License().IsLicensed)
+        ' Web-backed reads go to the stand-in in stubs/, used as proxy: mono stubs/bin/Debug/net48/WebStandIn.exe 8089
+        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:8089/")
+        Console.WriteLine("IMEI: " & gsm.IMEI & ", BatteryLevel: " & gsm.BatteryLevel & ", error " & gsm.ErrorCode)
 
         gsm.BaudRate = BaudRate.BaudRate_19200
         gsm.SendRetry = 3
