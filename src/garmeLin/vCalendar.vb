@@ -1607,6 +1607,29 @@ Partial Public Class vCalendar
         Friend _acknowledge As Boolean
 
         Friend _response As String
+
+        Public Sub New(ByVal Destination As String, ByVal StartDateTime As Date, ByVal EndDateTime As Date, _
+                ByVal EventDuration As String, ByVal Description As String, ByVal Summary As String, _
+                ByVal Location As String, ByVal Index As Integer, ByVal IsQueued As Boolean, _
+                Optional ByVal Priority As Integer = 2)
+
+            Me.Destination = Destination
+            StartTime = StartDateTime
+            EndTime = EndDateTime
+            Duration = EventDuration
+            Subject = Description
+            Location2 = Summary
+            _organizer = Location
+
+            _priority = Index
+            _acknowledge = IsQueued
+            _retryCount = Priority
+
+            _prefix = StringTable.GetString(142022)
+            _response = ""
+            _queueId = ""
+            IsPending = True
+        End Sub
     End Class
 
 #End Region
