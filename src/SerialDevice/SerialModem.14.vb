@@ -117,6 +117,9 @@ Namespace SerialDevice
             Return _isInitialized
         End Function
 
+        ' Set by Inbox.Concatenate before a read: False keeps each part as its own message
+        Friend InboxConcatenate As Boolean = True
+
         ''' <summary>
         ''' Moves the records ExecuteCommand gathered into whole messages, parts joined in sequence,
         ''' keyed 1..n as SMS.inbox reads them. Record fields hold the arguments by position:
@@ -126,13 +129,15 @@ Namespace SerialDevice
             Dim text As String
             Try
                 For Each first As MessageRecords.MessageRecord In _pendingCommands
-                    If first.SequenceNumber > 1 Then Continue For
+                    If first.SequenceNumber > 1 AndAlso InboxConcatenate Then Continue For
                     text = first.Text
-                    For seq As Integer = 2 To first.ReferenceNumber
+                    Dim slots As New List(Of Integer) From {first.Index}
+                    For seq As Integer = 2 To If(InboxConcatenate, first.ReferenceNumber, 1)
                         Dim found As Boolean = False
                         For Each part As MessageRecords.MessageRecord In _pendingCommands
                             If part.Phone = first.Phone AndAlso part.TotalParts = first.TotalParts AndAlso part.ReferenceNumber = first.ReferenceNumber AndAlso part.SequenceNumber = seq Then
                                 text &= part.Text
+                                slots.Add(part.Index)
                                 found = True
                                 Exit For
                             End If
@@ -140,6 +145,7 @@ Namespace SerialDevice
                         If Not found Then Exit For
                     Next
                     ReportStore.AddMessage(_completedCommands.Count + 1, first.Phone, first.Sender, text, first.TimeStamp, first.Smsc, first.TimeZone)
+                    CType(_completedCommands(_completedCommands.Count), garmeLin.Message)._memoryIndexes.AddRange(slots)
                 Next
                 ReportStore.ClearQueue()
             Catch ex As Exception

@@ -95,6 +95,7 @@ Public Class Inbox
         Try
             _objSend.ReportPendingError()
             _objSend._completedCommands.Clear()
+            _objSend.InboxConcatenate = _concatenate
 
             ' ExecuteCommand's codes 0, 1 and 2 are MessageType's values.
             objParameters._succeeded = _objSend.ExecuteCommand(objParameters._type, False)
