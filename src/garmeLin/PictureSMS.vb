@@ -1,7 +1,6 @@
 Option Explicit On 
 
 Imports System.IO
-Imports System.Threading
 Imports SerialDevice
 Imports Resources2
 
@@ -22,9 +21,13 @@ Public Class PictureSMS
     'Will be the SMS object that owns this PictureSMS object.
     Private _objSMS As SMS
 
+    'Will send the picture message to port 5514, from the same port.
+    Private _objPort As PortMessage
+
     Friend Sub New(ByRef SMS_Class As SMS)
         _objSMS = SMS_Class
         _objSend = _objSMS.Engine
+        _objPort = New PortMessage(SMS_Class, "PictureSMS", "picture message", QueueItemKind.PictureSms, 5514, 5514, 12006, 12007, 12008)
     End Sub
 
     'Assigns (or retrieves) the path of the bitmap file, which must exist.
@@ -96,84 +99,21 @@ Public Class PictureSMS
         Return _Run(CInt(Priority), True)
     End Function
 
-    'Waits for the engine, runs the request on a pool thread and returns its result
+    'Sends the picture and text as they are now
     Private Function _Run(ByVal Priority As Integer, ByVal ToQueue As Boolean) As String
-        Dim objParameters As New SendRequest With {.BitmapFile = vBitmapFile, .Destination = vDestination, .Text = vText, _
-            ._validity = _objSend.Index, ._acknowledge = _objSend.DeliveryReportEnabled, ._priority = Priority, ._toQueue = ToQueue}
-
-        ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
-                        New WaitOrTimerCallback(AddressOf _SendTimeout), objParameters, -1, True)
-        Do While objParameters.IsPending
-            Thread.Sleep(1)
-            Call System.Windows.Forms.Application.DoEvents()
-        Loop
-        _CheckForError()
-        Return objParameters._response
+        Dim strBitmapFile As String = vBitmapFile, strText As String = vText
+        Return _objPort.Run(vDestination, Priority, ToQueue, Function() _GetPicture(strBitmapFile, strText))
     End Function
-
-    'This sub will send the picture message, or add it to the SMS queue, and keep the response
-    Private Sub _SendTimeout(ByVal state As Object, ByVal timedOut As Boolean)
-        Dim objParameters As SendRequest = DirectCast(state, SendRequest)
-        Dim strPicture As String
-        Try
-            _objSend.ReportPendingError()
-
-            'Validate the license if it has not been validated yet
-            If Not _objSend.LicenseValidated Then
-                _objSend.License.ValidateLicense(True)
-            End If
-
-            If _objSend.BaseTag = _objSend.BlockedAddress OrElse _objSend.BaseTag = _objSend.DisabledStatus Then
-                _objSend.ReportError(12006, "Sending picture messages is not allowed", "PictureSMS.Send", System.DateTime.Now)
-                Exit Sub
-            End If
-
-            If objParameters.Destination.Length <= 0 Then
-                _objSend.ReportError(12007, "No destination number", "PictureSMS.Send", System.DateTime.Now)
-                Exit Sub
-            End If
-
-            'An empty picture has already been reported
-            strPicture = _GetPicture(objParameters)
-            If strPicture.Length <= 0 Then Exit Sub
-
-            'Picture messages go to port 5514, from the same port
-            If objParameters._toQueue Then
-                objParameters._response = _objSMS.objQueue.EnqueueSmartMessage(objParameters.Destination, strPicture, _
-                    objParameters._priority, objParameters._acknowledge, objParameters._validity, 5514, 5514, QueueItemKind.PictureSms)
-                Exit Sub
-            End If
-
-            objParameters._response = _objSend.SendSmartMessage(strPicture, objParameters.Destination, _
-                objParameters._validity, objParameters._acknowledge, 5514, 5514)
-
-            If objParameters._response.Length <= 0 Then
-                If _objSend.SmartErrorCode = 0 AndAlso _objSend.LastError2 = 0 Then
-                    _objSend.SmartErrorCode = 12008
-                    _objSend.SmartErrorText = "The picture message was not sent"
-                End If
-                If _objSend.SmartErrorCode > 0 Then
-                    _objSend.ReportError(_objSend.SmartErrorCode, _objSend.SmartErrorText, "PictureSMS.Send", System.DateTime.Now)
-                End If
-            End If
-        Catch ex As Exception
-            _objSMS._logWriter.WriteTimestampedLine("PictureSMS.Send: " + ex.Message, System.DateTime.Now)
-        Finally
-            objParameters.IsPending = False
-            _objSend.ResponseSignal.Set()
-        End Try
-    End Sub
 
     'Builds the picture message as octets: version "0", the text item (type 0, Latin-1) and the
     'OTA bitmap item (type 2): no info field, 72x28, depth 1, then one bit per pixel, 1 for black.
-    Private Function _GetPicture(ByVal objParameters As SendRequest) As String
+    Private Function _GetPicture(ByVal strBitmapFile As String, ByVal strText As String) As String
         Dim bytBitmap(255) As Byte
-        Dim strText As String = objParameters.Text
         Dim strPicture As String = "0"
 
         bytBitmap(1) = 72 : bytBitmap(2) = 28 : bytBitmap(3) = 1
         Try
-            Using bmpPicture As New Bitmap(objParameters.BitmapFile)
+            Using bmpPicture As New Bitmap(strBitmapFile)
                 If bmpPicture.Width > 72 OrElse bmpPicture.Height > 28 Then
                     _objSend.ReportError(12005, "The bitmap is larger than 72x28", "PictureSMS.Send", System.DateTime.Now)
                     Return ""
@@ -187,7 +127,7 @@ Public Class PictureSMS
                 Next
             End Using
         Catch ex As Exception
-            _objSend.ReportError(12004, "The bitmap could not be read: " + objParameters.BitmapFile, "PictureSMS.Send", System.DateTime.Now)
+            _objSend.ReportError(12004, "The bitmap could not be read: " + strBitmapFile, "PictureSMS.Send", System.DateTime.Now)
             Return ""
         End Try
 
@@ -203,15 +143,6 @@ Public Class PictureSMS
     Private Sub _CheckForError()
         _objSMS.RaisePendingException()
     End Sub
-
-    Private Class SendRequest
-        'The launched thread is done when the value of this variable is False.
-        Friend IsPending As Boolean = True
-        Friend BitmapFile, Destination, Text As String
-        Friend _validity, _priority As Integer
-        Friend _acknowledge, _toQueue As Boolean
-        Friend _response As String = ""
-    End Class
 
 End Class
 

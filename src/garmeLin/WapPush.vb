@@ -1,6 +1,5 @@
 Option Explicit On 
 
-Imports System.Threading
 Imports SerialDevice
 Imports Resources2
 
@@ -26,9 +25,13 @@ Public Class WapPush
     'Will be the SMS object that owns this WapPush object.
     Private _objSMS As SMS
 
+    'Will send the push to WAP push port 2948 from port 9200.
+    Private _objPort As PortMessage
+
     Friend Sub New(ByRef SMS_Class As SMS)
         _objSMS = SMS_Class
         _objSend = _objSMS.Engine
+        _objPort = New PortMessage(SMS_Class, "WapPush", "WAP push message", QueueItemKind.WapPush, 9200, 2948, 10005, 10006, 10007)
     End Sub
 
     'Assigns (or retrieves) the destination of the push message.
@@ -134,96 +137,35 @@ Public Class WapPush
     Public ReadOnly Property IsLengthOK() As Boolean Implements IWapPush.IsLengthOK
         Get
             _objSend.ReportPendingError()
-            Return _GetPush(_NewRequest(2, False)).Length <= 133
+            Return _GetPush(vText, vURL, vAction, vCreated, vExpiry).Length <= 133
         End Get
     End Property
 
     'Sends the push message
     Public Function Send() As String Implements IWapPush.Send
-        Return _Run(_NewRequest(2, False))
+        Return _Run(2, False)
     End Function
 
     'Sends the push message to the SMS queue
     Public Function SendToQueue() As String Implements IWapPush.SendToQueue
-        Return _Run(_NewRequest(2, True))
+        Return _Run(2, True)
     End Function
 
     'Sends the push message to the SMS queue with the priority given
     Public Function SendToQueue(ByVal Priority As QueuePriority) As String Implements IWapPush.SendToQueue
-        Return _Run(_NewRequest(CInt(Priority), True))
+        Return _Run(CInt(Priority), True)
     End Function
 
-    Private Function _NewRequest(ByVal Priority As Integer, ByVal ToQueue As Boolean) As SendRequest
-        Return New SendRequest With {.Destination = vDestination, .Text = vText, .URL = vURL, .Expiry = vExpiry, _
-            .Action = vAction, .Created = vCreated, ._validity = _objSend.Index, _
-            ._acknowledge = _objSend.DeliveryReportEnabled, ._priority = Priority, ._toQueue = ToQueue}
+    'Sends the push built from the properties as they are now
+    Private Function _Run(ByVal Priority As Integer, ByVal ToQueue As Boolean) As String
+        Dim strText As String = vText, strURL As String = vURL, strExpiry As String = vExpiry
+        Dim intAction As WapPushAction = vAction, dtCreated As Date = vCreated
+        Return _objPort.Run(vDestination, Priority, ToQueue, Function() _GetPush(strText, strURL, intAction, dtCreated, strExpiry))
     End Function
-
-    'Waits for the engine, runs the request on a pool thread and returns its result
-    Private Function _Run(ByVal objParameters As SendRequest) As String
-        ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
-                        New WaitOrTimerCallback(AddressOf _SendTimeout), objParameters, -1, True)
-        Do While objParameters.IsPending
-            Thread.Sleep(1)
-            Call System.Windows.Forms.Application.DoEvents()
-        Loop
-        _CheckForError()
-        Return objParameters._response
-    End Function
-
-    'This sub will send the push message, or add it to the SMS queue, and keep the response
-    Private Sub _SendTimeout(ByVal state As Object, ByVal timedOut As Boolean)
-        Dim objParameters As SendRequest = DirectCast(state, SendRequest)
-        Try
-            _objSend.ReportPendingError()
-
-            'Validate the license if it has not been validated yet
-            If Not _objSend.LicenseValidated Then
-                _objSend.License.ValidateLicense(True)
-            End If
-
-            If _objSend.BaseTag = _objSend.BlockedAddress OrElse _objSend.BaseTag = _objSend.DisabledStatus Then
-                _objSend.ReportError(10005, "Sending WAP push messages is not allowed", "WapPush.Send", System.DateTime.Now)
-                Exit Sub
-            End If
-
-            If objParameters.Destination.Length <= 0 Then
-                _objSend.ReportError(10006, "No destination number", "WapPush.Send", System.DateTime.Now)
-                Exit Sub
-            End If
-
-            'Push content goes to WAP push port 2948 from port 9200
-            If objParameters._toQueue Then
-                objParameters._response = _objSMS.objQueue.EnqueueSmartMessage(objParameters.Destination, _GetPush(objParameters), _
-                    objParameters._priority, objParameters._acknowledge, objParameters._validity, 2948, 9200, QueueItemKind.WapPush)
-                Exit Sub
-            End If
-
-            objParameters._response = _objSend.SendSmartMessage(_GetPush(objParameters), objParameters.Destination, _
-                objParameters._validity, objParameters._acknowledge, 9200, 2948)
-
-            If objParameters._response.Length <= 0 Then
-                If _objSend.SmartErrorCode = 0 AndAlso _objSend.LastError2 = 0 Then
-                    _objSend.SmartErrorCode = 10007
-                    _objSend.SmartErrorText = "The WAP push message was not sent"
-                End If
-                If _objSend.SmartErrorCode > 0 Then
-                    _objSend.ReportError(_objSend.SmartErrorCode, _objSend.SmartErrorText, "WapPush.Send", System.DateTime.Now)
-                End If
-            End If
-        Catch ex As Exception
-            _objSMS._logWriter.WriteTimestampedLine("WapPush.Send: " + ex.Message, System.DateTime.Now)
-        Finally
-            objParameters.IsPending = False
-            _objSend.ResponseSignal.Set()
-        End Try
-    End Sub
 
     'Builds the push as octets: WSP push header (content type SI with charset UTF-8), then the WBXML
     'service indication with its href, action, created and si-expires attributes and the text.
-    Private Function _GetPush(ByVal objParameters As SendRequest) As String
-        Dim strText As String = objParameters.Text
-        Dim strURL As String = objParameters.URL
+    Private Function _GetPush(ByVal strText As String, ByVal strURL As String, ByVal Action As WapPushAction, ByVal Created As Date, ByVal Expiry As String) As String
         Dim strToken As String = "0B"
         Dim strPush As String = _Hex("01060403AE81EA02056A0045C6")
 
@@ -238,9 +180,9 @@ Public Class WapPush
             strPush &= _Hex(strToken & "03") & _Octets(strURL) & ChrW(0)
         End If
 
-        strPush &= ChrW(5 + CInt(objParameters.Action))
-        If objParameters.Created <> Nothing Then strPush &= ChrW(&HA) & _Date(objParameters.Created)
-        If objParameters.Expiry.Length > 0 Then strPush &= ChrW(&H10) & _Date(CDate(objParameters.Expiry))
+        strPush &= ChrW(5 + CInt(Action))
+        If Created <> Nothing Then strPush &= ChrW(&HA) & _Date(Created)
+        If Expiry.Length > 0 Then strPush &= ChrW(&H10) & _Date(CDate(Expiry))
 
         Return strPush & _Hex("0103") & _Octets(strText) & _Hex("000101")
     End Function
@@ -271,17 +213,6 @@ Public Class WapPush
     Private Sub _CheckForError()
         _objSMS.RaisePendingException()
     End Sub
-
-    Private Class SendRequest
-        'The launched thread is done when the value of this variable is False.
-        Friend IsPending As Boolean = True
-        Friend Destination, Text, URL, Expiry As String
-        Friend Action As WapPushAction
-        Friend Created As Date
-        Friend _validity, _priority As Integer
-        Friend _acknowledge, _toQueue As Boolean
-        Friend _response As String = ""
-    End Class
 
 End Class
 

@@ -1,7 +1,6 @@
 Option Explicit On 
 
 Imports System.IO
-Imports System.Threading
 Imports SerialDevice
 Imports Resources2
 
@@ -23,9 +22,13 @@ Public Class vCard
     'Will be the SMS object that owns this vCard object.
     Private _objSMS As SMS
 
+    'Will send the vCard to port 9204, from the same port.
+    Private _objPort As PortMessage
+
     Friend Sub New(ByRef SMS_Class As SMS)
         _objSMS = SMS_Class
         _objSend = _objSMS.Engine
+        _objPort = New PortMessage(SMS_Class, "vCard", "vCard", QueueItemKind.VCard, 9204, 9204, 11023, 11024, 11030)
     End Sub
 
     'Assigns (or retrieves) the destination of the vCard object.
@@ -282,79 +285,11 @@ Public Class vCard
         _CheckForError()
     End Sub
 
-    'Waits for the engine, runs the request on a pool thread and returns its result.
-    'A FilePath of Nothing sends the properties, any other value sends that file.
+    'Sends the properties as they are now, or the file when FilePath is not Nothing
     Private Function _Run(ByVal FilePath As String, ByVal Priority As Integer, ByVal ToQueue As Boolean) As String
-        Dim objParameters As New SendRequest With {.Destination = vDestination, .Values = vValues.Clone(), .FilePath = FilePath, _
-            ._validity = _objSend.Index, ._acknowledge = _objSend.DeliveryReportEnabled, ._priority = Priority, ._toQueue = ToQueue}
-
-        ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
-                        New WaitOrTimerCallback(AddressOf _SendTimeout), objParameters, -1, True)
-        Do While objParameters.IsPending
-            Thread.Sleep(1)
-            Call System.Windows.Forms.Application.DoEvents()
-        Loop
-        _CheckForError()
-        Return objParameters._response
+        Dim v() As String = vValues.Clone()
+        Return _objPort.Run(vDestination, Priority, ToQueue, Function() If(FilePath Is Nothing, _GetContents(v), _GetFileContents(FilePath)))
     End Function
-
-    'This sub will send the vCard, or add it to the SMS queue, and keep the response
-    Private Sub _SendTimeout(ByVal state As Object, ByVal timedOut As Boolean)
-        Dim objParameters As SendRequest = DirectCast(state, SendRequest)
-        Dim strContents As String
-        Try
-            _objSend.ReportPendingError()
-
-            'Validate the license if it has not been validated yet
-            If Not _objSend.LicenseValidated Then
-                _objSend.License.ValidateLicense(True)
-            End If
-
-            If _objSend.BaseTag = _objSend.BlockedAddress OrElse _objSend.BaseTag = _objSend.DisabledStatus Then
-                _objSend.ReportError(11023, "Sending vCards is not allowed", "vCard.Send", System.DateTime.Now)
-                Exit Sub
-            End If
-
-            If objParameters.Destination.Length <= 0 Then
-                _objSend.ReportError(11024, "No destination number", "vCard.Send", System.DateTime.Now)
-                Exit Sub
-            End If
-
-            If objParameters.FilePath Is Nothing Then
-                strContents = _GetContents(objParameters.Values)
-            Else
-                strContents = _GetFileContents(objParameters.FilePath)
-            End If
-
-            'An empty content has already been reported
-            If strContents.Length <= 0 Then Exit Sub
-
-            'vCards go to port 9204, from the same port
-            If objParameters._toQueue Then
-                objParameters._response = _objSMS.objQueue.EnqueueSmartMessage(objParameters.Destination, strContents, _
-                    objParameters._priority, objParameters._acknowledge, objParameters._validity, 9204, 9204, QueueItemKind.VCard)
-                Exit Sub
-            End If
-
-            objParameters._response = _objSend.SendSmartMessage(strContents, objParameters.Destination, _
-                objParameters._validity, objParameters._acknowledge, 9204, 9204)
-
-            If objParameters._response.Length <= 0 Then
-                If _objSend.SmartErrorCode = 0 AndAlso _objSend.LastError2 = 0 Then
-                    _objSend.SmartErrorCode = 11030
-                    _objSend.SmartErrorText = "The vCard was not sent"
-                End If
-                If _objSend.SmartErrorCode > 0 Then
-                    _objSend.ReportError(_objSend.SmartErrorCode, _objSend.SmartErrorText, "vCard.Send", System.DateTime.Now)
-                End If
-            End If
-        Catch ex As Exception
-            _objSMS._logWriter.WriteTimestampedLine("vCard.Send: " + ex.Message, System.DateTime.Now)
-        Finally
-            objParameters.IsPending = False
-            _objSend.ResponseSignal.Set()
-        End Try
-    End Sub
 
     'Builds the vCard 2.1 text from the properties; the name is required
     Private Function _GetContents(ByVal v() As String) As String
@@ -420,16 +355,6 @@ Public Class vCard
     Private Sub _CheckForError()
         _objSMS.RaisePendingException()
     End Sub
-
-    Private Class SendRequest
-        'The launched thread is done when the value of this variable is False.
-        Friend IsPending As Boolean = True
-        Friend Destination, FilePath As String
-        Friend Values() As String
-        Friend _validity, _priority As Integer
-        Friend _acknowledge, _toQueue As Boolean
-        Friend _response As String = ""
-    End Class
 
 End Class
 
