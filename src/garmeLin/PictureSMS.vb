@@ -56,12 +56,7 @@ Public Class PictureSMS
         End Get
         Set(ByVal Value As String)
             _objSend.ReportPendingError()
-            If Value Is Nothing Then Value = ""
-            vDestination = Value.Trim()
-            If vDestination.Length = 0 OrElse (Not _objSend.IsPrefixedNumber(vDestination) AndAlso Not _objSend.IsNumber(vDestination)) Then
-                vDestination = ""
-                _objSend.ReportError(12001, "Invalid destination number", "PictureSMS.Destination", System.DateTime.Now)
-            End If
+            vDestination = _objPort._CheckDestination(Value, 12001)
             _CheckForError()
         End Set
     End Property

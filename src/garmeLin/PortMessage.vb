@@ -27,6 +27,17 @@ Friend Class PortMessage
         _refusedCode = RefusedCode : _noDestinationCode = NoDestinationCode : _notSentCode = NotSentCode
     End Sub
 
+    'The trimmed destination number, or "" with Code recorded when it is no number.
+    Friend Function _CheckDestination(ByVal Value As String, ByVal Code As Integer) As String
+        If Value Is Nothing Then Value = ""
+        Value = Value.Trim()
+        If Value.Length = 0 OrElse (Not _objSend.IsPrefixedNumber(Value) AndAlso Not _objSend.IsNumber(Value)) Then
+            _objSend.ReportError(Code, "Invalid destination number", _name & ".Destination", System.DateTime.Now)
+            Return ""
+        End If
+        Return Value
+    End Function
+
     'Waits for the engine, runs the request on a pool thread and returns its result.
     'Payload builds the message there, after the checks; an empty one has already been reported.
     Friend Function Run(ByVal Destination As String, ByVal Priority As Integer, ByVal ToQueue As Boolean, ByVal Payload As Func(Of String)) As String

@@ -42,12 +42,7 @@ Public Class WapPush
         End Get
         Set(ByVal Value As String)
             _objSend.ReportPendingError()
-            If Value Is Nothing Then Value = ""
-            vDestination = Value.Trim()
-            If vDestination.Length = 0 OrElse (Not _objSend.IsPrefixedNumber(vDestination) AndAlso Not _objSend.IsNumber(vDestination)) Then
-                vDestination = ""
-                _objSend.ReportError(10001, "Invalid destination number", "WapPush.Destination", System.DateTime.Now)
-            End If
+            vDestination = _objPort._CheckDestination(Value, 10001)
             _CheckForError()
         End Set
     End Property
