@@ -2,7 +2,7 @@
 ' 127.0.0.1 and is used as the HTTP proxy (WebRequest.DefaultWebProxy or http_proxy), so it answers the hosts
 ' SerialModem.4.vb names by the requested host and path. The public-IP pages echo the caller's address; the
 ' mWebservice.asmx account/credit service answers from its small State: no credit, no update, no signal
-' until a test sets State or calls GET /admin?credits=N&signal=N&updates=N; ValidateAccount (licence check) always refuses.
+' until a test's own code sets State; ValidateAccount (licence check) always refuses.
 ' A TcpListener, not HttpListener: Mono's HttpListener answers proxy-form requests only when bound to all addresses.
 ' Run alone: mono WebStandIn.exe [port]   (default 8089)
 Imports System.IO
@@ -43,7 +43,7 @@ Public Class WebStandIn
             Try
                 Dim stream As NetworkStream = client.GetStream()
                 Dim reader As New StreamReader(stream)
-                ' Proxy form: "GET http://host/path HTTP/1.1"; the admin path comes as "GET /admin?... HTTP/1.1".
+                ' Proxy form: "GET http://host/path HTTP/1.1".
                 Dim target As New Uri(New Uri("http://127.0.0.1/"), reader.ReadLine().Split(" "c)(1))
                 Do While reader.ReadLine() <> ""
                 Loop
@@ -72,11 +72,6 @@ Public Class WebStandIn
             Case Service & "ValidateAccount" : Return "refused"
             Case Service & "GetLastSignalStrength" : Return State("signal") & "-integer"
             Case Service & "CheckAvailableCredits" : Return State("credits") & "-N-string"
-            Case "127.0.0.1/admin"
-                For Each pair As String In target.Query.TrimStart("?"c).Split("&"c)
-                    State(pair.Split("="c)(0)) = CInt(pair.Split("="c)(1))
-                Next
-                Return "ok"
         End Select
         Return Nothing
     End Function
