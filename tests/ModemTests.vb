@@ -12,6 +12,15 @@ Public Class ModemTests
         End Using
     End Sub
 
+    ' ClosePort configures a fresh port, which goes on without Mono's missing threshold.
+    <Fact>
+    Public Sub DisconnectSucceedsWithNothingConnected()
+        Using sms As New SMS()
+            Assert.True(sms.Disconnect())
+            Assert.Equal(0L, sms.ErrorCode)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ModemReadsAndSmscSetReturnEmptyWithTheConnectError()
         Using sms As New SMS()

@@ -244,11 +244,7 @@ Namespace SerialDevice
             FillCodeToSymbol()
             _portName = "COM1" : _baudRate = 9600 : _parity = Parity.None : _dataBits = 8 : _stopBits = StopBits.One : _handshake = Handshake.None
             objComm = New SerialPort
-            Try
-                ConfigurePort()
-            Catch ex As NotImplementedException
-                ' Mono's SerialPort has no ReceivedBytesThreshold
-            End Try
+            ConfigurePort()
             AddHandler objComm.DataReceived, AddressOf OnDataReceived
             Version = FileVersionInfo.GetVersionInfo(Reflection.Assembly.GetExecutingAssembly.Location)
             _messageText = IO.Path.GetDirectoryName(Version.FileName)
@@ -287,7 +283,11 @@ Namespace SerialDevice
             objComm.WriteTimeout = WriteTimeoutMs
             ' A threshold of 1 raises DataReceived for every byte that arrives, so the handler
             ' must cope with partial lines.
-            objComm.ReceivedBytesThreshold = ReceivedThreshold
+            Try
+                objComm.ReceivedBytesThreshold = ReceivedThreshold
+            Catch ex As NotImplementedException
+                ' Mono's SerialPort has no ReceivedBytesThreshold
+            End Try
             ' ReadLine splits on LF only; a CR sent before it stays at the end of the returned
             ' line.
             objComm.NewLine = TERMINATION_CHARACTER
