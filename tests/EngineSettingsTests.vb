@@ -77,6 +77,24 @@ Public Class EngineSettingsTests
         Directory.Delete(dir)
     End Sub
 
+    ' A log line that waits out the lock timeout is still written, and the call returns.
+    <Fact>
+    Public Sub LogLineIsWrittenAfterTheLockTimeout()
+        Dim file = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Using sms As New SMS()
+            Dim log = sms.Engine.Logger
+            log.SetFilePath(file)
+            log.SetLevel(2)
+            sms.Engine._lockTimeout = 10
+            Dim held = log.GetType().GetField("myCollection", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(log)
+            SyncLock held
+                Threading.Tasks.Task.Run(Sub() log.WriteTimestampedLine("line", Date.Now)).Wait()
+            End SyncLock
+        End Using
+        Assert.Single(IO.File.ReadAllLines(file & ".mdf.derr"))
+        IO.File.Delete(file & ".mdf.derr")
+    End Sub
+
     <Theory>
     <InlineData("", "", "", 0)>
     <InlineData("ACME", "", "", 9009)>

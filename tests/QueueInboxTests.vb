@@ -82,6 +82,29 @@ Public Class QueueInboxTests
         End Using
     End Sub
 
+    ' A later start moves a derived end along with it instead of being refused.
+    <Fact>
+    Public Sub VCalendarStartMovesPastItsDerivedEnd()
+        Using gsm As New SMS()
+            Dim cal As vCalendar = gsm.vCalendar()
+            cal.StartDateTime = New Date(2027, 1, 1, 9, 0, 0)
+            cal.StartDateTime = New Date(2027, 1, 1, 11, 0, 0)
+            Assert.Equal(0L, gsm.ErrorCode)
+            Assert.Equal(New Date(2027, 1, 1, 11, 0, 0), cal.StartDateTime)
+        End Using
+    End Sub
+
+    ' Read records are keyed by their memory slot as text, not by their position.
+    <Fact>
+    Public Sub ReadRecordIsFoundAndRemovedByItsSlot()
+        Using gsm As New SMS()
+            gsm._simStore.AddQueuedMessage(7, 0, Number, "Hi", Date.Now, "", 0, "", 0, 1, 1)
+            Assert.Equal("Hi", gsm._simStore.GetQueuedMessage(7).Text)
+            gsm._simStore.RemoveItem(7)
+            Assert.Equal(0L, gsm._simStore.GetQueueCount())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub InboxIndexOutOfRangeAndRefreshWithoutModem()
         Using gsm As New SMS()

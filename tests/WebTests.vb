@@ -63,7 +63,7 @@ Public Class WebTests
         Using sms As New SMS()
             Assert.False(sms.SendUSSD("*100#"))
             Assert.Equal(0L, sms.ErrorCode)
-            Assert.True(sms.CancelUSSDSession())
+            Assert.False(sms.CancelUSSDSession())
         End Using
     End Sub
 

@@ -31,8 +31,8 @@ Namespace Diagnostics2
         Friend Sub SetFilePath(ByVal pFilename As String)
             Dim tempName As String = strFilename
             ' myCollection serves only as the lock object. The wait for it is bounded by
-            ' _lockTimeout.
-            Threading.Monitor.TryEnter(myCollection, myGsm._lockTimeout)
+            ' _lockTimeout; after a timeout the body runs without it and nothing is released.
+            Dim lockTaken As Boolean = Threading.Monitor.TryEnter(myCollection, myGsm._lockTimeout)
             ' A Nothing name throws here, and the previous name is restored.
             Try
                 ' EndsWith is case-sensitive, so "queue" becomes "queue.mdf" but "queue.MDF"
@@ -47,12 +47,12 @@ Namespace Diagnostics2
                 strFilename = tempName
                 myGsm.ReportError(9007, "cQueueSMS.QueueFileName: " & ex.Message, "cQueueSMS.QueueFileName: ", System.DateTime.Now)
             Finally
-                Threading.Monitor.Exit(myCollection)
+                If lockTaken Then Threading.Monitor.Exit(myCollection)
             End Try
         End Sub
 
         Friend Function CountLines() As Long
-            Threading.Monitor.TryEnter(myCollection, myGsm._lockTimeout)
+            Dim lockTaken As Boolean = Threading.Monitor.TryEnter(myCollection, myGsm._lockTimeout)
             Try
                 ' The upper bound plus 1 is the line count, so an empty file gives 0. A missing or
                 ' unreadable file is reported as 9004, and the function then returns 0.
@@ -60,7 +60,7 @@ Namespace Diagnostics2
             Catch ex As System.Exception
                 myGsm.ReportError(9004, "cQueueSMS.CheckGSMQueue Fehler: " & ex.Message, "Queue konnte nicht gelesen werden", System.DateTime.Now)
             Finally
-                Threading.Monitor.Exit(myCollection)
+                If lockTaken Then Threading.Monitor.Exit(myCollection)
             End Try
         End Function
 
@@ -70,7 +70,7 @@ Namespace Diagnostics2
             ' Whitespace-only text is skipped. Nothing throws here, outside the Try.
             If Quote.Trim.Length <= 0 Then Exit Sub
             Dim QuoteString As String = ""
-            Threading.Monitor.TryEnter(myCollection, myGsm._lockTimeout)
+            Dim lockTaken As Boolean = Threading.Monitor.TryEnter(myCollection, myGsm._lockTimeout)
             ' CR is dropped and LF becomes a space so that each entry stays on one line:
             ' "Hi\r\nthere" becomes "Hi there". "HH:mm,ss" puts the seconds in their own comma
             ' field. The text may hold further commas, so only the first three commas separate
@@ -84,7 +84,7 @@ Namespace Diagnostics2
                 dblQueueNr = 0
                 myGsm.ReportError(9005, "cQueueSMS.SendtoGSMQueue: " & ex.Message, "cQueueSMS.SendtoGSMQueue: ", System.DateTime.Now)
             Finally
-                Threading.Monitor.Exit(myCollection)
+                If lockTaken Then Threading.Monitor.Exit(myCollection)
             End Try
         End Sub
 
@@ -93,7 +93,7 @@ Namespace Diagnostics2
 
             If Quote.Trim.Length <= 0 Then Exit Sub
             Dim QuoteString As String = ""
-            Threading.Monitor.TryEnter(myCollection, myGsm._lockTimeout)
+            Dim lockTaken As Boolean = Threading.Monitor.TryEnter(myCollection, myGsm._lockTimeout)
             ' Breaks are written as the literal text "Chr(13)" and "Chr(10)". This keeps one line
             ' per entry while still showing where the breaks were.
             Try
@@ -105,7 +105,7 @@ Namespace Diagnostics2
                 dblQueueNr = 0
                 myGsm.ReportError(9005, "cQueueSMS.SendToGSMErrorQueue: " & ex.Message, "cQueueSMS.SendToGSMErrorQueue: ", System.DateTime.Now)
             Finally
-                Threading.Monitor.Exit(myCollection)
+                If lockTaken Then Threading.Monitor.Exit(myCollection)
             End Try
         End Sub
 
@@ -120,7 +120,7 @@ Namespace Diagnostics2
             Dim AllLines() As String
             Dim strFile As String = ""
             Dim strTemp As String = ""
-            Threading.Monitor.TryEnter(myCollection, myGsm._lockTimeout)
+            Dim lockTaken As Boolean = Threading.Monitor.TryEnter(myCollection, myGsm._lockTimeout)
 
             TrimLog = False
 
@@ -153,7 +153,7 @@ Namespace Diagnostics2
             Catch ex As System.Exception
                 myGsm.ReportError(9006, "cQueueSMS.DelLines: " & ex.Message, "cQueueSMS.DelLines: ", System.DateTime.Now)
             Finally
-                Threading.Monitor.Exit(myCollection)
+                If lockTaken Then Threading.Monitor.Exit(myCollection)
             End Try
         End Function
 

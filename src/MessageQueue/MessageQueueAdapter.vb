@@ -55,7 +55,7 @@ Namespace MessageQueue
 
 		Friend Sub RemoveItem(ByVal ID As Integer)
 			Try
-				myGsm._pendingCommands.Remove(ID)
+				myGsm._pendingCommands.Remove(ID.ToString)
 			Catch ex As System.Exception
 				myGsm.Logger.WriteTimestampedLine("Gsm_SendPinCode: " & ex.Message, System.DateTime.Now)
 			End Try
@@ -65,7 +65,7 @@ Namespace MessageQueue
 			Dim q1 As MessageRecords.MessageRecord = Nothing
 			Try
 				' Returns Nothing when the lookup or the cast fails.
-				q1 = CType(myGsm._pendingCommands(ID), MessageRecords.MessageRecord)
+				q1 = CType(myGsm._pendingCommands(ID.ToString), MessageRecords.MessageRecord)
 			Catch ex As System.Exception
                 myGsm.Logger.WriteTimestampedLine("iD1SendQueue.GetRandomPincode: " & ex.Message, System.DateTime.Now)
 			End Try

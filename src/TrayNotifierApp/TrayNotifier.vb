@@ -150,6 +150,7 @@ Namespace TrayNotifierApp
                 ' The item fields are WithEvents, so assigning new items moves the Handles clauses
                 ' onto them and the menu clicks keep working.
                 ctxMenu = New ContextMenuStrip(components)
+                Dim oldIcon As Icon = trayIcon
                 trayIcon = New Icon(System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(Resources2.StringTable.GetString(50020)))
                 ctxiAbout = New ToolStripMenuItem(Resources2.StringTable.GetString(50062))
                 ctxiSeparator = New ToolStripSeparator()
@@ -186,6 +187,8 @@ Namespace TrayNotifierApp
                                                                                  ctxiWhatsThis})
 
                 ntiSysTray.Icon = trayIcon
+                ' The replaced icon is no longer shown, so its handle is released.
+                If oldIcon IsNot Nothing Then oldIcon.Dispose()
                 If showFolders = True Then
                     ntiSysTray.Text = versionInfo.ProductName & Resources2.StringTable.GetString(50204)
                 Else
@@ -308,6 +311,7 @@ Namespace TrayNotifierApp
                         versionInfo = Nothing
                     End If
                     If Not trayIcon Is Nothing Then
+                        trayIcon.Dispose()
                         trayIcon = Nothing
                     End If
                     If Not ctxiAbout Is Nothing Then

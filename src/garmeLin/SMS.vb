@@ -1566,7 +1566,7 @@ Salida:     Me.RaisePendingException()
 
         Me.RaisePendingException()
 
-        Return (True)
+        Return (llave)
 
     End Function
 

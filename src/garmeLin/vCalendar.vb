@@ -100,10 +100,10 @@ Partial Public Class vCalendar
                     vStartDateTime = Nothing
                     _objSend.ReportError(8029, StringTable.GetString(132992), StringTable.GetString(133054), System.DateTime.Now)
                 Else
-                    ' With an end already set, DateDiff's minute count from the new start to that
+                    ' With an explicit end set, DateDiff's minute count from the new start to that
                     ' end must be above zero. Otherwise the start is cleared, not kept, and error
-                    ' 8028 is logged.
-                    If vEndDateTime <> Nothing Then
+                    ' 8028 is logged. A derived end follows the start in the recalculation below.
+                    If vEndDateTime <> Nothing AndAlso Not vAutoCalculateEndDateTime Then
                         If DateDiff(DateInterval.Minute, Value, vEndDateTime) > 0 Then
                             vStartDateTime = Value
                         Else
@@ -114,8 +114,9 @@ Partial Public Class vCalendar
                                                 System.DateTime.Now)
                         End If
                     Else
-                        ' With no end yet, any start is accepted. If auto-calculation is on, the
-                        ' recalculation below then derives the end from the duration.
+                        ' With no end yet, or a derived one, any start is accepted. If
+                        ' auto-calculation is on, the recalculation below then derives the end from
+                        ' the duration.
                         vStartDateTime = Value
                     End If
                 End If
