@@ -356,7 +356,7 @@ Partial Friend Class SerialModem
                         timeZone = timeZone & offsetHours & Resources2.StringTable.GetString(45044) & offsetRest
                     End If
 
-                    timeStampText = WeekdayName(Weekday(timeStamp, FirstDayOfWeek.Sunday), True, FirstDayOfWeek.System) _
+                    timeStampText = WeekdayName(Weekday(timeStamp, FirstDayOfWeek.Sunday), True, FirstDayOfWeek.Sunday) _
                         & Resources2.StringTable.GetString(45050) _
                         & dayText _
                         & Resources2.StringTable.GetString(45058) _
@@ -423,6 +423,8 @@ Partial Friend Class SerialModem
 
                     Else
                         textLength = userDataLength
+                        ' A message without a header is whole; no part data from an earlier entry.
+                        referenceNumber = 0 : totalParts = 1 : sequenceNumber = 1
                     End If
 
                     If encoding = 16 Then

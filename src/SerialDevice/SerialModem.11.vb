@@ -329,13 +329,15 @@ StringTable.GetString(46898) Then
                         ' 0 Short message received by SME
                         ' 1 forwarded, but status unknown
                         ' 2 replaced
-                        ' 32 - 63 Permanent Error, SC is not making any more transfer attempts
-                        ' 64 - 95 Temporary error, SC still trying to transfer SM
+                        ' 32 - 63 Temporary error, SC still trying to transfer SM
+                        ' 64 - 95 Permanent Error, SC is not making any more transfer attempts
                         ' 96 - 127 Temporary error, SC is not making any more transfer attempts
                         '-----------------------------------------------------
 
-                        If status >= &H3 AndAlso status <= &H3F Then Exit Sub
-                        If status >= &H60 AndAlso status <= &HFF Then Exit Sub
+                        ' A report that is not final yet, or reserved, is skipped and the next one
+                        ' is taken.
+                        If status >= &H3 AndAlso status <= &H3F Then Continue While
+                        If status >= &H80 AndAlso status <= &HFF Then Continue While
 
                         ' set status
                         If status >= &H0 AndAlso status <= &H2 Then

@@ -352,16 +352,15 @@ Partial Friend Class SerialModem
                         statusHex = Left(pdu, 2)
                         ''------------------------------------------------------------------------------
                         status = ParseHex(statusHex)
-                        ' Exit Sub here leaves the whole drain loop, not just this reply. Later
-                        ' queued replies stay in UssdSessions until the next call, and the Finally
-                        ' still sets ReceiveFinished.
+                        ' A report that is not final yet (3 to 63) or reserved (128 to 255) is
+                        ' skipped, and the loop goes on with the next queued reply.
                         If status >= 3 AndAlso status <= 63 Then
-                            Exit Sub
-                        ElseIf status >= 96 AndAlso status <= 255 Then
-                            Exit Sub
+                            Continue Do
+                        ElseIf status >= 128 AndAlso status <= 255 Then
+                            Continue Do
                         Else
-                            ' Only statuses 0 to 2 count as delivered. Statuses 64 to 95 still
-                            ' raise a report, with delivered set to False.
+                            ' Only statuses 0 to 2 count as delivered. The final errors, 64 to
+                            ' 127, raise a report with delivered set to False.
                             If status >= 0 AndAlso
                                status <= 2 Then
                                 delivered = True

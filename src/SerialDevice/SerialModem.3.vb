@@ -125,9 +125,10 @@ Namespace SerialDevice
                         received = stringBuilder.ToString()
                         If received.Trim().Length > 0 Then
 
-                            ' Only data holding one of the seven tags is split and sorted. Any
-                            ' other text is left whole in received and goes to Prefix below.
-                            If received.ToUpper().Trim().Contains("#UPDREKVTU#") OrElse received.ToUpper().Trim().Contains("#UPDQLCCIU#") OrElse received.ToUpper().Trim().Contains("#UPDQLCVTU#") OrElse received.ToUpper().Trim().Contains("#UPRCVTU#") OrElse received.ToUpper().Trim().Contains("#UPDRCL#") OrElse received.ToUpper().Trim().Contains("#ACK_QLC#") OrElse received.ToUpper().Trim().Contains("#UPDRCVTU#") Then
+                            ' Only data holding one of the seven tags, or continuing a pending
+                            ' numeric reply, is split and sorted. Any other text is left whole in
+                            ' received and goes to Prefix below.
+                            If Not String.IsNullOrEmpty(_responseBuffer.Suffix) OrElse received.ToUpper().Trim().Contains("#UPDREKVTU#") OrElse received.ToUpper().Trim().Contains("#UPDQLCCIU#") OrElse received.ToUpper().Trim().Contains("#UPDQLCVTU#") OrElse received.ToUpper().Trim().Contains("#UPRCVTU#") OrElse received.ToUpper().Trim().Contains("#UPDRCL#") OrElse received.ToUpper().Trim().Contains("#ACK_QLC#") OrElse received.ToUpper().Trim().Contains("#UPDRCVTU#") Then
 
                                 ' Frames are separated by "####". RemoveEmptyEntries drops the
                                 ' empty pieces that back-to-back separators would leave.
@@ -263,6 +264,10 @@ Namespace SerialDevice
                                                 End If
 
                                             End With
+
+                                        ElseIf parts(index).ToUpper().Trim().StartsWith("#UPRCVTU#") OrElse parts(index).ToUpper().Trim().StartsWith("#UPDRCVTU#") Then
+                                            ' No queue takes these frames, so they stay as leftover text.
+                                            received = If(received.Length <= 0, parts(index), String.Concat(received, "####", parts(index)))
 
                                         End If
 

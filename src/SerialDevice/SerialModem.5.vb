@@ -232,9 +232,9 @@ Namespace SerialDevice
 
                 End If
 
-                ' The mode reductions apply only when splitting. A text that fits one frame gets
-                ' the full capacity back.
-                If text.Length <= singleLength Then
+                ' The mode reductions apply only when splitting. A text that fits one frame,
+                ' with the suffix modes 0 to 2 append to it, gets the full capacity back.
+                If text.Length <= singleLength - If(sendMode < 3, suffix.Length, 0) Then
 
                     chunkLength = singleLength
 
@@ -245,8 +245,9 @@ Namespace SerialDevice
                 partKey = 1
 
                 ' Mid is 1-based, hence index + 1. The index advances by the trimmed chunk length,
-                ' so trimmed characters open the next chunk. An empty text still yields one empty
-                ' part, so partCount is at least 1.
+                ' so trimmed characters open the next chunk; a chunk that trims to nothing is
+                ' passed over whole. An empty text still yields one empty part, so partCount is at
+                ' least 1.
                 Do While Not splitDone
 
                     chunk = Mid(text, index + 1, chunkLength)
@@ -256,7 +257,7 @@ Namespace SerialDevice
                     ' the send loop.
                     parts.Add(chunk, partKey.ToString(), Nothing, Nothing)
 
-                    index = index + chunk.Length
+                    index = index + If(chunk.Length > 0, chunk.Length, chunkLength)
                     partKey = partKey + 1
 
                     If index >= text.Length Then splitDone = True

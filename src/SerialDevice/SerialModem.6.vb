@@ -118,13 +118,13 @@ Namespace SerialDevice
                 pdu = Right(pdu, (pdu.Length - 2))
 
                 ' The second char of the first octet's bit string is the user data header flag.
-                ' The last two chars choose the branch: "01" is read as an incoming text and "10"
+                ' The last two chars choose the branch: "00" is read as an incoming text and "10"
                 ' as a status report.
                 firstOctetBits = MapToCodes(firstOctet)
                 udhiFlag = Mid(firstOctetBits, 2, 1)
                 messageType = Mid(firstOctetBits, 7, 2)
 
-                If messageType = "01" Then
+                If messageType = "00" Then
                     ' The address length counts digits, not octets. An odd count is rounded up to
                     ' cover the F pad, so 11 digits take 12 chars.
                     addressLength = CInt(ParseHex(Left(pdu, 2)))
@@ -215,7 +215,7 @@ Namespace SerialDevice
                     sentTime = DateSerial(CInt("20" & yearText), CInt(monthText), CInt(dayText))
                     ' The time of day is added as seconds. For example, 13:45:30 adds 49530.
                     sentTime = DateAdd(DateInterval.Second, CLng(hourText) * (3600) + CLng(minuteText) * (60) + CLng(secondText), sentTime)
-                    If Mid(MapToCodes(Mid(timestamp, 13, 2)), 1, 1) = "+" Then
+                    If Mid(MapToCodes(Mid(timestamp, 13, 2)), 1, 1) = "0" Then
                         Try
                             ' The zone counts quarter hours, so "08" gives 120 minutes. If it
                             ' cannot be parsed, the zone becomes 0.
@@ -251,7 +251,7 @@ Namespace SerialDevice
 
                     ' The text form is weekday, day, month abbreviation, two digit year, time and
                     ' zone. The weekday and month names follow the current culture.
-                    sentTimeText = WeekdayName(Weekday(sentTime, FirstDayOfWeek.Sunday), True, FirstDayOfWeek.System) & ", " &
+                    sentTimeText = WeekdayName(Weekday(sentTime, FirstDayOfWeek.Sunday), True, FirstDayOfWeek.Sunday) & ", " &
                         dayText & " " & MonthName(CInt(monthText), True) & ", " & yearText & " " & hourText & ":" & minuteText & ":" & secondText & " " & zoneText
 
                     pdu = Right(pdu, (pdu.Length - 14))
@@ -345,7 +345,7 @@ Namespace SerialDevice
                     addressType = Left(pdu, 2)
                     pdu = Right(pdu, (pdu.Length - 2))
                     address = Left(pdu, addressLength)
-                    If addressType = "91" Then
+                    If Mid(addressType, 1, 1) = StringTable.GetString(27876) Then
                         address = DecodeFrame(address, 7, "+", addressLength)
                     Else
                         address = SwapCharPairs(address)
@@ -373,7 +373,7 @@ Namespace SerialDevice
 
                     sentTime = DateSerial(CInt("20" & yearText), CInt(monthText), CInt(dayText))
                     sentTime = DateAdd("S", CLng(hourText) * (3600) + CLng(minuteText) * (60) + CLng(secondText), sentTime)
-                    If Mid(MapToCodes(zoneDigits), 1, 1) = "+" Then
+                    If Mid(MapToCodes(zoneDigits), 1, 1) = "0" Then
                         Try
                             centreZoneMinutes = CLng(zoneDigits) * 15
                         Catch ex As Exception
@@ -405,7 +405,7 @@ Namespace SerialDevice
                     dischargeTime = DateSerial(CInt("20" & dischargeYear), CInt(dischargeMonth), CInt(dischargeDay))
                     dischargeTime = DateAdd("S", CLng(dischargeHour) * (3600) + CLng(dischargeMinute) * (60) + CLng(dischargeSecond), dischargeTime)
 
-                    If Mid(MapToCodes(dischargeZone), 1, 1) = "+" Then
+                    If Mid(MapToCodes(dischargeZone), 1, 1) = "0" Then
                         Try
                             dischargeZoneMinutes = CLng(dischargeZone) * 15
                         Catch ex As Exception
@@ -426,10 +426,10 @@ Namespace SerialDevice
                     statusHex = Left(pdu, 2)
                     status = ParseHex(statusHex)
 
-                    ' Status values 0x03 to 0x3F and 0x60 to 0xFF are logged even when
-                    ' logUnsupported is False, and they return False. Values 0x40 to 0x5F are kept
-                    ' as a not delivered report.
-                    If status >= &H3 AndAlso status <= &H3F OrElse status >= &H60 AndAlso status <= &HFF Then
+                    ' Status values 0x03 to 0x3F and 0x80 to 0xFF are logged even when
+                    ' logUnsupported is False, and they return False. The final errors 0x40 to
+                    ' 0x7F are kept as a not delivered report.
+                    If status >= &H3 AndAlso status <= &H3F OrElse status >= &H80 AndAlso status <= &HFF Then
                         Logger.WriteTimestampedLine("Receive DELIVERY REPORT for " & messageIndex.ToString & " , but doesn't support", DateTime.Now)
                         result = False
                         GoTo label_fin

@@ -113,11 +113,11 @@ Namespace SerialDevice
                         bitText = quotient.ToString & lastBit & higherBits
 
                         If negative = True Then
-                            Do Until bitText.Length Mod 4 = 0
+                            Do Until bitText.Length Mod 4 = 0 AndAlso bitText.Length >= width
                                 bitText = StringTable.GetString(28454) & bitText
                             Loop
 
-                            inverted = bitText
+                            inverted = ""
                             For i = 1 To bitText.Length
                                 If Mid(bitText, i, 1) = StringTable.GetString(28460) Then
                                     inverted &= StringTable.GetString(28466)

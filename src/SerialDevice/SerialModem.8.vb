@@ -53,11 +53,12 @@ Namespace SerialDevice
 #Region "Send and await status"
         <MethodImplAttribute(MethodImplOptions.NoInlining)> _
         Private Sub SendAndAwaitStatus(ByVal e As Object, ByVal timedOut As Boolean)
-            If StringTable.GetFlag(68) Then Exit Sub
-
             With DirectCast(e, DecodeRequest)
+                Dim sameMode As Boolean = True
                 Try
-                    Dim sameMode As Boolean = True
+                    ' Exiting here still runs Finally, so the waiters are released.
+                    If StringTable.GetFlag(68) Then Exit Sub
+
                     ' Switches mode only when .Text differs from .Tag, ignoring case. The original
                     ' mode is restored below only in that case.
                     If String.Compare(.Text, .Tag, True) <> 0 Then
@@ -93,7 +94,8 @@ Namespace SerialDevice
                         SelectMode(.Tag)
                     End If
                 Catch ex As Exception
-
+                    ' A failed query still switches back to the original mode.
+                    If sameMode = False Then SelectMode(.Tag)
                 Finally
                     'Set Wait Accepted
                     .CompletedSignal.Set()

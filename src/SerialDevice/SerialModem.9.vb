@@ -369,7 +369,7 @@ Partial Friend Class SerialModem
                     End If
 
                     Dim dateParts As String() = {
-                        WeekdayName(Weekday(sentTime, FirstDayOfWeek.Sunday), True, FirstDayOfWeek.System) _
+                        WeekdayName(Weekday(sentTime, FirstDayOfWeek.Sunday), True, FirstDayOfWeek.Sunday) _
                         , StringTable.GetString(43650) _
                         , dayText _
                         , StringTable.GetString(43658) _
@@ -422,6 +422,8 @@ Partial Friend Class SerialModem
 
                     Else
                         textLength = dataLength
+                        ' A message without a header is whole; no part data from an earlier entry.
+                        referenceNumber = 0 : totalParts = 1 : partNumber = 1
                     End If
 
                     If encodingBits = 16 Then
