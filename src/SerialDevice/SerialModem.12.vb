@@ -485,9 +485,9 @@ Partial Friend Class SerialModem
                             ' Drops the first and last character of the text. Text shorter than
                             ' two characters makes Mid throw, and the reply is logged and skipped.
                             encodedText = Mid(encodedText, 2, encodedText.Length - 2)
-                            If IsNumeric(parts.GetUpperBound(0)) = False Then
+                            If IsNumeric(parts(parts.GetUpperBound(0))) = False Then
                                 Logger.WriteTimestampedLine(StringTable.GetString(48066), Date.Now)
-                                Exit Sub
+                                Continue Do
                             End If
                             ' The decimal scheme value becomes two hex digits, then a bit string
                             ' read as four two-character groups.

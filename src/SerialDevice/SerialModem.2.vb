@@ -93,6 +93,8 @@ Partial Friend Class SerialModem
                                 StringTable.GetString(1258), Date.Now)
                 Return False
             Catch ex As Exception
+                ReportError(1008, StringTable.GetString(1068) & objComm.PortName & StringTable.GetString(1122) & ex.Message, StringTable.GetString(1132), Date.Now)
+                Return False
             End Try
             Try
                 objComm.DiscardOutBuffer()
@@ -486,6 +488,8 @@ Partial Friend Class SerialModem
                 IsBusy = False
                 ReportError(1013, StringTable.GetString(3610) & ex3.Message, StringTable.GetString(3694), Date.Now)
             Catch ex As Exception
+                IsBusy = False
+                ReportError(1012, StringTable.GetString(3496) & ex.Message, StringTable.GetString(3592), Date.Now)
             Finally
                 ' Stamped in UTC even when the write failed, so the next command is paced from
                 ' this attempt too.
