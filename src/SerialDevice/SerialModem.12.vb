@@ -352,8 +352,8 @@ Partial Friend Class SerialModem
                         statusHex = Left(pdu, 2)
                         ''------------------------------------------------------------------------------
                         status = ParseHex(statusHex)
-                        ' A report that is not final yet (3 to 63) or reserved (128 to 255) is
-                        ' skipped, and the loop goes on with the next queued reply.
+                        ' A reserved or not yet final status (3 to 63, 128 to 255) skips this
+                        ' report, and the loop goes on with the next queued reply.
                         If status >= 3 AndAlso status <= 63 Then
                             Continue Do
                         ElseIf status >= 128 AndAlso status <= 255 Then
