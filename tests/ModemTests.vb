@@ -21,6 +21,15 @@ Public Class ModemTests
         End Using
     End Sub
 
+    ' The port waits to be opened with RTS (for handshakes other than RTS) and DTR raised.
+    <Fact>
+    Public Sub PortIsConfiguredWithRtsAndDtrRaised()
+        Using sms As New SMS()
+            Assert.True(sms.Engine.objComm.RtsEnable)
+            Assert.True(sms.Engine.objComm.DtrEnable)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ModemReadsAndSmscSetReturnEmptyWithTheConnectError()
         Using sms As New SMS()

@@ -119,8 +119,9 @@ Partial Friend Class SerialModem
                                     Date.Now)
                     Return False
                 End If
-                ' The port settles for 500 ms before RTS and DTR are raised, then waits another
-                ' 500 ms before the first command.
+                ' The port settles for 500 ms before RTS and DTR are raised (again, as ConfigurePort
+                ' set them unless FlowControl lowered them since), then waits another 500 ms before
+                ' the first command.
                 Thread.Sleep(500)
                 If (objComm.Handshake <> Handshake.RequestToSend) Then
                     Logger.WriteTimestampedLine(StringTable.GetString(1408), Date.Now)

@@ -11,6 +11,8 @@ Partial Friend Class SerialModem
             Logger.WriteTimestampedLine("GetPublicIP Begin", Date.Now)
             url = "http://www.ipchicken.com/"
             response = DownloadText(url)
+            ' An unreachable first service is set aside so the second one is tried.
+            If (LastError2 <> 0) Then ReportPendingError()
             If (LastError2 = 0) Then
                 If ((response.Length > 0) AndAlso (response.ToUpper.Contains("IP-ADDRESS")) AndAlso (Not response.ToUpper.Contains("IP-ADDRESS.COM"))) Then
                     response = NormalizeNumber(response.Replace("document.writeln('", ""), True, True, True)
@@ -75,6 +77,8 @@ Partial Friend Class SerialModem
             Logger.WriteTimestampedLine("GetPublicIPNfs Begin", Date.Now)
             url = "http://whatsmyip.org/ajax/getip.php"
             response = DownloadText(url)
+            ' An unreachable first service is set aside so the second one is tried.
+            If (LastError2 <> 0) Then ReportPendingError()
             If (LastError2 = 0) Then
                 If ((response.Length > 0) AndAlso (response.ToUpper.Contains("IP")) AndAlso (Not response.ToUpper.Contains("<TITLE>"))) Then
                     response = NormalizeNumber(response, True, True, True)

@@ -270,12 +270,12 @@ Namespace SerialDevice
                 If Logger IsNot Nothing Then
                     Logger.WriteTimestampedLine("RTS is Enabled", Date.Now)
                 End If
-                objComm.RtsEnable = False
+                objComm.RtsEnable = True
             End If
             If Logger IsNot Nothing Then
                 Logger.WriteTimestampedLine("DTR Enabled", Date.Now)
             End If
-            objComm.DtrEnable = False
+            objComm.DtrEnable = True
             objComm.ReadBufferSize = ReadBufferSize
             objComm.WriteBufferSize = WriteBufferSize
             ' Reads and writes that take longer than 750 ms throw TimeoutException.
