@@ -1,6 +1,6 @@
 ' Stand-in web server for tests and the example, NOT the real sites or the maker's service. It listens on
 ' 127.0.0.1 and is used as the HTTP proxy (WebRequest.DefaultWebProxy or http_proxy), so it answers the hosts
-' SerialModem.4.vb names by the requested host and path. The public-IP pages echo the caller's address; the
+' SerialModem.WebServices.vb names by the requested host and path. The public-IP pages echo the caller's address; the
 ' mWebservice.asmx account/credit service answers from its small State: no credit, no update, no signal
 ' until a test's own code sets State; ValidateAccount (licence check) always refuses.
 ' A TcpListener, not HttpListener: Mono's HttpListener answers proxy-form requests only when bound to all addresses.
@@ -59,7 +59,7 @@ Public Class WebStandIn
         Loop
     End Sub
 
-    ' The body each parser in SerialModem.4.vb reads; Nothing for an unknown host or path.
+    ' The body each parser in SerialModem.WebServices.vb reads; Nothing for an unknown host or path.
     Private Function Answer(ByVal target As Uri, ByVal caller As String) As String
         Select Case target.Host & target.AbsolutePath
             Case "www.ipchicken.com/" : Return "document.writeln('IP-Address: " & caller
