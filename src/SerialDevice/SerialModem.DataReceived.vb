@@ -65,10 +65,10 @@ Namespace SerialDevice
                     Dim lineRead As Boolean = False
                     ' Number of 25 ms idle checks before the port counts as quiet. For example,
                     ' PollIntervalMs = 200 gives 200 / 25 = 8 checks, about 200 ms. Anything at or
-                    ' below ChunkSize, or rounding to 1, falls back to 2 checks (50 ms).
+                    ' below StepDelayMs, or rounding to 1, falls back to 2 checks (50 ms).
                     Dim waitCycles As Integer = 2
-                    If PollIntervalMs > ChunkSize Then
-                        waitCycles = CInt(PollIntervalMs / ChunkSize)
+                    If PollIntervalMs > StepDelayMs Then
+                        waitCycles = CInt(PollIntervalMs / StepDelayMs)
                     End If
 
                     If waitCycles <= 1 Then
@@ -110,7 +110,7 @@ Namespace SerialDevice
 
                             If objComm.BytesToRead <= 0 Then
                                 For attempt As Integer = 1 To waitCycles
-                                    Thread.Sleep(ChunkSize)
+                                    Thread.Sleep(StepDelayMs)
                                     If objComm.BytesToRead > 0 Then
                                         Exit For
                                     End If

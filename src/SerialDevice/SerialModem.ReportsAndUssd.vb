@@ -511,7 +511,7 @@ Partial Friend Class SerialModem
                                     ElseIf charsetKey = StringTable.GetString(48160) Then
                                         ' Drops the first two characters, then turns each
                                         ' four-character group into one character through
-                                        ' bouWNNrElU and ChrW.
+                                        ' ParseHex and ChrW.
                                         encodedText = Mid(encodedText, 3, encodedText.Length - 2)
                                         Dim startIndex As Integer = 1 : Dim endIndex As Integer = encodedText.Length
                                         For charIndex As Integer = startIndex To endIndex Step 4

@@ -66,7 +66,6 @@ Namespace SerialDevice
         Friend PostOpenDelayMs As Integer
         Private Const StepDelayMs As Integer = 25
         Private Const RightBraceCode As Integer = 125
-        Private Const ChunkSize As Integer = 25
         Friend _phoneNumber As String
         Friend _senderNumber As String
         Friend Manufacturer As String
@@ -95,21 +94,7 @@ Namespace SerialDevice
         Friend IsReady As Boolean
         Friend MessageLimit As Long
         Friend MessageCount As Long
-        Friend ErrorMessage2 As String
         Friend _lastErrorCode As Long
-        Friend ErrorText3 As String
-        Friend ErrorCode3 As Long
-        Friend ErrorText4 As String
-        Friend ErrorCode4 As Long
-        Friend ErrorText5 As String
-        Friend ErrorCode5 As Long
-        Friend ErrorText6 As String
-        Friend ErrorCode6 As Long
-        Friend ErrorText7 As String
-        Friend ErrorCode7 As Long
-        Friend ErrorText8 As String
-        Friend ErrorCode8 As Long
-        Friend ErrorText9 As String
         Friend LastTag As String
         Friend DisabledStatus As String
         Friend AlternateUssdChannel As String
