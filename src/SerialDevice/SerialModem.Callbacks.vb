@@ -71,7 +71,7 @@ Namespace SerialDevice
                     End If
                     .Recipient = SendCommand(StringTable.GetString(42310) & .Address & StringTable.GetString(42330)).ToUpper
 
-                    If AwaitResponse OrElse .RequiresAck Then
+                    If _autoDeleteNewMessage OrElse .RequiresAck Then
                         Dim status As String = ""
                         ' At most 5 polls of about 1 s each (100 + 900 ms). A matching status
                         ' skips the 900 ms wait, and after the fifth poll it gives up quietly.

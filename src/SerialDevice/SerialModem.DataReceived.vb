@@ -160,9 +160,9 @@ Namespace SerialDevice
                                                     Logger.WriteTimestampedLine("DATAIN......(kiosk)-->  " & combined, Date.Now)
 
                                                     ' The frame is always logged but queued only when
-                                                    ' _logEnabled is set and BaseTag differs from
+                                                    ' _newMessageIndication is set and BaseTag differs from
                                                     ' BlockedAddress.
-                                                    If _logEnabled Then
+                                                    If _newMessageIndication Then
                                                         If BaseTag <> BlockedAddress Then
                                                             _responseBuffer.Outbox.Add(combined)
                                                         End If
@@ -176,7 +176,7 @@ Namespace SerialDevice
                                             ElseIf parts(index).ToUpper().Trim().StartsWith("#UPDQLCCIU#") Then
                                                 Logger.WriteTimestampedLine("DATAIN......(kiosk)-->  " & parts(index), Date.Now)
 
-                                                If _logEnabled Then
+                                                If _newMessageIndication Then
                                                     If BaseTag <> BlockedAddress Then
                                                         _responseBuffer.Inbox.Add(parts(index))
 
@@ -206,7 +206,7 @@ Namespace SerialDevice
 
                                                     Logger.WriteTimestampedLine("DATAIN......(kiosk)-->  " & combined, Date.Now)
 
-                                                    If _collectAlerts Then
+                                                    If _collectDeliveryReports Then
                                                         _responseBuffer.DeliveryReports.Add(combined)
 
                                                     End If
@@ -217,7 +217,7 @@ Namespace SerialDevice
 
                                             ElseIf parts(index).ToUpper().Trim().StartsWith("#UPDRCL#LPIU#") Then
                                                 Logger.WriteTimestampedLine("DATAIN......(kiosk)-->  " & parts(index), Date.Now)
-                                                If _collectAlerts Then
+                                                If _collectDeliveryReports Then
                                                     _responseBuffer.UssdSessions.Add(parts(index))
 
                                                 End If
@@ -232,7 +232,7 @@ Namespace SerialDevice
                                             ' IncomingCalls is keyed by the uppercased frame.
                                             ' Adding an existing key throws, so repeated ACKs are
                                             ' filtered first.
-                                            If _trackUnknownReplies AndAlso Not _responseBuffer.IncomingCalls.Contains(parts(index).ToUpper()) AndAlso BaseTag <> BlockedAddress Then
+                                            If _incomingCallIndication AndAlso Not _responseBuffer.IncomingCalls.Contains(parts(index).ToUpper()) AndAlso BaseTag <> BlockedAddress Then
                                                 _responseBuffer.IncomingCalls.Add(parts(index), parts(index).ToUpper())
 
                                             End If
@@ -254,7 +254,7 @@ Namespace SerialDevice
                                                 .Suffix &= "####" & parts(index)
                                                 Dim pieces As String() = .Suffix.Split(New String() {"####"}, StringSplitOptions.None)
                                                 If pieces.Length >= 2 AndAlso IsNumeric(pieces(pieces.GetUpperBound(0)).Trim()) Then
-                                                    If _collectNumericReplies AndAlso BaseTag <> BlockedAddress AndAlso BaseTag <> DisabledStatus Then
+                                                    If _newUssdIndication AndAlso BaseTag <> BlockedAddress AndAlso BaseTag <> DisabledStatus Then
                                                         .Templates.Add(_responseBuffer.Suffix)
 
                                                     End If
@@ -290,7 +290,7 @@ Namespace SerialDevice
                                                 .Suffix &= "####" & parts(index)
                                                 Dim pieces As String() = .Suffix.Split(New String() {"####"}, StringSplitOptions.None)
                                                 If pieces.Length >= 2 AndAlso IsNumeric(pieces(pieces.GetUpperBound(0))) Then
-                                                    If _collectNumericReplies AndAlso BaseTag <> BlockedAddress AndAlso BaseTag <> DisabledStatus Then
+                                                    If _newUssdIndication AndAlso BaseTag <> BlockedAddress AndAlso BaseTag <> DisabledStatus Then
                                                         .Templates.Add(_responseBuffer.Suffix)
 
                                                     End If
@@ -387,14 +387,14 @@ Namespace SerialDevice
         Friend Sub RefreshStatus()
 
             Dim reply As String = ""
-            If Not _trackUnknownReplies Then
+            If Not _incomingCallIndication Then
                 reply = Me.SendCommand("#ECHO#")
 
             Else
                 reply = Me.SendCommand("#UPDV2#").ToUpper()
 
                 If reply.Contains("-1") OrElse Not reply.Contains("#ACK_QLC#V2") Then
-                    _trackUnknownReplies = False
+                    _incomingCallIndication = False
                     ReportError(1036, "SOL IS V2 BUT V2 RISULTA NON GESTIBILE DAL QLC", "LettoreUpd.InitComm", Date.Now)
 
                 End If

@@ -8,7 +8,7 @@ Partial Friend Class SerialModem ' COMMUNICATION WITH PORT
     Friend ReportStore As MessageQueue.MessageQueueAdapter
     Private _responseBuffer As Buffers.MessageBuckets
     Private _queueLock As Collection
-    Friend LastError2 As Long
+    Friend CurrentErrorCode As Long
     Friend ResponseTimeoutMs As Long
     Friend PollIntervalMs As Integer
     Friend _lockTimeout As Integer
@@ -65,8 +65,8 @@ Partial Friend Class SerialModem ' COMMUNICATION WITH PORT
             If Not OpenPort() Then
                 Return False
             Else
-                ' Even when OpenPort succeeds, a nonzero LastError2 still aborts the command.
-                If LastError2 <> 0 Then ' someone is not releasing the port
+                ' Even when OpenPort succeeds, a nonzero CurrentErrorCode still aborts the command.
+                If CurrentErrorCode <> 0 Then ' someone is not releasing the port
                     Return False
                 End If
             End If
@@ -78,7 +78,7 @@ Partial Friend Class SerialModem ' COMMUNICATION WITH PORT
             If Not SelectMode(DefaultSource) Then
                 Return False
             Else
-                If LastError2 <> 0 Then ' someone is not releasing the port
+                If CurrentErrorCode <> 0 Then ' someone is not releasing the port
                     Return False
                 End If
             End If
@@ -140,12 +140,12 @@ Partial Friend Class SerialModem ' COMMUNICATION WITH PORT
 
                 If Not Me.objComm.IsOpen Then
                     ' The result is ignored here, because the next check tests IsOpen and
-                    ' LastError2 directly.
+                    ' CurrentErrorCode directly.
                     OpenPort()
                 End If
 
                 ' port status
-                If Not Me.objComm.IsOpen OrElse LastError2 <> 0 Then
+                If Not Me.objComm.IsOpen OrElse CurrentErrorCode <> 0 Then
                     ErrorMessage = "expediteCMD.no_port"
                     ErrorCode = 5006
                     pass = False

@@ -50,25 +50,25 @@ Namespace SerialDevice
 #Region "Connect steps run by OpenPort"
         ' First command after opening: ModemInitString when set, else AT
         Friend Function InitializeModem() As Boolean
-            Return SendOk(If(_senderNumber.Length > 0, _senderNumber, "AT"))
+            Return SendOk(If(_modemInitString.Length > 0, _modemInitString, "AT"))
         End Function
 
         ' SIM state from AT+CPIN? (READY, SIM PIN, ...); not asked when DisableCheckPIN is set
         Friend Function GetModemMode() As String
-            If _isSimulated Then Return ""
+            If _disableCheckPin Then Return ""
             Return QueryValue("AT+CPIN?")
         End Function
 
         ' Enters the PIN, then waits DelayAfterPIN before the SIM state is read again
         Friend Sub ApplyModemMode()
-            If Not SendOk("AT+CPIN=""" & _deviceId & """") Then ReportError(1048, "SIM PIN not accepted", "ApplyModemMode", Date.Now)
+            If Not SendOk("AT+CPIN=""" & _pin & """") Then ReportError(1048, "SIM PIN not accepted", "ApplyModemMode", Date.Now)
             Thread.Sleep(PostOpenDelayMs)
         End Sub
 
         ' The SIM must be READY unless DisableCheckPIN is set; OpenPort reports _errorCode/StatusDetail
         Friend Function TryConnect() As Boolean
             Dim state As String = GetModemMode()
-            If _isSimulated OrElse state.ToUpper = "READY" Then Return True
+            If _disableCheckPin OrElse state.ToUpper = "READY" Then Return True
             _errorCode = 1047
             StatusDetail = "SIM not ready: " & state
             Return False
@@ -238,7 +238,7 @@ Namespace SerialDevice
         ''' </summary>
         Friend Sub ApplyIndicationSettings(ByVal selector As Integer)
             If Not objComm.IsOpen Then Exit Sub
-            Dim mt As Integer = If(_logEnabled, If(AwaitResponse, 2, 1), 0)
+            Dim mt As Integer = If(_newMessageIndication, If(_autoDeleteNewMessage, 2, 1), 0)
             If Not SendOk("AT+CNMI=2," & mt & ",0," & If(DeliveryReportEnabled, 1, 0) & ",0") Then
                 ReportError(2009, "Indication setting " & selector & " not applied", "ApplyIndicationSettings", Date.Now)
             End If
@@ -262,7 +262,7 @@ Namespace SerialDevice
             SmartErrorText = ""
             Try
                 If Not objComm.IsOpen Then OpenPort()
-                If Not objComm.IsOpen OrElse LastError2 <> 0 Then
+                If Not objComm.IsOpen OrElse CurrentErrorCode <> 0 Then
                     SmartErrorCode = 4012 : SmartErrorText = "Modem not connected"
                     Return ""
                 End If
@@ -270,7 +270,7 @@ Namespace SerialDevice
                 For part As Integer = 1 To total
                     header = If(total > 1, ChrW(0) & ChrW(3) & ChrW(reference) & ChrW(total) & ChrW(part), "") & ports
                     pdu = BuildPdu(number, ChrW(header.Length) & header & Mid(text, (part - 1) * size + 1, size), 8, 0, reference, 1, 1, False, deliveryReport AndAlso part = total, validity)
-                    If pdu.Length = 0 OrElse LastError2 <> 0 Then
+                    If pdu.Length = 0 OrElse CurrentErrorCode <> 0 Then
                         SmartErrorCode = 4010 : SmartErrorText = "Message could not be encoded"
                         Return ""
                     End If

@@ -424,9 +424,9 @@ Partial Friend Class SerialModem
                 OpenPort()
             End If
 
-            ' A nonzero LastError2 aborts even when the port is open. PortErr clears all state
+            ' A nonzero CurrentErrorCode aborts even when the port is open. PortErr clears all state
             ' flags and returns an empty string.
-            If (objComm.IsOpen = False) OrElse (LastError2 <> 0) Then
+            If (objComm.IsOpen = False) OrElse (CurrentErrorCode <> 0) Then
                 Logger.WriteTimestampedLine(StringTable.GetString(3124), Date.Now)
                 GoTo PortErr
             End If

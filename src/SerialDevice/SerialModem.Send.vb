@@ -327,9 +327,9 @@ Namespace SerialDevice
 
                         pdu = BuildPdu(number, chunk, coding, 0, reference, partNumber, totalParts, flash, statusReport, validity)
 
-                        ' A pending LastError2 aborts without touching LastError, leaving that
+                        ' A pending CurrentErrorCode aborts without touching LastError, leaving that
                         ' error for the caller.
-                        If LastError2 > 0 Then
+                        If CurrentErrorCode > 0 Then
 
                             Return result
 
@@ -356,7 +356,7 @@ Namespace SerialDevice
                             'CHECKING CONNECTION
                             If Not objComm.IsOpen Then OpenPort()
 
-                            If Not objComm.IsOpen OrElse LastError2 <> 0 Then
+                            If Not objComm.IsOpen OrElse CurrentErrorCode <> 0 Then
 
                                 LastError = Resources2.StringTable.GetString(26066)
                                 LastErrorCode = 4012 'verbindung getrennt

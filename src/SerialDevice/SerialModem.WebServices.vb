@@ -12,8 +12,8 @@ Partial Friend Class SerialModem
             url = "http://www.ipchicken.com/"
             response = DownloadText(url)
             ' An unreachable first service is set aside so the second one is tried.
-            If (LastError2 <> 0) Then ReportPendingError()
-            If (LastError2 = 0) Then
+            If (CurrentErrorCode <> 0) Then ReportPendingError()
+            If (CurrentErrorCode = 0) Then
                 If ((response.Length > 0) AndAlso (response.ToUpper.Contains("IP-ADDRESS")) AndAlso (Not response.ToUpper.Contains("IP-ADDRESS.COM"))) Then
                     response = NormalizeNumber(response.Replace("document.writeln('", ""), True, True, True)
                     If (response.Length > 0) Then
@@ -30,7 +30,7 @@ Partial Friend Class SerialModem
                     Logger.WriteTimestampedLine("GetPublicIP: IPChicken returned no IP address, using ipascii.com", Date.Now)
                     url = "http://www.ipascii.com/index.php"
                     response = DownloadText(url)
-                    If (((LastError2 = 0) AndAlso (response.Length > 0)) AndAlso (response.ToUpper.Contains("YOUR IP ADDRESS")) AndAlso (Not response.ToUpper.Contains("IPASCII.COM"))) Then
+                    If (((CurrentErrorCode = 0) AndAlso (response.Length > 0)) AndAlso (response.ToUpper.Contains("YOUR IP ADDRESS")) AndAlso (Not response.ToUpper.Contains("IPASCII.COM"))) Then
                         response = NormalizeNumber(response.Replace("document.writeln('", ""), True, True, True)
                         PrimaryResult = response
                         Logger.WriteTimestampedLine("GetPublicIP: " & PrimaryResult & " End.", Date.Now)
@@ -53,7 +53,7 @@ Partial Friend Class SerialModem
             Logger.WriteTimestampedLine("IPFromIPChicken Begin", Date.Now)
             url = "http://www.ipchicken.com/"
             response = DownloadText(url)
-            If (((LastError2 = 0) AndAlso (response.Length > 0)) AndAlso (response.ToUpper.Contains("IP-ADDRESS")) AndAlso (Not response.ToUpper.Contains("IP-ADDRESS.COM"))) Then
+            If (((CurrentErrorCode = 0) AndAlso (response.Length > 0)) AndAlso (response.ToUpper.Contains("IP-ADDRESS")) AndAlso (Not response.ToUpper.Contains("IP-ADDRESS.COM"))) Then
                 response = NormalizeNumber(response.Replace("document.writeln('", ""), True, True, True)
                 If (response.Length > 0) Then
                     AltResult = response
@@ -78,8 +78,8 @@ Partial Friend Class SerialModem
             url = "http://whatsmyip.org/ajax/getip.php"
             response = DownloadText(url)
             ' An unreachable first service is set aside so the second one is tried.
-            If (LastError2 <> 0) Then ReportPendingError()
-            If (LastError2 = 0) Then
+            If (CurrentErrorCode <> 0) Then ReportPendingError()
+            If (CurrentErrorCode = 0) Then
                 If ((response.Length > 0) AndAlso (response.ToUpper.Contains("IP")) AndAlso (Not response.ToUpper.Contains("<TITLE>"))) Then
                     response = NormalizeNumber(response, True, True, True)
                     If (response.Length > 0) Then
@@ -95,7 +95,7 @@ Partial Friend Class SerialModem
                 If (Not succeeded) Then
                     url = "http://www.whatismyip.co.za/"
                     response = DownloadText(url)
-                    If (((LastError2 = 0) AndAlso (response.Length > 0)) AndAlso (response.ToUpper.Contains("IP")) AndAlso (Not response.ToUpper.Contains("<TITLE>"))) Then
+                    If (((CurrentErrorCode = 0) AndAlso (response.Length > 0)) AndAlso (response.ToUpper.Contains("IP")) AndAlso (Not response.ToUpper.Contains("<TITLE>"))) Then
                         response = NormalizeNumber(response, True, True, True)
                         BackupResult = response
                         Logger.WriteTimestampedLine("GetPublicIPNfs: " & BackupResult & " End.", Date.Now)
@@ -119,7 +119,7 @@ Partial Friend Class SerialModem
             Logger.WriteTimestampedLine("CheckUpdatesAvailable Begin", Date.Now)
             url = "http://www.service-host.example/mWebservice.asmx/CheckUpdatesAvailable"
             response = DownloadText(url).ToUpper
-            If (((LastError2 = 0) AndAlso (response.Length > 0)) AndAlso (response.ToUpper.Contains("INTEGER")) AndAlso (Not response.ToUpper.Contains("HTML"))) Then
+            If (((CurrentErrorCode = 0) AndAlso (response.Length > 0)) AndAlso (response.ToUpper.Contains("INTEGER")) AndAlso (Not response.ToUpper.Contains("HTML"))) Then
                 response = response.ToUpper.Replace("XML VERSION", "").Trim
                 response = NormalizeNumber(response, True, True, True).Replace("?>", "")
                 parts = response.Split("-".ToCharArray())
@@ -165,7 +165,7 @@ Partial Friend Class SerialModem
             Logger.WriteTimestampedLine("Get New Account Hex Begin", Date.Now)
             url = "http://www.service-host.example/mWebservice.asmx/GetNewAccountHex"
             response = DownloadText(url)
-            If ((LastError2 = 0) AndAlso (response.Length > 0) AndAlso (response.ToUpper.Contains("STRING")) AndAlso (Not response.ToUpper.Contains("HTML"))) Then
+            If ((CurrentErrorCode = 0) AndAlso (response.Length > 0) AndAlso (response.ToUpper.Contains("STRING")) AndAlso (Not response.ToUpper.Contains("HTML"))) Then
                 response = response.ToUpper.Replace("XML VERSION", "")
                 response = NormalizeNumber(response, True, True, True).Replace("?>", "")
                 If (response.Contains("-")) Then
@@ -214,7 +214,7 @@ Partial Friend Class SerialModem
             Logger.WriteTimestampedLine("CheckAvailableCredits Begin", Date.Now)
             url = ("http://www.service-host.example/mWebservice.asmx/ValidateAccount?AccountNumber=" + accountNumber + Resources2.StringTable.GetString(17874))
             response = DownloadText(url).ToUpper
-            If (LastError2 = 0) Then
+            If (CurrentErrorCode = 0) Then
                 If ((response.Length > 0) AndAlso (response.ToUpper.Contains("XML VERSION")) AndAlso (Not response.ToUpper.Contains("HTML"))) Then
                     Return True
                 Else
@@ -243,7 +243,7 @@ Partial Friend Class SerialModem
             Logger.WriteTimestampedLine("GetLastSignalStrength Begin", Date.Now)
             url = "http://www.service-host.example/mWebservice.asmx/GetLastSignalStrength"
             response = DownloadText(url)
-            If ((LastError2 = 0) AndAlso (response.Length > 0) AndAlso (response.ToUpper.Contains("INTEGER")) AndAlso (Not response.ToUpper.Contains("HTML"))) Then
+            If ((CurrentErrorCode = 0) AndAlso (response.Length > 0) AndAlso (response.ToUpper.Contains("INTEGER")) AndAlso (Not response.ToUpper.Contains("HTML"))) Then
                 response = response.ToUpper.Replace("XML VERSION", "").Trim
                 response = NormalizeNumber(response, True, True, True)
                 If (response.Contains("-")) Then
@@ -307,7 +307,7 @@ Partial Friend Class SerialModem
             Logger.WriteTimestampedLine("CheckAvailableCredits Begin", Date.Now)
             url = "http://www.service-host.example/mWebservice.asmx/CheckAvailableCredits"
             response = DownloadText(url)
-            If ((LastError2 = 0) AndAlso (response.Length > 0) AndAlso (response.ToUpper.Contains("STRING")) AndAlso (Not response.ToUpper.Contains("HTML"))) Then
+            If ((CurrentErrorCode = 0) AndAlso (response.Length > 0) AndAlso (response.ToUpper.Contains("STRING")) AndAlso (Not response.ToUpper.Contains("HTML"))) Then
                 response = response.ToUpper.Replace("XML VERSION", "").Trim
                 response = NormalizeNumber(response, True, True, True).Replace("?>", "")
                 If (response.Length > 0) Then

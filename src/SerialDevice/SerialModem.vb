@@ -30,15 +30,15 @@ Namespace SerialDevice
         Friend _deviceModel As String
         Friend _serviceCenter As String
         Friend Version As FileVersionInfo
-        Friend _messageText As String
+        Friend _assemblyFolder As String
         Friend _showErrors As Boolean
-        Friend _logEnabled As Boolean
+        Friend _newMessageIndication As Boolean
         Friend IsMultipartEnabled As Boolean
-        Friend _collectAlerts As Boolean
-        Friend _trackUnknownReplies As Boolean
-        Friend _collectNumericReplies As Boolean
-        Friend AwaitResponse As Boolean
-        Friend _fallbackMessage As String
+        Friend _collectDeliveryReports As Boolean
+        Friend _incomingCallIndication As Boolean
+        Friend _newUssdIndication As Boolean
+        Friend _autoDeleteNewMessage As Boolean
+        Friend CurrentErrorText As String
         Friend PreviousErrorText As String
         Friend PreviousErrorCode As Long
         Friend LastErrorDetail As String
@@ -67,7 +67,7 @@ Namespace SerialDevice
         Private Const StepDelayMs As Integer = 25
         Private Const RightBraceCode As Integer = 125
         Friend _phoneNumber As String
-        Friend _senderNumber As String
+        Friend _modemInitString As String
         Friend Manufacturer As String
         Friend Model As String
         Friend BackupResult As String
@@ -75,10 +75,10 @@ Namespace SerialDevice
         Friend AltResult As String
         Friend StatusCode As Integer
         Friend VersionText As String
-        Friend _deviceId As String
+        Friend _pin As String
         Friend StatusDetail As String
         Friend _errorCode As Long
-        Friend _isSimulated As Boolean
+        Friend _disableCheckPin As Boolean
         Friend SerialNumber As String
         Friend RawLevel As Integer
         Friend Percent As Integer
@@ -232,12 +232,12 @@ Namespace SerialDevice
             ConfigurePort()
             AddHandler objComm.DataReceived, AddressOf OnDataReceived
             Version = FileVersionInfo.GetVersionInfo(Reflection.Assembly.GetExecutingAssembly.Location)
-            _messageText = IO.Path.GetDirectoryName(Version.FileName)
+            _assemblyFolder = IO.Path.GetDirectoryName(Version.FileName)
             _lockTimeout = 60000 : ResponseTimeoutMs = 10000 : PollIntervalMs = 100 : MinSendIntervalMs = 100
             DelayMs = 1000 : MaxRetries = 1 : PostOpenDelayMs = 1000 : MessageReference = 1
             StatusCode = -1 : RawLevel = 99 : Percent = -1
             DefaultSource = "SM"
-            _fallbackMessage = "" : ParsedStatus = "" : ParsedName = "" : ActivationKey = "" : StatusDetail = "" : _senderNumber = "" : _deviceId = ""
+            CurrentErrorText = "" : ParsedStatus = "" : ParsedName = "" : ActivationKey = "" : StatusDetail = "" : _modemInitString = "" : _pin = ""
         End Sub
 
         ' Applies the serial port settings
@@ -284,17 +284,17 @@ Namespace SerialDevice
             ' A new non-zero code is stored only while no error is pending; code 0 always replaces
             ' and clears the pending one. So an error reported over an uncleared earlier one is
             ' dropped, not logged, and the first cause is kept.
-            If code = 0 OrElse (code <> 0 AndAlso LastError2 = 0) Then
+            If code = 0 OrElse (code <> 0 AndAlso CurrentErrorCode = 0) Then
                 ' Only a clearing call can reach this with an error pending, so the cleared error
                 ' moves into the Previous fields.
-                If LastError2 > 0 Then
-                    PreviousErrorCode = LastError2
-                    PreviousErrorText = _fallbackMessage
+                If CurrentErrorCode > 0 Then
+                    PreviousErrorCode = CurrentErrorCode
+                    PreviousErrorText = CurrentErrorText
                 End If
-                LastError2 = code
+                CurrentErrorCode = code
                 If code = 0 Then PendingErrorType = ""
                 ' CR and LF are swapped for markers so the stored text stays on one line.
-                _fallbackMessage = message.Replace(vbCr, CRRETURN).Replace(vbLf, LFRETURN)
+                CurrentErrorText = message.Replace(vbCr, CRRETURN).Replace(vbLf, LFRETURN)
                 LastErrorDetail = detail
                 ' Codes of zero or below are stored but never logged or shown.
                 If Not code > 0 Then
@@ -302,7 +302,7 @@ Namespace SerialDevice
                 End If
                 Logger.WriteLogEntry(code, message, timeStamp)
                 If _showErrors Then
-                    errorText = "HR2(" & LastError2.ToString & ")=" & _fallbackMessage & " HRn("
+                    errorText = "HR2(" & CurrentErrorCode.ToString & ")=" & CurrentErrorText & " HRn("
                     If PreviousErrorCode > 0 Then
                         errorText &= " H2R(" & PreviousErrorCode.ToString & ")(" & PreviousErrorText
                     Else
@@ -320,10 +320,10 @@ Namespace SerialDevice
         End Sub
 
         Friend Sub ReportPendingError()
-            If LastError2 > 0 Then
+            If CurrentErrorCode > 0 Then
                 ' Moves a pending error into PreviousErrorCode/PreviousErrorText and sets
-                ' LastError2 to 0; nothing is logged. For example, pending 1051 becomes
-                ' PreviousErrorCode 1051 and LastError2 0.
+                ' CurrentErrorCode to 0; nothing is logged. For example, pending 1051 becomes
+                ' PreviousErrorCode 1051 and CurrentErrorCode 0.
                 ReportError(0, "", "", Date.Now)
             End If
         End Sub

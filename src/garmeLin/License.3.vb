@@ -107,31 +107,31 @@ Partial Public Class License
         Select Case ciVal
             Case Resources2.StringTable.GetString(115858)
 
-                Throw New GeneralException(Resources2.StringTable.GetString(115876) & Me._gateway.LastError2.ToString & Resources2.StringTable.GetString(115892) & Me._gateway._fallbackMessage)
+                Throw New GeneralException(Resources2.StringTable.GetString(115876) & Me._gateway.CurrentErrorCode.ToString & Resources2.StringTable.GetString(115892) & Me._gateway.CurrentErrorText)
             Case Resources2.StringTable.GetString(115900)
 
-                Throw New SMSSendException(Resources2.StringTable.GetString(115918) & Me._gateway.LastError2.ToString & Resources2.StringTable.GetString(115934) & Me._gateway._fallbackMessage)
+                Throw New SMSSendException(Resources2.StringTable.GetString(115918) & Me._gateway.CurrentErrorCode.ToString & Resources2.StringTable.GetString(115934) & Me._gateway.CurrentErrorText)
             Case Resources2.StringTable.GetString(115942)
 
-                Throw New SMSReadException(Resources2.StringTable.GetString(115960) & Me._gateway.LastError2.ToString & Resources2.StringTable.GetString(115976) & Me._gateway._fallbackMessage)
+                Throw New SMSReadException(Resources2.StringTable.GetString(115960) & Me._gateway.CurrentErrorCode.ToString & Resources2.StringTable.GetString(115976) & Me._gateway.CurrentErrorText)
             Case Resources2.StringTable.GetString(115984)
 
-                Throw New SMSDeleteException(Resources2.StringTable.GetString(116006) & Me._gateway.LastError2.ToString & Resources2.StringTable.GetString(116022) & Me._gateway._fallbackMessage)
+                Throw New SMSDeleteException(Resources2.StringTable.GetString(116006) & Me._gateway.CurrentErrorCode.ToString & Resources2.StringTable.GetString(116022) & Me._gateway.CurrentErrorText)
             Case Resources2.StringTable.GetString(116030)
 
-                Throw New WapPushException(Resources2.StringTable.GetString(116048) & Me._gateway.LastError2.ToString & Resources2.StringTable.GetString(116064) & Me._gateway._fallbackMessage)
+                Throw New WapPushException(Resources2.StringTable.GetString(116048) & Me._gateway.CurrentErrorCode.ToString & Resources2.StringTable.GetString(116064) & Me._gateway.CurrentErrorText)
             Case Resources2.StringTable.GetString(116072)
 
-                Throw New vCardException(Resources2.StringTable.GetString(116086) & Me._gateway.LastError2.ToString & Resources2.StringTable.GetString(116102) & Me._gateway._fallbackMessage)
+                Throw New vCardException(Resources2.StringTable.GetString(116086) & Me._gateway.CurrentErrorCode.ToString & Resources2.StringTable.GetString(116102) & Me._gateway.CurrentErrorText)
             Case Resources2.StringTable.GetString(116110)
 
-                Throw New vCalendarException(Resources2.StringTable.GetString(116132) & Me._gateway.LastError2.ToString & Resources2.StringTable.GetString(116148) & Me._gateway._fallbackMessage)
+                Throw New vCalendarException(Resources2.StringTable.GetString(116132) & Me._gateway.CurrentErrorCode.ToString & Resources2.StringTable.GetString(116148) & Me._gateway.CurrentErrorText)
             Case Resources2.StringTable.GetString(116156)
 
-                Throw New SmartMessageException(Resources2.StringTable.GetString(116184) & Me._gateway.LastError2.ToString & Resources2.StringTable.GetString(116200) & Me._gateway._fallbackMessage)
+                Throw New SmartMessageException(Resources2.StringTable.GetString(116184) & Me._gateway.CurrentErrorCode.ToString & Resources2.StringTable.GetString(116200) & Me._gateway.CurrentErrorText)
             Case Resources2.StringTable.GetString(116208)
 
-                Throw New PictureSMSException(Resources2.StringTable.GetString(116240) & Me._gateway.LastError2.ToString & Resources2.StringTable.GetString(116256) & Me._gateway._fallbackMessage)
+                Throw New PictureSMSException(Resources2.StringTable.GetString(116240) & Me._gateway.CurrentErrorCode.ToString & Resources2.StringTable.GetString(116256) & Me._gateway.CurrentErrorText)
         End Select
 
     End Sub

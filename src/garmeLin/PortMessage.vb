@@ -89,7 +89,7 @@ Friend Class PortMessage
                 objParameters._validity, objParameters._acknowledge, _sourcePort, _destinationPort)
 
             If objParameters._response.Length <= 0 Then
-                If _objSend.SmartErrorCode = 0 AndAlso _objSend.LastError2 = 0 Then
+                If _objSend.SmartErrorCode = 0 AndAlso _objSend.CurrentErrorCode = 0 Then
                     _objSend.SmartErrorCode = _notSentCode
                     _objSend.SmartErrorText = "The " & _noun & " was not sent"
                 End If

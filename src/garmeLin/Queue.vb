@@ -178,7 +178,7 @@ Public Class Queue
                 If ok Then
                     code = 0 : text = ""
                 ElseIf code = 0 Then
-                    code = _objSend.LastError2 : text = _objSend._fallbackMessage
+                    code = _objSend.CurrentErrorCode : text = _objSend.CurrentErrorText
                 End If
             Finally
                 _objSend.ResponseSignal.Set()

@@ -200,9 +200,9 @@ Public Class SMS
         ' BaseTag now equals LastTag. This class never assigns it again.
         Engine.BaseTag = Engine.LastTag
 
-        ' Logging starts at level 0, with the folder taken from Engine._messageText.
+        ' Logging starts at level 0, with the folder taken from Engine._assemblyFolder.
         _logWriter.SetLevel(0)
-        _logWriter.SetFilePath(Engine._messageText)
+        _logWriter.SetFilePath(Engine._assemblyFolder)
 
         ' Engine and queue events are relayed through the On... handlers, so subscribers receive
         ' this SMS object as sender.
@@ -1264,7 +1264,7 @@ Salida:     Me.RaisePendingException()
             ' 4001 is recorded only when the engine has not already recorded an error. The same
             ' guard recurs through this class so that a more specific engine error is not
             ' overwritten.
-            If ret = False AndAlso Engine.LastError2 = Nothing Then Engine.ReportError(4001, StringTable.GetString(127450), StringTable.GetString(127512), System.DateTime.Now)
+            If ret = False AndAlso Engine.CurrentErrorCode = Nothing Then Engine.ReportError(4001, StringTable.GetString(127450), StringTable.GetString(127512), System.DateTime.Now)
             Me.RaisePendingException()
 
         End Set
@@ -1316,7 +1316,7 @@ Salida:     Me.RaisePendingException()
             If Value Is Nothing Then Value = ""
             ' The PIN is kept trimmed. The log gets only asterisks of the same length, so a
             ' four-digit PIN logs as ****.
-            Engine._deviceId = Value.Trim
+            Engine._pin = Value.Trim
             _logWriter.WriteTimestampedLine(StringTable.GetString(127638) & New String("*"c, Value.Trim.Length), System.DateTime.Now)
 
         End Set
@@ -1331,13 +1331,13 @@ Salida:     Me.RaisePendingException()
         Get
 
             Engine.ReportPendingError()
-            DisableCheckPIN = Engine._isSimulated
+            DisableCheckPIN = Engine._disableCheckPin
 
         End Get
         Set(ByVal Value As Boolean)
 
             Engine.ReportPendingError()
-            Engine._isSimulated = Value
+            Engine._disableCheckPin = Value
             If Value Then
                 _logWriter.WriteTimestampedLine(StringTable.GetString(127652), System.DateTime.Now)
             Else
@@ -2125,8 +2125,8 @@ Salida:     Me.RaisePendingException()
         Dim Cadena As String = ""
         IsError = False
 
-        ' A LastError2 of zero means no error.
-        If Engine.LastError2 <> Nothing Then
+        ' A CurrentErrorCode of zero means no error.
+        If Engine.CurrentErrorCode <> Nothing Then
             IsError = True
         End If
 
@@ -2142,9 +2142,9 @@ Salida:     Me.RaisePendingException()
         Dim Cadena As String = ""
         IsError = False
 
-        If Engine.LastError2 <> Nothing Then
+        If Engine.CurrentErrorCode <> Nothing Then
             If ShowMsgBox = True Then
-                Cadena = StringTable.GetString(128600) & Engine.LastError2.ToString & StringTable.GetString(128616) & Engine._fallbackMessage
+                Cadena = StringTable.GetString(128600) & Engine.CurrentErrorCode.ToString & StringTable.GetString(128616) & Engine.CurrentErrorText
                 ' MsgBox throws when the process cannot show UI, as in a service. That failure is
                 ' ignored, and the result still reports the error.
                 Try
@@ -2169,9 +2169,9 @@ Salida:     Me.RaisePendingException()
         Dim Cadena As String = ""
         IsError = False
 
-        If Engine.LastError2 <> Nothing Then
+        If Engine.CurrentErrorCode <> Nothing Then
             If ShowMsgBox = True Then
-                Cadena = StringTable.GetString(128666) & Engine.LastError2.ToString & StringTable.GetString(128682) & Engine._fallbackMessage
+                Cadena = StringTable.GetString(128666) & Engine.CurrentErrorCode.ToString & StringTable.GetString(128682) & Engine.CurrentErrorText
                 Try
                     MsgBox(Cadena, MsgBoxStyle.Critical, MsgBoxTitle)
                 Catch err As Exception
@@ -2190,7 +2190,7 @@ Salida:     Me.RaisePendingException()
     Public ReadOnly Property ErrorCode() As Long Implements ISMS.ErrorCode
         Get
 
-            ErrorCode = Engine.LastError2
+            ErrorCode = Engine.CurrentErrorCode
 
         End Get
     End Property
@@ -2203,7 +2203,7 @@ Salida:     Me.RaisePendingException()
     Public ReadOnly Property ErrorDescription() As String Implements ISMS.ErrorDescription
         Get
 
-            ErrorDescription = Engine._fallbackMessage
+            ErrorDescription = Engine.CurrentErrorText
 
         End Get
     End Property
@@ -2217,7 +2217,7 @@ Salida:     Me.RaisePendingException()
         Get
 
             Engine.ReportPendingError()
-            ModemInitString = Engine._senderNumber
+            ModemInitString = Engine._modemInitString
 
         End Get
         Set(ByVal Value As String)
@@ -2225,7 +2225,7 @@ Salida:     Me.RaisePendingException()
             Engine.ReportPendingError()
             If Value Is Nothing Then Value = ""
             ' The init string is stored trimmed and upper-cased.
-            Engine._senderNumber = Value.Trim.ToUpper
+            Engine._modemInitString = Value.Trim.ToUpper
 
         End Set
     End Property
@@ -2297,7 +2297,7 @@ Salida:     Me.RaisePendingException()
         Get
 
             Engine.ReportPendingError()
-            NewMessageIndication = Engine._logEnabled
+            NewMessageIndication = Engine._newMessageIndication
 
         End Get
         Set(ByVal Value As Boolean)
@@ -2326,7 +2326,7 @@ Salida:     Me.RaisePendingException()
         Get
 
             Engine.ReportPendingError()
-            NewUSSDIndication = Engine._collectNumericReplies
+            NewUSSDIndication = Engine._newUssdIndication
 
         End Get
         Set(ByVal Value As Boolean)
@@ -2337,7 +2337,7 @@ Salida:     Me.RaisePendingException()
             If Engine.BaseTag = Engine.BlockedAddress OrElse Engine.BaseTag = Engine.DisabledStatus Then
                 Engine.ReportError(5012, Engine.XorWithRandomKey(StringTable.GetString(128690)), StringTable.GetString(128748), System.DateTime.Now)
             Else
-                Engine._collectNumericReplies = Value
+                Engine._newUssdIndication = Value
             End If
             Me.RaisePendingException()
 
@@ -2373,7 +2373,7 @@ Salida:     Me.RaisePendingException()
         Get
 
             Engine.ReportPendingError()
-            AutoDeleteNewMessage = Engine.AwaitResponse
+            AutoDeleteNewMessage = Engine._autoDeleteNewMessage
 
         End Get
         Set(ByVal Value As Boolean)
@@ -2405,7 +2405,7 @@ Salida:     Me.RaisePendingException()
         Get
 
             Engine.ReportPendingError()
-            IncomingCallIndication = Engine._trackUnknownReplies
+            IncomingCallIndication = Engine._incomingCallIndication
 
         End Get
         Set(ByVal Value As Boolean)
@@ -2479,7 +2479,7 @@ Salida:     Me.RaisePendingException()
                 If Respuesta.Length <> 0 Then objWrt._resultText = Respuesta : Exit Sub
                 ' An empty response with no engine error becomes 4006, so a failed send never ends
                 ' without an error recorded.
-                If Engine.LastErrorCode = Nothing AndAlso Engine.LastError2 = Nothing Then Engine.LastErrorCode = 4006 : Engine.LastError = StringTable.GetString(128774)
+                If Engine.LastErrorCode = Nothing AndAlso Engine.CurrentErrorCode = Nothing Then Engine.LastErrorCode = 4006 : Engine.LastError = StringTable.GetString(128774)
                 ' LastErrorCode > Nothing means a positive code.
                 If Engine.LastErrorCode > Nothing Then Engine.ReportError(Engine.LastErrorCode, Engine.LastError, StringTable.GetString(128814), System.DateTime.Now)
                 Exit Sub
@@ -2601,7 +2601,7 @@ Salida:     Me.RaisePendingException()
                 Exit Sub
             Else
                 ' An empty response with no recorded error becomes 4037.
-                If Engine.SmartErrorCode = Nothing AndAlso Engine.LastError2 = Nothing Then Engine.SmartErrorCode = 4037 : Engine.SmartErrorText = StringTable.GetString(129614)
+                If Engine.SmartErrorCode = Nothing AndAlso Engine.CurrentErrorCode = Nothing Then Engine.SmartErrorCode = 4037 : Engine.SmartErrorText = StringTable.GetString(129614)
                 If Engine.SmartErrorCode > Nothing Then Engine.ReportError(Engine.SmartErrorCode, Engine.SmartErrorText, StringTable.GetString(129666), System.DateTime.Now)
                 Exit Sub
             End If
@@ -2718,7 +2718,7 @@ Salida:     Me.RaisePendingException()
             Else
                 ' Only an empty name records 2001, and only when the engine has not already
                 ' recorded an error.
-                If Engine.LastError2 = Nothing Then Engine.ReportError(2001, StringTable.GetString(130324), StringTable.GetString(130396), System.DateTime.Now)
+                If Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2001, StringTable.GetString(130324), StringTable.GetString(130396), System.DateTime.Now)
             End If
 
         Catch excn1 As Exception
@@ -2760,7 +2760,7 @@ Salida:     Me.RaisePendingException()
                 ' already recorded an error.
                 If Not Engine.SetMessageMemory(AT_Comando) Then Engine.ReportError(2002, StringTable.GetString(130486), StringTable.GetString(130564), System.DateTime.Now)
             Else
-                If Engine.LastError2 = Nothing Then Engine.ReportError(2003, StringTable.GetString(130582), StringTable.GetString(130646), System.DateTime.Now)
+                If Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2003, StringTable.GetString(130582), StringTable.GetString(130646), System.DateTime.Now)
             End If
 
         Catch excn1 As Exception
@@ -2835,7 +2835,7 @@ Salida:     Me.RaisePendingException()
             If Cadena.Length > Nothing Then
                 objWrt._text = Cadena
             Else
-                If Engine.LastError2 = Nothing Then Engine.ReportError(2005, StringTable.GetString(130664), StringTable.GetString(130728), System.DateTime.Now)
+                If Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2005, StringTable.GetString(130664), StringTable.GetString(130728), System.DateTime.Now)
             End If
 
         Catch excn1 As Exception
@@ -2860,7 +2860,7 @@ Salida:     Me.RaisePendingException()
             If Cadena.Length > Nothing Then
                 objWrt._text = Cadena
             Else
-                If Engine.LastError2 = Nothing Then Engine.ReportError(2006, StringTable.GetString(130800), StringTable.GetString(130850), System.DateTime.Now)
+                If Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2006, StringTable.GetString(130800), StringTable.GetString(130850), System.DateTime.Now)
             End If
 
         Catch excn1 As Exception
@@ -2886,7 +2886,7 @@ Salida:     Me.RaisePendingException()
             If Cadena.Length > Nothing Then
                 objWrt._text = Cadena
             Else
-                If Engine.LastError2 = Nothing Then Engine.ReportError(2007, StringTable.GetString(130908), StringTable.GetString(130956), System.DateTime.Now)
+                If Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2007, StringTable.GetString(130908), StringTable.GetString(130956), System.DateTime.Now)
             End If
 
         Catch excn1 As Exception
@@ -2911,7 +2911,7 @@ Salida:     Me.RaisePendingException()
             If Cadena.Length > Nothing Then
                 objWrt._text = Cadena
             Else
-                If Engine.LastError2 = Nothing Then Engine.ReportError(2029, StringTable.GetString(131012), StringTable.GetString(131072), System.DateTime.Now)
+                If Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2029, StringTable.GetString(131012), StringTable.GetString(131072), System.DateTime.Now)
             End If
 
         Catch excn1 As Exception
@@ -2937,7 +2937,7 @@ Salida:     Me.RaisePendingException()
             If Cadena.Length > Nothing Then
                 objWrt._text = Cadena
             Else
-                If Engine.LastError2 = Nothing Then Engine.ReportError(2008, StringTable.GetString(131128), StringTable.GetString(131202), System.DateTime.Now)
+                If Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2008, StringTable.GetString(131128), StringTable.GetString(131202), System.DateTime.Now)
             End If
 
         Catch excn1 As Exception
@@ -2967,7 +2967,7 @@ Salida:     Me.RaisePendingException()
             If calidad <> 99 Then
                 objWrt._numericValue = Engine.Percent
             Else
-                If Engine.LastError2 = Nothing Then Engine.ReportError(3001, StringTable.GetString(131266), StringTable.GetString(131356), System.DateTime.Now)
+                If Engine.CurrentErrorCode = Nothing Then Engine.ReportError(3001, StringTable.GetString(131266), StringTable.GetString(131356), System.DateTime.Now)
             End If
 
         Catch excn1 As Exception
@@ -2995,7 +2995,7 @@ Salida:     Me.RaisePendingException()
             ' The raw level is returned unchanged, including 99.
             objWrt._numericValue = calidad
             If calidad = 99 Then
-                If Engine.LastError2 = Nothing Then Engine.ReportError(3001, StringTable.GetString(131432), StringTable.GetString(131522), System.DateTime.Now)
+                If Engine.CurrentErrorCode = Nothing Then Engine.ReportError(3001, StringTable.GetString(131432), StringTable.GetString(131522), System.DateTime.Now)
             End If
 
         Catch excn1 As Exception
@@ -3021,7 +3021,7 @@ Salida:     Me.RaisePendingException()
 
             ' An empty SMSC records 2024, and the empty string is still returned.
             If Cadena.Length = Nothing Then
-                If Engine.LastError2 = Nothing Then Engine.ReportError(2024, StringTable.GetString(131602), StringTable.GetString(131662), System.DateTime.Now)
+                If Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2024, StringTable.GetString(131602), StringTable.GetString(131662), System.DateTime.Now)
             End If
 
         Catch excn1 As Exception
@@ -3044,7 +3044,7 @@ Salida:     Me.RaisePendingException()
             ' Nothing is sent to TryLookup as an empty string.
             If objWrt._text Is Nothing Then objWrt._text = ""
 
-            If Engine.TryLookup(objWrt._text) = False AndAlso Engine.LastError2 = Nothing Then Engine.ReportError(2025, StringTable.GetString(131718), StringTable.GetString(131760), System.DateTime.Now)
+            If Engine.TryLookup(objWrt._text) = False AndAlso Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2025, StringTable.GetString(131718), StringTable.GetString(131760), System.DateTime.Now)
 
         Catch excn1 As Exception
             Engine.Logger.WriteTimestampedLine(StringTable.GetString(131778) & excn1.Message, System.DateTime.Now)
@@ -3067,7 +3067,7 @@ Salida:     Me.RaisePendingException()
 
             objWrt._text = Cadena
 
-            If Cadena.Length = Nothing AndAlso Engine.LastError2 = Nothing Then Engine.ReportError(3009, StringTable.GetString(131816), StringTable.GetString(131888), System.DateTime.Now)
+            If Cadena.Length = Nothing AndAlso Engine.CurrentErrorCode = Nothing Then Engine.ReportError(3009, StringTable.GetString(131816), StringTable.GetString(131888), System.DateTime.Now)
 
         Catch excn1 As Exception
             Engine.Logger.WriteTimestampedLine(StringTable.GetString(131906) & excn1.Message, System.DateTime.Now)
@@ -3090,7 +3090,7 @@ Salida:     Me.RaisePendingException()
             ' result records 2026.
             Engine.StatusCode = -1
             Engine.ReadStatusCode()
-            If Engine.StatusCode < Nothing AndAlso Engine.LastError2 = Nothing Then Engine.ReportError(2026, StringTable.GetString(131950), StringTable.GetString(132018), System.DateTime.Now)
+            If Engine.StatusCode < Nothing AndAlso Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2026, StringTable.GetString(131950), StringTable.GetString(132018), System.DateTime.Now)
             ' On an exception this line is skipped and the property returns 0.
             objWrt._numericValue = Engine.StatusCode
 
@@ -3117,7 +3117,7 @@ Salida:     Me.RaisePendingException()
             Engine.VersionText = ""
             Engine.ReadVersion()
 
-            If Engine.VersionText.Length <= Nothing AndAlso Engine.LastError2 = Nothing Then Engine.ReportError(2027, StringTable.GetString(132090), StringTable.GetString(132138), System.DateTime.Now)
+            If Engine.VersionText.Length <= Nothing AndAlso Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2027, StringTable.GetString(132090), StringTable.GetString(132138), System.DateTime.Now)
             objWrt._text = Engine.VersionText
 
         Catch excn1 As Exception
@@ -3165,11 +3165,11 @@ Salida:     Me.RaisePendingException()
 
         Try
             Engine.ReportPendingError()
-            ' The same flag also goes to Engine._collectAlerts. Each indication setter passes its
+            ' The same flag also goes to Engine._collectDeliveryReports. Each indication setter passes its
             ' own selector to ApplyIndicationSettings: 1 for new messages, 2 for delivery reports,
             ' 3 for auto-delete.
             Engine.DeliveryReportEnabled = objWrt._enabled
-            Engine._collectAlerts = objWrt._enabled
+            Engine._collectDeliveryReports = objWrt._enabled
             Engine.ApplyIndicationSettings(2)
 
         Catch excn1 As Exception
@@ -3193,7 +3193,7 @@ Salida:     Me.RaisePendingException()
                 Engine.ReportError(5015, Engine.XorWithRandomKey(StringTable.GetString(132222)), StringTable.GetString(132280), System.DateTime.Now)
                 Exit Sub
             End If
-            Engine._logEnabled = objWrt._enabled
+            Engine._newMessageIndication = objWrt._enabled
             Engine.ApplyIndicationSettings(1)
 
         Catch excn1 As Exception
@@ -3211,7 +3211,7 @@ Salida:     Me.RaisePendingException()
 
         Try
             Engine.ReportPendingError()
-            Engine.AwaitResponse = objWrt._enabled
+            Engine._autoDeleteNewMessage = objWrt._enabled
             Engine.ApplyIndicationSettings(3)
 
         Catch excn1 As Exception
@@ -3228,7 +3228,7 @@ Salida:     Me.RaisePendingException()
 
         Try
             Engine.ReportPendingError()
-            Engine._trackUnknownReplies = objWrt._enabled
+            Engine._incomingCallIndication = objWrt._enabled
             ' Incoming call indication uses RefreshStatus, not ApplyIndicationSettings.
             Engine.RefreshStatus()
 
@@ -3247,23 +3247,23 @@ Salida:     Me.RaisePendingException()
 
         ' An empty PendingErrorType means there is nothing to throw. The type is compared
         ' upper-cased against StringTable entries to pick the exception class. Each message
-        ' carries LastError2 and _fallbackMessage. A type that matches none of the entries throws
+        ' carries CurrentErrorCode and CurrentErrorText. A type that matches none of the entries throws
         ' nothing. Nearly every public member ends with this call, so errors from its callback
         ' surface on the caller's thread.
         If Engine.PendingErrorType.Length <= Nothing Then Exit Sub
         Dim error1 As String = Engine.PendingErrorType.ToUpper
 
-        If error1 = StringTable.GetString(132298) Then Throw New GeneralException(StringTable.GetString(132316) & Engine.LastError2.ToString & StringTable.GetString(132332) & Engine._fallbackMessage)
-        If error1 = StringTable.GetString(132340) Then Throw New SMSSendException(StringTable.GetString(132358) & Engine.LastError2.ToString & StringTable.GetString(132374) & Engine._fallbackMessage)
-        If error1 = StringTable.GetString(132382) Then Throw New SMSReadException(StringTable.GetString(132400) & Engine.LastError2.ToString & StringTable.GetString(132416) & Engine._fallbackMessage)
-        If error1 = StringTable.GetString(132424) Then Throw New SMSDeleteException(StringTable.GetString(132446) & Engine.LastError2.ToString & StringTable.GetString(132462) & Engine._fallbackMessage)
+        If error1 = StringTable.GetString(132298) Then Throw New GeneralException(StringTable.GetString(132316) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132332) & Engine.CurrentErrorText)
+        If error1 = StringTable.GetString(132340) Then Throw New SMSSendException(StringTable.GetString(132358) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132374) & Engine.CurrentErrorText)
+        If error1 = StringTable.GetString(132382) Then Throw New SMSReadException(StringTable.GetString(132400) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132416) & Engine.CurrentErrorText)
+        If error1 = StringTable.GetString(132424) Then Throw New SMSDeleteException(StringTable.GetString(132446) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132462) & Engine.CurrentErrorText)
 
-        If error1 = StringTable.GetString(132470) Then Throw New WapPushException(StringTable.GetString(132488) & Engine.LastError2.ToString & StringTable.GetString(132504) & Engine._fallbackMessage)
-        If error1 = StringTable.GetString(132512) Then Throw New vCardException(StringTable.GetString(132526) & Engine.LastError2.ToString & StringTable.GetString(132542) & Engine._fallbackMessage)
-        If error1 = StringTable.GetString(132550) Then Throw New vCalendarException(StringTable.GetString(132572) & Engine.LastError2.ToString & StringTable.GetString(132588) & Engine._fallbackMessage)
-        If error1 = StringTable.GetString(132596) Then Throw New SmartMessageException(StringTable.GetString(132624) & Engine.LastError2.ToString & StringTable.GetString(132640) & Engine._fallbackMessage)
+        If error1 = StringTable.GetString(132470) Then Throw New WapPushException(StringTable.GetString(132488) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132504) & Engine.CurrentErrorText)
+        If error1 = StringTable.GetString(132512) Then Throw New vCardException(StringTable.GetString(132526) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132542) & Engine.CurrentErrorText)
+        If error1 = StringTable.GetString(132550) Then Throw New vCalendarException(StringTable.GetString(132572) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132588) & Engine.CurrentErrorText)
+        If error1 = StringTable.GetString(132596) Then Throw New SmartMessageException(StringTable.GetString(132624) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132640) & Engine.CurrentErrorText)
 
-        If error1 = StringTable.GetString(132648) Then Throw New PictureSMSException(StringTable.GetString(132680) & Engine.LastError2.ToString & StringTable.GetString(132696) & Engine._fallbackMessage)
+        If error1 = StringTable.GetString(132648) Then Throw New PictureSMSException(StringTable.GetString(132680) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132696) & Engine.CurrentErrorText)
 
     End Sub
 

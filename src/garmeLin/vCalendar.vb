@@ -700,7 +700,7 @@ Partial Public Class vCalendar
             If strResponse.Trim().Length <= 0 Then
                 ' Makes sure an empty response always produces a reported error: 8037 is set when
                 ' the engine recorded none.
-                If _objSend.ErrorCode = 0 AndAlso _objSend.LastError2 = 0 Then
+                If _objSend.ErrorCode = 0 AndAlso _objSend.CurrentErrorCode = 0 Then
                     _objSend.ErrorCode = 8037
                     _objSend.ErrorMessage = StringTable.GetString(134006)
                 End If
@@ -1039,7 +1039,7 @@ Partial Public Class vCalendar
                         End Try
 
                         'Check to see if any of the above caused an error
-                        If _objSend.LastError2 > 0 Then
+                        If _objSend.CurrentErrorCode > 0 Then
                             Exit Sub
                         End If
 
@@ -1190,7 +1190,7 @@ Partial Public Class vCalendar
                         End Try
 
                         'Check to see if any of the above caused an error
-                        If _objSend.LastError2 > 0 Then
+                        If _objSend.CurrentErrorCode > 0 Then
                             Exit Sub
                         End If
                     End If
@@ -1228,7 +1228,7 @@ Partial Public Class vCalendar
             'Check to see if the file was sent
             If objParameters._fileResult.Trim.Length <= 0 Then
                 'An error has taken place
-                If _objSend.ErrorCode = 0 AndAlso _objSend.LastError2 = 0 Then
+                If _objSend.ErrorCode = 0 AndAlso _objSend.CurrentErrorCode = 0 Then
                     ' Makes sure an unsent file always leaves an error: 8094 is used when the
                     ' engine recorded none.
                     _objSend.ErrorCode = 8094
@@ -1315,7 +1315,7 @@ Partial Public Class vCalendar
                         End Try
 
                         'Check to see if any of the above caused an error
-                        If _objSend.LastError2 > 0 Then
+                        If _objSend.CurrentErrorCode > 0 Then
                             Exit Sub
                         End If
 
@@ -1453,7 +1453,7 @@ Partial Public Class vCalendar
                         End Try
 
                         'Check to see if any of the above caused an error
-                        If _objSend.LastError2 > 0 Then
+                        If _objSend.CurrentErrorCode > 0 Then
                             Exit Sub
                         End If
                     End If
@@ -1506,23 +1506,23 @@ Partial Public Class vCalendar
         If _objSend.PendingErrorType.Length > 0 Then
             Select Case _objSend.PendingErrorType.ToUpper()
                 Case StringTable.GetString(141550)
-                    Throw New GeneralException(StringTable.GetString(141568) + _objSend.LastError2.ToString() + StringTable.GetString(141584) + _objSend._fallbackMessage)
+                    Throw New GeneralException(StringTable.GetString(141568) + _objSend.CurrentErrorCode.ToString() + StringTable.GetString(141584) + _objSend.CurrentErrorText)
                 Case StringTable.GetString(141592)
-                    Throw New SMSSendException(StringTable.GetString(141610) + _objSend.LastError2.ToString() + StringTable.GetString(141626) + _objSend._fallbackMessage)
+                    Throw New SMSSendException(StringTable.GetString(141610) + _objSend.CurrentErrorCode.ToString() + StringTable.GetString(141626) + _objSend.CurrentErrorText)
                 Case StringTable.GetString(141634)
-                    Throw New SMSReadException(StringTable.GetString(141652) + _objSend.LastError2.ToString() + StringTable.GetString(141668) + _objSend._fallbackMessage)
+                    Throw New SMSReadException(StringTable.GetString(141652) + _objSend.CurrentErrorCode.ToString() + StringTable.GetString(141668) + _objSend.CurrentErrorText)
                 Case StringTable.GetString(141676)
-                    Throw New SMSDeleteException(StringTable.GetString(141698) + _objSend.LastError2.ToString() + StringTable.GetString(141714) + _objSend._fallbackMessage)
+                    Throw New SMSDeleteException(StringTable.GetString(141698) + _objSend.CurrentErrorCode.ToString() + StringTable.GetString(141714) + _objSend.CurrentErrorText)
                 Case StringTable.GetString(141722)
-                    Throw New WapPushException(StringTable.GetString(141740) + _objSend.LastError2.ToString() + StringTable.GetString(141756) + _objSend._fallbackMessage)
+                    Throw New WapPushException(StringTable.GetString(141740) + _objSend.CurrentErrorCode.ToString() + StringTable.GetString(141756) + _objSend.CurrentErrorText)
                 Case StringTable.GetString(141764)
-                    Throw New vCardException(StringTable.GetString(141778) + _objSend.LastError2.ToString() + StringTable.GetString(141794) + _objSend._fallbackMessage)
+                    Throw New vCardException(StringTable.GetString(141778) + _objSend.CurrentErrorCode.ToString() + StringTable.GetString(141794) + _objSend.CurrentErrorText)
                 Case StringTable.GetString(141802)
-                    Throw New vCalendarException(StringTable.GetString(141824) + _objSend.LastError2.ToString() + StringTable.GetString(141840) + _objSend._fallbackMessage)
+                    Throw New vCalendarException(StringTable.GetString(141824) + _objSend.CurrentErrorCode.ToString() + StringTable.GetString(141840) + _objSend.CurrentErrorText)
                 Case StringTable.GetString(141848)
-                    Throw New SmartMessageException(StringTable.GetString(141876) + _objSend.LastError2.ToString() + StringTable.GetString(141892) + _objSend._fallbackMessage)
+                    Throw New SmartMessageException(StringTable.GetString(141876) + _objSend.CurrentErrorCode.ToString() + StringTable.GetString(141892) + _objSend.CurrentErrorText)
                 Case StringTable.GetString(141900)
-                    Throw New PictureSMSException(StringTable.GetString(141932) + _objSend.LastError2.ToString() + StringTable.GetString(141948) + _objSend._fallbackMessage)
+                    Throw New PictureSMSException(StringTable.GetString(141932) + _objSend.CurrentErrorCode.ToString() + StringTable.GetString(141948) + _objSend.CurrentErrorText)
             End Select
         End If
     End Sub
