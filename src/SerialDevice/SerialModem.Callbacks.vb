@@ -35,7 +35,7 @@ Namespace SerialDevice
 
             Catch ex As Exception
             Finally
-                ' Both signals must be set, or PollMessageQueue and the next ResponseSignal waiter
+                ' Both signals must be set, or ProcessIncomingCalls and the next ResponseSignal waiter
                 ' block forever.
                 With DirectCast(e, SyncGate)
 
@@ -63,10 +63,10 @@ Namespace SerialDevice
                     ' mode is restored below only in that case.
                     If String.Compare(.Text, .Tag, True) <> 0 Then
                         sameMode = False
-                        SelectMode(.Text)
+                        SelectStorage(.Text)
                         System.Threading.Thread.Sleep(50)
-                    ElseIf Not _isInitialized Then
-                        SelectMode(.Text)
+                    ElseIf Not _storageSelected Then
+                        SelectStorage(.Text)
                         System.Threading.Thread.Sleep(50)
                     End If
                     .Recipient = SendCommand(StringTable.GetString(42310) & .Address & StringTable.GetString(42330)).ToUpper
@@ -91,11 +91,11 @@ Namespace SerialDevice
 
                     If sameMode = False Then
                         System.Threading.Thread.Sleep(50)
-                        SelectMode(.Tag)
+                        SelectStorage(.Tag)
                     End If
                 Catch ex As Exception
                     ' A failed query still switches back to the original mode.
-                    If sameMode = False Then SelectMode(.Tag)
+                    If sameMode = False Then SelectStorage(.Tag)
                 Finally
                     'Set Wait Accepted
                     .CompletedSignal.Set()
@@ -173,7 +173,7 @@ Namespace SerialDevice
 
 #Region "Event For NewIncomingCall..."
         <MethodImplAttribute(MethodImplOptions.NoInlining)> _
-        Private Sub PollMessageQueue(ByVal e As Object, ByVal timedOut As Boolean)
+        Private Sub ProcessIncomingCalls(ByVal e As Object, ByVal timedOut As Boolean)
             If StringTable.GetFlag(72) Then Exit Sub
 
             Dim callLine As String = "" : Dim callerNumber As String = ""
@@ -262,7 +262,7 @@ Namespace SerialDevice
             Finally
                 ' Set on every path that reaches the Try, including early exits and errors, so a
                 ' thread waiting on it is released.
-                Me._ceReadySignal.Set()
+                Me.IncomingCallsFinished.Set()
             End Try
         End Sub
 #End Region

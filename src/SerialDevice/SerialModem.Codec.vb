@@ -194,7 +194,7 @@ Namespace SerialDevice
 
                 For groupIndex = 1 To groupCount
                     ' Groups are taken four characters at a time from the right and looked up in
-                    ' the reverse map, so every _commandTable value must be exactly four
+                    ' the reverse map, so every _letterMap value must be exactly four
                     ' characters long. A group with no entry makes ToString fail, and the whole
                     ' result becomes empty.
                     hexDigits = _reverseLetterMap(Mid(bitText, bitText.Length + 1 - 4 * groupIndex, 4)).ToString() & hexDigits
@@ -217,11 +217,11 @@ Namespace SerialDevice
 
             Dim entry As DictionaryEntry
 
-            Dim enumerator As Collections.IDictionaryEnumerator = _commandTable.GetEnumerator
+            Dim enumerator As Collections.IDictionaryEnumerator = _letterMap.GetEnumerator
             While enumerator.MoveNext
                 entry = CType(enumerator.Current, DictionaryEntry)
 
-                ' Hashtable.Add throws on a repeated key, so the values in _commandTable must all
+                ' Hashtable.Add throws on a repeated key, so the values in _letterMap must all
                 ' differ. This only sees entries already present, so it has to run after
                 ' FillLetterMap.
                 _reverseLetterMap.Add(entry.Value, entry.Key)
@@ -235,22 +235,22 @@ Namespace SerialDevice
             ' These pairs feed MapToCodes directly and DecodeBitGroups in reverse, so both keys
             ' and values must stay unique. When flag 44 is off the table stays empty and every
             ' lookup fails.
-            _commandTable.Add(StringTable.GetString(28664), StringTable.GetString(28670))
-            _commandTable.Add(StringTable.GetString(28682), StringTable.GetString(28688))
-            _commandTable.Add(StringTable.GetString(28700), StringTable.GetString(28706))
-            _commandTable.Add(StringTable.GetString(28718), StringTable.GetString(28724))
-            _commandTable.Add(StringTable.GetString(28736), StringTable.GetString(28742))
-            _commandTable.Add(StringTable.GetString(28754), StringTable.GetString(28760))
-            _commandTable.Add(StringTable.GetString(28772), StringTable.GetString(28778))
-            _commandTable.Add(StringTable.GetString(28790), StringTable.GetString(28796))
-            _commandTable.Add(StringTable.GetString(28808), StringTable.GetString(28814))
-            _commandTable.Add(StringTable.GetString(28826), StringTable.GetString(28832))
-            _commandTable.Add(StringTable.GetString(28844), StringTable.GetString(28850))
-            _commandTable.Add(StringTable.GetString(28862), StringTable.GetString(28868))
-            _commandTable.Add(StringTable.GetString(28880), StringTable.GetString(28886))
-            _commandTable.Add(StringTable.GetString(28898), StringTable.GetString(28904))
-            _commandTable.Add(StringTable.GetString(28916), StringTable.GetString(28922))
-            _commandTable.Add(StringTable.GetString(28934), StringTable.GetString(28940))
+            _letterMap.Add(StringTable.GetString(28664), StringTable.GetString(28670))
+            _letterMap.Add(StringTable.GetString(28682), StringTable.GetString(28688))
+            _letterMap.Add(StringTable.GetString(28700), StringTable.GetString(28706))
+            _letterMap.Add(StringTable.GetString(28718), StringTable.GetString(28724))
+            _letterMap.Add(StringTable.GetString(28736), StringTable.GetString(28742))
+            _letterMap.Add(StringTable.GetString(28754), StringTable.GetString(28760))
+            _letterMap.Add(StringTable.GetString(28772), StringTable.GetString(28778))
+            _letterMap.Add(StringTable.GetString(28790), StringTable.GetString(28796))
+            _letterMap.Add(StringTable.GetString(28808), StringTable.GetString(28814))
+            _letterMap.Add(StringTable.GetString(28826), StringTable.GetString(28832))
+            _letterMap.Add(StringTable.GetString(28844), StringTable.GetString(28850))
+            _letterMap.Add(StringTable.GetString(28862), StringTable.GetString(28868))
+            _letterMap.Add(StringTable.GetString(28880), StringTable.GetString(28886))
+            _letterMap.Add(StringTable.GetString(28898), StringTable.GetString(28904))
+            _letterMap.Add(StringTable.GetString(28916), StringTable.GetString(28922))
+            _letterMap.Add(StringTable.GetString(28934), StringTable.GetString(28940))
 
         End Sub
 
@@ -265,7 +265,7 @@ Namespace SerialDevice
                 For i = 1 To source.Length
                     ' Lookup is per character and case-sensitive. A character with no entry makes
                     ' ToString throw, so one bad character empties the whole result.
-                    codes &= _commandTable(Mid(source, i, 1)).ToString()
+                    codes &= _letterMap(Mid(source, i, 1)).ToString()
                 Next i
 
                 result = codes
@@ -430,17 +430,17 @@ Namespace SerialDevice
 
             ' Maps a code point to its escaped code; EncodeText writes the escape before each of
             ' these. Must match FillCodeToSymbol entry for entry.
-            _messageTable.Add(12, 10)
-            _messageTable.Add(94, 20)
-            _messageTable.Add(123, 40)
-            _messageTable.Add(RightBraceCode, 41)
-            _messageTable.Add(92, 47)
-            _messageTable.Add(91, 60)
-            _messageTable.Add(126, 61)
-            _messageTable.Add(93, 62)
-            _messageTable.Add(124, 64)
+            _symbolToCode.Add(12, 10)
+            _symbolToCode.Add(94, 20)
+            _symbolToCode.Add(123, 40)
+            _symbolToCode.Add(RightBraceCode, 41)
+            _symbolToCode.Add(92, 47)
+            _symbolToCode.Add(91, 60)
+            _symbolToCode.Add(126, 61)
+            _symbolToCode.Add(93, 62)
+            _symbolToCode.Add(124, 64)
 
-            _messageTable.Add(8364, 101)
+            _symbolToCode.Add(8364, 101)
 
         End Sub
 
@@ -509,7 +509,7 @@ Namespace SerialDevice
 
             _codeToSymbol.Add(101, 8364)
 
-            ' Has no counterpart in _messageTable; two escapes in a row decode to code 32.
+            ' Has no counterpart in _symbolToCode; two escapes in a row decode to code 32.
             _codeToSymbol.Add(27, 32)
 
         End Sub
@@ -542,8 +542,8 @@ Namespace SerialDevice
                         If _charToIndex.Contains(code) Then
                             mapped = CInt(_charToIndex(code))
                         Else
-                            If _messageTable.Contains(code) Then
-                                mapped = CInt(_messageTable(code))
+                            If _symbolToCode.Contains(code) Then
+                                mapped = CInt(_symbolToCode(code))
                                 ' An escaped symbol takes two output characters: the escape, then
                                 ' its code.
                                 encoded &= escape

@@ -8,7 +8,7 @@ Namespace SerialDevice
         Implements IDisposable
 
 
-        Private _deliveryReportEvent As AutoResetEvent
+        Private DeliveryReportPdusFinished As AutoResetEvent
 
         ''' <summary>
         ''' Hands the caller the leftover text collected while IsBusy and clears it, both under
@@ -313,26 +313,26 @@ Namespace SerialDevice
                                 ' registration is made on every tagged read while the queue stays
                                 ' non-empty.
                                 If (_responseBuffer.IncomingCalls.Count() > 0) Then
-                                    ThreadPool.RegisterWaitForSingleObject(_ceReadySignal, New WaitOrTimerCallback(AddressOf PollMessageQueue), Nothing, -1, True)
+                                    ThreadPool.RegisterWaitForSingleObject(IncomingCallsFinished, New WaitOrTimerCallback(AddressOf ProcessIncomingCalls), Nothing, -1, True)
                                 End If
 
                                 If (_responseBuffer.Outbox.Count() > 0) Then
-                                    ThreadPool.RegisterWaitForSingleObject(_commandEvent, New WaitOrTimerCallback(AddressOf ProcessReceivedMessages), Nothing, -1, True)
+                                    ThreadPool.RegisterWaitForSingleObject(ReceivedMessagesFinished, New WaitOrTimerCallback(AddressOf ProcessReceivedMessages), Nothing, -1, True)
 
                                 End If
 
                                 If (_responseBuffer.Inbox.Count() > 0) Then
-                                    ThreadPool.RegisterWaitForSingleObject(FinishedEvent, New WaitOrTimerCallback(AddressOf ProcessQueue), Nothing, -1, True)
+                                    ThreadPool.RegisterWaitForSingleObject(MessageIndicationsFinished, New WaitOrTimerCallback(AddressOf ProcessMessageIndications), Nothing, -1, True)
 
                                 End If
 
                                 If _responseBuffer.DeliveryReports.Count > 0 Then
-                                    ThreadPool.RegisterWaitForSingleObject(_deliveryReportEvent, New WaitOrTimerCallback(AddressOf ProcessQueue2), Nothing, -1, True)
+                                    ThreadPool.RegisterWaitForSingleObject(DeliveryReportPdusFinished, New WaitOrTimerCallback(AddressOf ProcessDeliveryReportPdus), Nothing, -1, True)
 
                                 End If
 
                                 If _responseBuffer.UssdSessions.Count > 0 Then
-                                    ThreadPool.RegisterWaitForSingleObject(ReceiveFinished, New WaitOrTimerCallback(AddressOf ProcessDeliveryReports2), Nothing, -1, True)
+                                    ThreadPool.RegisterWaitForSingleObject(StoredReportsFinished, New WaitOrTimerCallback(AddressOf ProcessStoredDeliveryReports), Nothing, -1, True)
 
                                 End If
 

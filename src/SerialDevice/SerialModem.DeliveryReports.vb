@@ -10,11 +10,11 @@ Partial Friend Class SerialModem
 
     ''' <summary>
     ''' Takes queued delivery reports one at a time. Each is removed under _queueLock and parsed
-    ''' outside it. The outer Finally sets _deliveryReportEvent on every exit path, including each Exit Sub.
+    ''' outside it. The outer Finally sets DeliveryReportPdusFinished on every exit path, including each Exit Sub.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)> _
-    Private Sub ProcessQueue2(ByVal e As Object, ByVal timedOut As Boolean)
-        ' When entry 88 is unavailable nothing runs, and _deliveryReportEvent is not set.
+    Private Sub ProcessDeliveryReportPdus(ByVal e As Object, ByVal timedOut As Boolean)
+        ' When entry 88 is unavailable nothing runs, and DeliveryReportPdusFinished is not set.
         If StringTable.GetFlag(88) Then
 
             Dim firstOctetBits As String
@@ -364,7 +364,7 @@ System.DateTime.Now)
 
             Catch ex As Exception
             Finally
-                _deliveryReportEvent.Set()
+                DeliveryReportPdusFinished.Set()
             End Try
 
         End If

@@ -14,8 +14,8 @@ Partial Friend Class SerialModem ' COMMUNICATION WITH PORT
     Friend _lockTimeout As Integer
     Private _lastSendTime As DateTime
     Friend MinSendIntervalMs As Double
-    Friend _isInitialized As Boolean
-    Friend DefaultSource As String
+    Friend _storageSelected As Boolean
+    Friend DefaultStorage As String
     Friend ActivationKey As String
     Friend IsActivated As Boolean
     Friend DefaultErrorMessage As String
@@ -73,9 +73,9 @@ Partial Friend Class SerialModem ' COMMUNICATION WITH PORT
         End If
 
         ' Check line connection
-        If _isInitialized = False Then
+        If _storageSelected = False Then
 
-            If Not SelectMode(DefaultSource) Then
+            If Not SelectStorage(DefaultStorage) Then
                 Return False
             Else
                 If CurrentErrorCode <> 0 Then ' someone is not releasing the port

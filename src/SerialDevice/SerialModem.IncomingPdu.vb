@@ -447,9 +447,9 @@ Namespace SerialDevice
                     ' ProcessDeliveryReports.
                     _responseBuffer.Contacts.Add(report, messageIndex.ToString, Nothing, Nothing)
                     Logger.WriteTimestampedLine("Receive DELIVERY REPORT(MMSC) for " & messageIndex.ToString & " , TODO FUNCTION must implementation", DateTime.Now)
-                    ' Each report adds its own single use wait on WaitSignal with no timeout.
+                    ' Each report adds its own single use wait on DeliveryReportsFinished with no timeout.
                     ' ProcessDeliveryReports runs on a pool thread once the event is set.
-                    ThreadPool.RegisterWaitForSingleObject(WaitSignal, AddressOf ProcessDeliveryReports, Nothing, -1, True)
+                    ThreadPool.RegisterWaitForSingleObject(DeliveryReportsFinished, AddressOf ProcessDeliveryReports, Nothing, -1, True)
 
                     result = True
                     GoTo label_fin

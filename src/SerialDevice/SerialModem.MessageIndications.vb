@@ -12,11 +12,11 @@ Partial Friend Class SerialModem
     Friend PartialMessagesLock As Collection
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Private Sub ProcessQueue(ByVal state As Object, ByVal timedOut As Boolean)
+    Private Sub ProcessMessageIndications(ByVal state As Object, ByVal timedOut As Boolean)
         Dim args As garmeLin.NewMessageReceivedEventArgs = Nothing
 
         ' This exit comes before the Try, so the expired-part cleanup does not run and
-        ' FinishedEvent is not set.
+        ' MessageIndicationsFinished is not set.
         If StringTable.GetFlag(76) Then Exit Sub
 
         Dim trimChars As Char() = StringTable.GetString(42802).ToCharArray()
@@ -58,7 +58,7 @@ Partial Friend Class SerialModem
         Dim timestampText As String = ""
         Dim secondText As String = ""
         Dim rawEntry As String = ""
-        Dim source As String = DefaultSource
+        Dim source As String = DefaultStorage
         Dim entryIndex As String = ""
         Dim entryPrefix As String = ""
         Dim headerFlag As String = ""
@@ -626,8 +626,8 @@ Partial Friend Class SerialModem
             End If
 
             ' This is set on every exit after the Try, including the lock-timeout exits, so a
-            ' waiter on FinishedEvent is released.
-            FinishedEvent.Set()
+            ' waiter on MessageIndicationsFinished is released.
+            MessageIndicationsFinished.Set()
         End Try
 
     End Sub

@@ -54,20 +54,20 @@ Namespace SerialDevice
         End Function
 
         ' SIM state from AT+CPIN? (READY, SIM PIN, ...); not asked when DisableCheckPIN is set
-        Friend Function GetModemMode() As String
+        Friend Function ReadPinState() As String
             If _disableCheckPin Then Return ""
             Return QueryValue("AT+CPIN?")
         End Function
 
         ' Enters the PIN, then waits DelayAfterPIN before the SIM state is read again
-        Friend Sub ApplyModemMode()
-            If Not SendOk("AT+CPIN=""" & _pin & """") Then ReportError(1048, "SIM PIN not accepted", "ApplyModemMode", Date.Now)
+        Friend Sub EnterPin()
+            If Not SendOk("AT+CPIN=""" & _pin & """") Then ReportError(1048, "SIM PIN not accepted", "EnterPin", Date.Now)
             Thread.Sleep(PostOpenDelayMs)
         End Sub
 
         ' The SIM must be READY unless DisableCheckPIN is set; OpenPort reports _errorCode/StatusDetail
-        Friend Function TryConnect() As Boolean
-            Dim state As String = GetModemMode()
+        Friend Function CheckSimReady() As Boolean
+            Dim state As String = ReadPinState()
             If _disableCheckPin OrElse state.ToUpper = "READY" Then Return True
             _errorCode = 1047
             StatusDetail = "SIM not ready: " & state
@@ -111,10 +111,10 @@ Namespace SerialDevice
 
 #Region "Storage and reading"
         ' Selects the message storage the reads use
-        Friend Function SelectMode(ByVal mode As String) As Boolean
-            _isInitialized = SendOk("AT+CPMS=""" & mode & """")
-            If Not _isInitialized Then ReportError(5003, "Message storage not selected: " & mode, "SelectMode", Date.Now)
-            Return _isInitialized
+        Friend Function SelectStorage(ByVal storage As String) As Boolean
+            _storageSelected = SendOk("AT+CPMS=""" & storage & """")
+            If Not _storageSelected Then ReportError(5003, "Message storage not selected: " & storage, "SelectStorage", Date.Now)
+            Return _storageSelected
         End Function
 
         ' Set by Inbox.Concatenate before a read: False keeps each part as its own message
@@ -176,38 +176,38 @@ Namespace SerialDevice
         End Function
 
         ' Sets the SMSC; BuildPdu reads the service-centre part again afterwards
-        Friend Function TryLookup(ByVal smsc As String) As Boolean
-            ParsedStatus = ""
+        Friend Function SetServiceCentre(ByVal smsc As String) As Boolean
+            ServiceCentrePart = ""
             Return SendOk("AT+CSCA=""" & smsc & """")
         End Function
 
         ' Network operator name
-        Friend Function FetchValue() As String
+        Friend Function ReadNetworkName() As String
             Return QueryValue("AT+COPS?", True)
         End Function
 
-        ' Builds ParsedStatus, the service-centre part BuildPdu puts first: length octet, type of
-        ' address (Category "D" = prefixed) and the swapped digits of ParsedName
-        Friend Sub BuildResponse()
-            Dim digits As String = ParsedName.TrimStart("D"c, "+"c)
-            ParsedStatus = ToHexPadded((digits.Length + 1) \ 2 + 1, 2) & StringTable.GetString(If(Category = "D", 27644, 27652)) & SwapCharPairs(digits)
+        ' Builds ServiceCentrePart, which BuildPdu puts first: length octet, type of
+        ' address (ServiceCentreType "D" = prefixed) and the swapped digits of ServiceCentreNumber
+        Friend Sub BuildServiceCentrePart()
+            Dim digits As String = ServiceCentreNumber.TrimStart("D"c, "+"c)
+            ServiceCentrePart = ToHexPadded((digits.Length + 1) \ 2 + 1, 2) & StringTable.GetString(If(ServiceCentreType = "D", 27644, 27652)) & SwapCharPairs(digits)
         End Sub
 #End Region
 
 #Region "Settings"
         ''' <summary>
-        ''' Validity text of the relative validity octet Index (GSM 03.40): "nM" minutes or "nH"
+        ''' Validity text of the relative validity octet ValidityIndex (GSM 03.40): "nM" minutes or "nH"
         ''' hours up to 24 hours, "nD" days up to 30, "nW" weeks up to 63.
         ''' </summary>
-        Friend Function DecodeIndex() As String
-            Dim minutes As Integer = If(Index <= 143, (Index + 1) * 5, 720 + (Index - 143) * 30)
-            If Index >= 197 Then Return (Index - 192) & "W"
-            If Index >= 168 Then Return (Index - 166) & "D"
+        Friend Function GetValidityText() As String
+            Dim minutes As Integer = If(ValidityIndex <= 143, (ValidityIndex + 1) * 5, 720 + (ValidityIndex - 143) * 30)
+            If ValidityIndex >= 197 Then Return (ValidityIndex - 192) & "W"
+            If ValidityIndex >= 168 Then Return (ValidityIndex - 166) & "D"
             Return If(minutes Mod 60 = 0, minutes \ 60 & "H", minutes & "M")
         End Function
 
-        ' Sets Index from a validity text; False when the octet holds no such period
-        Friend Function TryEncode(ByVal text As String) As Boolean
+        ' Sets ValidityIndex from a validity text; False when the octet holds no such period
+        Friend Function TrySetValidity(ByVal text As String) As Boolean
             Dim count, minutes As Long
             If text.Length < 2 OrElse Not Long.TryParse(text.Substring(0, text.Length - 1), count) OrElse count < 1 OrElse count > 100000 Then Return False
             Select Case text.Substring(text.Length - 1).ToUpper
@@ -218,13 +218,13 @@ Namespace SerialDevice
                 Case Else : Return False
             End Select
             If minutes <= 720 AndAlso minutes Mod 5 = 0 Then
-                Index = minutes \ 5 - 1
+                ValidityIndex = minutes \ 5 - 1
             ElseIf minutes <= 1440 AndAlso minutes Mod 30 = 0 Then
-                Index = 143 + (minutes - 720) \ 30
+                ValidityIndex = 143 + (minutes - 720) \ 30
             ElseIf minutes <= 43200 AndAlso minutes Mod 1440 = 0 Then
-                Index = 166 + minutes \ 1440
+                ValidityIndex = 166 + minutes \ 1440
             ElseIf minutes Mod 10080 = 0 AndAlso minutes \ 10080 <= 63 Then
-                Index = 192 + minutes \ 10080
+                ValidityIndex = 192 + minutes \ 10080
             Else
                 Return False
             End If
@@ -275,8 +275,8 @@ Namespace SerialDevice
                         Return ""
                     End If
                     ' A single part gets no header flag from BuildPdu, so it is set in the first octet
-                    pdu = pdu.Substring(0, ParsedStatus.Length) & ToHexPadded(ParseHex(pdu.Substring(ParsedStatus.Length, 2)) Or &H40, 2) & pdu.Substring(ParsedStatus.Length + 2)
-                    If Not AwaitReply("AT+CMGS=" & (pdu.Length - ParsedStatus.Length) \ 2 & vbCr, ">").Contains(">") Then
+                    pdu = pdu.Substring(0, ServiceCentrePart.Length) & ToHexPadded(ParseHex(pdu.Substring(ServiceCentrePart.Length, 2)) Or &H40, 2) & pdu.Substring(ServiceCentrePart.Length + 2)
+                    If Not AwaitReply("AT+CMGS=" & (pdu.Length - ServiceCentrePart.Length) \ 2 & vbCr, ">").Contains(">") Then
                         SmartErrorCode = 4015 : SmartErrorText = "Modem gave no prompt for the message"
                         Return ""
                     End If

@@ -150,11 +150,11 @@ Partial Friend Class SerialModem
                 Return False
             End If
 
-            If GetModemMode() = StringTable.GetString(1640) Then
-                ApplyModemMode()
+            If ReadPinState() = StringTable.GetString(1640) Then
+                EnterPin()
             End If
 
-            If TryConnect() = False Then
+            If CheckSimReady() = False Then
                 Try
                     ReportPendingError()
                     FlushPort()
@@ -366,7 +366,7 @@ Partial Friend Class SerialModem
         IsAuthorized = False
         ActivationKey = ""
         IsActivated = False
-        _isInitialized = False
+        _storageSelected = False
     End Sub
 
 

@@ -619,9 +619,9 @@ Partial Friend Class SerialModem
                 Me.ReportPendingError()
             End If
 
-            ' This runs in Finally, so _commandEvent is set even after a lock timeout or an early
+            ' This runs in Finally, so ReceivedMessagesFinished is set even after a lock timeout or an early
             ' Exit Sub.
-            Me._commandEvent.Set()
+            Me.ReceivedMessagesFinished.Set()
 
         End Try
 
@@ -668,7 +668,7 @@ Partial Friend Class SerialModem
         Finally
 
             ' This is always set on exit, including after a lock timeout.
-            Me.WaitSignal.Set()
+            Me.DeliveryReportsFinished.Set()
 
         End Try
 

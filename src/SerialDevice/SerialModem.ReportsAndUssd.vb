@@ -24,13 +24,13 @@ Partial Friend Class SerialModem
     ''' <summary>
     ''' Process incoming data
     ''' </summary>
-    Private Sub ProcessDeliveryReports2(ByVal state As Object, ByVal timedOut As Boolean)
-        ' Returning here happens before the Try, so ReceiveFinished is not set on this path.
+    Private Sub ProcessStoredDeliveryReports(ByVal state As Object, ByVal timedOut As Boolean)
+        ' Returning here happens before the Try, so StoredReportsFinished is not set on this path.
         If StringTable.GetFlag(92) Then Exit Sub
 
         Dim rawMessage As String = ""
         Dim trimChars As Char()
-        Dim source As String = DefaultSource
+        Dim source As String = DefaultStorage
         trimChars = StringTable.GetString(46956).ToCharArray()
         Dim number As String = ""
         Dim header As String = ""
@@ -86,7 +86,7 @@ Partial Friend Class SerialModem
                                 _responseBuffer.UssdSessions.Remove(1)
                             Else
                                 ' Exit Sub inside this Try still runs both Finally blocks,
-                                ' releasing the lock and setting ReceiveFinished.
+                                ' releasing the lock and setting StoredReportsFinished.
                                 Exit Sub
                             End If
 
@@ -387,8 +387,8 @@ Partial Friend Class SerialModem
             End Try
         Finally
             ' Set on every exit from the Try, including early Exit Sub, so a waiter on
-            ' ReceiveFinished is released.
-            ReceiveFinished.Set()
+            ' StoredReportsFinished is released.
+            StoredReportsFinished.Set()
 
         End Try
     End Sub

@@ -378,10 +378,10 @@ Namespace SerialDevice
                                 ackReceived = False
 
                                 ' The PDU is hex, two characters per octet, and the length
-                                ' excludes the leading ParsedStatus prefix. Example: a
+                                ' excludes the leading ServiceCentrePart prefix. Example: a
                                 ' 60-character PDU with a 2-character prefix gives (60 - 2) / 2 =
                                 ' 29.
-                                command = Resources2.StringTable.GetString(26156) & ((pduLength - ParsedStatus.Length) / 2).ToString() & Resources2.StringTable.GetString(26176)
+                                command = Resources2.StringTable.GetString(26156) & ((pduLength - ServiceCentrePart.Length) / 2).ToString() & Resources2.StringTable.GetString(26176)
 
                                 Try
 
@@ -705,7 +705,7 @@ NextAttempt:
         End Function
 
         ''' <summary>
-        ''' Builds the hex PDU from ParsedStatus, first octet, reference field, address, protocol
+        ''' Builds the hex PDU from ServiceCentrePart, first octet, reference field, address, protocol
         ''' id, coding, validity, length and user data. It returns "" when the number is rejected or
         ''' no device name can be read.
         ''' </summary>
@@ -748,13 +748,13 @@ NextAttempt:
 
             Try
 
-                ' ParsedStatus is read once and reused on later calls; the fallback applies only
+                ' ServiceCentrePart is read once and reused on later calls; the fallback applies only
                 ' when a device name was found.
-                If ParsedStatus.Length = 0 Then
+                If ServiceCentrePart.Length = 0 Then
 
-                    ReadProductName()
+                    ReadServiceCentre()
 
-                    If ParsedName.Length <= 0 Then
+                    If ServiceCentreNumber.Length <= 0 Then
 
                         ReportError(4011, Resources2.StringTable.GetString(27538), Resources2.StringTable.GetString(27578), DateTime.Now)
 
@@ -765,11 +765,11 @@ NextAttempt:
 
                     End If
 
-                    If ParsedStatus.Length = 0 Then ParsedStatus = Resources2.StringTable.GetString(27596)
+                    If ServiceCentrePart.Length = 0 Then ServiceCentrePart = Resources2.StringTable.GetString(27596)
 
                 End If
 
-                smscPart = ParsedStatus
+                smscPart = ServiceCentrePart
 
                 ' In a multipart message only the last part asks for a status report, so one
                 ' report arrives per message.

@@ -227,16 +227,16 @@ Partial Friend Class SerialModem
         End Try
         Return False
     End Function
-    Friend Function ReadRawLevel() As Integer
+    Friend Function ReadSignalStrength() As Integer
         Dim parts As String() = Nothing
         Dim url As String = ""
         Dim response As String = ""
-        RawLevel = 99
+        SignalStrengthDbm = 99
         If ((Not IsActivated) OrElse (Not ActivationKey = "True")) Then
             Logger.WriteTimestampedLine("Get Signal Strength Call", Date.Now)
             If (Not EnsureReady()) Then
                 ReportError(DefaultErrorCode, DefaultErrorMessage, "Attempt to call Web Service with bogus arguments.", Date.Now)
-                Return RawLevel
+                Return SignalStrengthDbm
             End If
         End If
         Try
@@ -249,19 +249,19 @@ Partial Friend Class SerialModem
                 If (response.Contains("-")) Then
                     parts = response.Split("-".ToCharArray())
                     If ((parts.GetUpperBound(0) >= 0) AndAlso (IsNumeric(parts(0).Trim)) AndAlso (Not parts(0) = "0") AndAlso (Not parts(0).Contains(".")) AndAlso (Not parts(0).Contains(","))) Then
-                        RawLevel = ((CInt(parts(0).Trim) * 2) - 113)
-                        Percent = ConvertToPercent(RawLevel)
-                        Logger.WriteTimestampedLine("GetLastSignalStrength = " & CStr(RawLevel) & ", TranslatedSignalStrength = ", Date.Now)
-                        Return RawLevel
+                        SignalStrengthDbm = ((CInt(parts(0).Trim) * 2) - 113)
+                        SignalPercent = ConvertToPercent(SignalStrengthDbm)
+                        Logger.WriteTimestampedLine("GetLastSignalStrength = " & CStr(SignalStrengthDbm) & ", TranslatedSignalStrength = ", Date.Now)
+                        Return SignalStrengthDbm
                     End If
                 End If
             End If
-            Return RawLevel
+            Return SignalStrengthDbm
         Catch ex As Exception
             Logger.WriteTimestampedLine("GetLastSignalStrength: " + ex.Message, Date.Now)
-            RawLevel = 99
-            Percent = -1
-            Return RawLevel
+            SignalStrengthDbm = 99
+            SignalPercent = -1
+            Return SignalStrengthDbm
         End Try
     End Function
     Private Function ConvertToPercent(ByVal level As Integer) As Integer
@@ -289,18 +289,18 @@ Partial Friend Class SerialModem
             Return result
         End Try
     End Function
-    Friend Function ReadProductName() As String
+    Friend Function ReadServiceCentre() As String
         Dim parts As String() = Nothing
         Dim url As String = ""
         Dim response As String = ""
-        ParsedName = ""
-        ParsedStatus = "Error"
-        Category = ""
+        ServiceCentreNumber = ""
+        ServiceCentrePart = "Error"
+        ServiceCentreType = ""
         If ((Not IsActivated) OrElse (Not ActivationKey = "True")) Then
             Logger.WriteTimestampedLine("CheckAvailableCredits Call", Date.Now)
             If (Not EnsureReady()) Then
                 ReportError(DefaultErrorCode, DefaultErrorMessage, "Attempt to call Web Service with bogus arguments.", Date.Now)
-                Return ParsedName
+                Return ServiceCentreNumber
             End If
         End If
         Try
@@ -314,38 +314,38 @@ Partial Friend Class SerialModem
                     parts = response.Split("-".ToCharArray())
                     If (parts.GetUpperBound(0) >= 0) Then
                         If ((IsPrefixedNumber(parts(0).Trim)) OrElse (IsNumber(parts(0).Trim))) Then
-                            ParsedName = parts(0).Trim
+                            ServiceCentreNumber = parts(0).Trim
                             If (parts.GetUpperBound(0) >= 1) Then
                                 If (parts(1).Length >= 1) Then
-                                    Category = "L"
+                                    ServiceCentreType = "L"
                                     If ((parts(1).Trim = "D") OrElse (Not parts(1).Trim = "N")) Then
-                                        If (Not ParsedName.Substring(0, 1) = "D") Then
-                                            ParsedName = "D" + ParsedName
+                                        If (Not ServiceCentreNumber.Substring(0, 1) = "D") Then
+                                            ServiceCentreNumber = "D" + ServiceCentreNumber
                                         End If
-                                        Category = "D"
+                                        ServiceCentreType = "D"
                                     End If
                                 Else
-                                    ParsedName = "D" + ParsedName
-                                    Category = "D"
+                                    ServiceCentreNumber = "D" + ServiceCentreNumber
+                                    ServiceCentreType = "D"
                                 End If
                             Else
-                                Category = "L"
-                                If (IsPrefixedNumber(ParsedName)) Then Category = "D"
+                                ServiceCentreType = "L"
+                                If (IsPrefixedNumber(ServiceCentreNumber)) Then ServiceCentreType = "D"
                             End If
-                            BuildResponse()
-                            Logger.WriteTimestampedLine("CheckAvailableCredits = " + ParsedName, Date.Now)
-                            Return ParsedName
+                            BuildServiceCentrePart()
+                            Logger.WriteTimestampedLine("CheckAvailableCredits = " + ServiceCentreNumber, Date.Now)
+                            Return ServiceCentreNumber
                         End If
                     End If
                 End If
             End If
-            Return ParsedName
+            Return ServiceCentreNumber
         Catch ex As Exception
             Logger.WriteTimestampedLine("CheckAvailableCredits: " + ex.Message, Date.Now)
-            ParsedName = ""
-            Category = ""
-            ParsedStatus = "Error"
-            Return ParsedName
+            ServiceCentreNumber = ""
+            ServiceCentreType = ""
+            ServiceCentrePart = "Error"
+            Return ServiceCentreNumber
         End Try
     End Function
 End Class

@@ -80,12 +80,12 @@ Namespace SerialDevice
         Friend _errorCode As Long
         Friend _disableCheckPin As Boolean
         Friend SerialNumber As String
-        Friend RawLevel As Integer
-        Friend Percent As Integer
-        Friend ParsedName As String
-        Friend Category As String
-        Friend ParsedStatus As String
-        Friend Index As Integer
+        Friend SignalStrengthDbm As Integer
+        Friend SignalPercent As Integer
+        Friend ServiceCentreNumber As String
+        Friend ServiceCentreType As String
+        Friend ServiceCentrePart As String
+        Friend ValidityIndex As Integer
         Friend HasResult As Boolean
         Friend SignalLevel As Integer
         Friend ResultCount As Integer
@@ -180,9 +180,9 @@ Namespace SerialDevice
 #End Region
 
         ' Databases
-        Private _commandTable As Hashtable
+        Private _letterMap As Hashtable
         Private _charToIndex As Hashtable
-        Private _messageTable As Hashtable
+        Private _symbolToCode As Hashtable
         Private _indexToChar As Hashtable
         Private _codeToSymbol As Hashtable
         Private _sentTable As Hashtable
@@ -190,13 +190,13 @@ Namespace SerialDevice
 
         ' Thread Synchronization
         Friend ResponseSignal As AutoResetEvent
-        Private _ceReadySignal As AutoResetEvent
-        Private _commandEvent As AutoResetEvent
-        Private FinishedEvent As AutoResetEvent
+        Private IncomingCallsFinished As AutoResetEvent
+        Private ReceivedMessagesFinished As AutoResetEvent
+        Private MessageIndicationsFinished As AutoResetEvent
         Private _deleteSignal As AutoResetEvent
-        Private ReceiveFinished As AutoResetEvent
+        Private StoredReportsFinished As AutoResetEvent
         Private UssdFinished As AutoResetEvent
-        Private WaitSignal As AutoResetEvent
+        Private DeliveryReportsFinished As AutoResetEvent
 
         Private Const intEvent_Msg As Integer = 1
 
@@ -212,15 +212,15 @@ Namespace SerialDevice
             _responseBuffer = New Buffers.MessageBuckets
             ResponseSignal = New AutoResetEvent(False)
             ' The drain gates start open, so the first drain can run
-            _ceReadySignal = New AutoResetEvent(True)
-            _commandEvent = New AutoResetEvent(True)
-            FinishedEvent = New AutoResetEvent(True)
-            _deliveryReportEvent = New AutoResetEvent(True)
-            ReceiveFinished = New AutoResetEvent(True)
+            IncomingCallsFinished = New AutoResetEvent(True)
+            ReceivedMessagesFinished = New AutoResetEvent(True)
+            MessageIndicationsFinished = New AutoResetEvent(True)
+            DeliveryReportPdusFinished = New AutoResetEvent(True)
+            StoredReportsFinished = New AutoResetEvent(True)
             UssdFinished = New AutoResetEvent(True)
-            WaitSignal = New AutoResetEvent(True)
-            _commandTable = New Hashtable : _reverseLetterMap = New Hashtable : _charToIndex = New Hashtable
-            _messageTable = New Hashtable : _indexToChar = New Hashtable : _codeToSymbol = New Hashtable
+            DeliveryReportsFinished = New AutoResetEvent(True)
+            _letterMap = New Hashtable : _reverseLetterMap = New Hashtable : _charToIndex = New Hashtable
+            _symbolToCode = New Hashtable : _indexToChar = New Hashtable : _codeToSymbol = New Hashtable
             FillLetterMap()
             BuildReverseMap()
             FillCharToIndex()
@@ -235,9 +235,9 @@ Namespace SerialDevice
             _assemblyFolder = IO.Path.GetDirectoryName(Version.FileName)
             _lockTimeout = 60000 : ResponseTimeoutMs = 10000 : PollIntervalMs = 100 : MinSendIntervalMs = 100
             DelayMs = 1000 : MaxRetries = 1 : PostOpenDelayMs = 1000 : MessageReference = 1
-            StatusCode = -1 : RawLevel = 99 : Percent = -1
-            DefaultSource = "SM"
-            CurrentErrorText = "" : ParsedStatus = "" : ParsedName = "" : ActivationKey = "" : StatusDetail = "" : _modemInitString = "" : _pin = ""
+            StatusCode = -1 : SignalStrengthDbm = 99 : SignalPercent = -1
+            DefaultStorage = "SM"
+            CurrentErrorText = "" : ServiceCentrePart = "" : ServiceCentreNumber = "" : ActivationKey = "" : StatusDetail = "" : _modemInitString = "" : _pin = ""
         End Sub
 
         ' Applies the serial port settings

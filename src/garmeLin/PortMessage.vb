@@ -42,7 +42,7 @@ Friend Class PortMessage
     'Payload builds the message there, after the checks; an empty one has already been reported.
     Friend Function Run(ByVal Destination As String, ByVal Priority As Integer, ByVal ToQueue As Boolean, ByVal Payload As Func(Of String)) As String
         Dim objParameters As New SendRequest With {.Destination = Destination, .Payload = Payload, _
-            ._validity = _objSend.Index, ._acknowledge = _objSend.DeliveryReportEnabled, ._priority = Priority, ._toQueue = ToQueue}
+            ._validity = _objSend.ValidityIndex, ._acknowledge = _objSend.DeliveryReportEnabled, ._priority = Priority, ._toQueue = ToQueue}
 
         ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
                         New WaitOrTimerCallback(AddressOf _SendTimeout), objParameters, -1, True)

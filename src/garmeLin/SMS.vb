@@ -430,7 +430,7 @@ Public Class SMS
                                 Engine.StatusDetail = ""
                                 Engine._errorCode = 0
                                 Engine.IsActivated = False
-                                Engine._isInitialized = False
+                                Engine._storageSelected = False
                                 Engine.HasMatch = False
                                 Engine.IsAuthorized = False
 
@@ -1251,7 +1251,7 @@ Salida:     Me.RaisePendingException()
         Get
 
             Engine.ReportPendingError()
-            Validity = Engine.DecodeIndex()
+            Validity = Engine.GetValidityText()
             Me.RaisePendingException()
 
         End Get
@@ -1259,8 +1259,8 @@ Salida:     Me.RaisePendingException()
 
             Engine.ReportPendingError()
             If Value Is Nothing Then Value = ""
-            ' Nothing is treated as an empty string, and the value is trimmed before TryEncode.
-            Dim ret As Boolean = Engine.TryEncode(Value.Trim)
+            ' Nothing is treated as an empty string, and the value is trimmed before TrySetValidity.
+            Dim ret As Boolean = Engine.TrySetValidity(Value.Trim)
             ' 4001 is recorded only when the engine has not already recorded an error. The same
             ' guard recurs through this class so that a more specific engine error is not
             ' overwritten.
@@ -1578,10 +1578,10 @@ Salida:     Me.RaisePendingException()
 
     Public Function SendSMS(ByVal DestinationNumber As String, ByVal TextMessage As String) As String Implements ISMS.SendSMS
 
-        ' Encoding, long-message mode, the delivery report flag and Engine.Index are copied into
+        ' Encoding, long-message mode, the delivery report flag and Engine.ValidityIndex are copied into
         ' the request now, so later property changes do not affect this message. Priority 2
         ' matches Normal in the obsolete EnumQueuePriority.
-        Dim objWrt As New SmsRequest(DestinationNumber, TextMessage, False, Engine.EncodingBits, Engine.LongMessageMode, Engine.DeliveryReportEnabled, Engine.Index, 2)
+        Dim objWrt As New SmsRequest(DestinationNumber, TextMessage, False, Engine.EncodingBits, Engine.LongMessageMode, Engine.DeliveryReportEnabled, Engine.ValidityIndex, 2)
 
         ThreadPool.RegisterWaitForSingleObject(Engine.ResponseSignal, New WaitOrTimerCallback(AddressOf SendSmsCallback), objWrt, -1, True)
 
@@ -1608,7 +1608,7 @@ Salida:     Me.RaisePendingException()
 
     Public Function SendSMS(ByVal DestinationNumber As String, ByVal TextMessage As String, ByVal AlertMessage As Boolean) As String Implements ISMS.SendSMS
 
-        Dim objWrt As New SmsRequest(DestinationNumber, TextMessage, AlertMessage, Engine.EncodingBits, Engine.LongMessageMode, Engine.DeliveryReportEnabled, Engine.Index, 2)
+        Dim objWrt As New SmsRequest(DestinationNumber, TextMessage, AlertMessage, Engine.EncodingBits, Engine.LongMessageMode, Engine.DeliveryReportEnabled, Engine.ValidityIndex, 2)
 
         ThreadPool.RegisterWaitForSingleObject(Engine.ResponseSignal, New WaitOrTimerCallback(AddressOf SendSmsCallback), objWrt, -1, True)
 
@@ -1634,7 +1634,7 @@ Salida:     Me.RaisePendingException()
 
     Public Function SendSmartMessage(ByVal DestinationNumber As String, ByVal TextMessage As String, ByVal DestinationPort As Integer) As String Implements ISMS.SendSmartMessage
 
-        Dim objWrt As New SmartMessageRequest(DestinationNumber, TextMessage, Engine.DeliveryReportEnabled, Engine.Index, 0, DestinationPort, 2)
+        Dim objWrt As New SmartMessageRequest(DestinationNumber, TextMessage, Engine.DeliveryReportEnabled, Engine.ValidityIndex, 0, DestinationPort, 2)
 
         ThreadPool.RegisterWaitForSingleObject(Engine.ResponseSignal, New WaitOrTimerCallback(AddressOf SendSmartMessageCallback), objWrt, -1, True)
 
@@ -1658,7 +1658,7 @@ Salida:     Me.RaisePendingException()
 
     Public Function SendSmartMessage(ByVal DestinationNumber As String, ByVal TextMessage As String, ByVal DestinationPort As Integer, ByVal SourcePort As Integer) As String Implements ISMS.SendSmartMessage
 
-        Dim objWrt As New SmartMessageRequest(DestinationNumber, TextMessage, Engine.DeliveryReportEnabled, Engine.Index, SourcePort, DestinationPort, 2)
+        Dim objWrt As New SmartMessageRequest(DestinationNumber, TextMessage, Engine.DeliveryReportEnabled, Engine.ValidityIndex, SourcePort, DestinationPort, 2)
 
         ThreadPool.RegisterWaitForSingleObject(Engine.ResponseSignal, New WaitOrTimerCallback(AddressOf SendSmartMessageCallback), objWrt, -1, True)
 
@@ -1682,7 +1682,7 @@ Salida:     Me.RaisePendingException()
 
     Public Function SendSmartMessageToQueue(ByVal DestinationNumber As String, ByVal TextMessage As String, ByVal DestinationPort As Integer) As String Implements ISMS.SendSmartMessageToQueue
 
-        Dim objWrt As New SmartMessageRequest(DestinationNumber, TextMessage, Engine.DeliveryReportEnabled, Engine.Index, 0, DestinationPort, 2)
+        Dim objWrt As New SmartMessageRequest(DestinationNumber, TextMessage, Engine.DeliveryReportEnabled, Engine.ValidityIndex, 0, DestinationPort, 2)
 
         ThreadPool.RegisterWaitForSingleObject(Engine.ResponseSignal, New WaitOrTimerCallback(AddressOf QueueSmartMessageCallback), objWrt, -1, True)
 
@@ -1707,7 +1707,7 @@ Salida:     Me.RaisePendingException()
 
     Public Function SendSmartMessageToQueue(ByVal DestinationNumber As String, ByVal TextMessage As String, ByVal DestinationPort As Integer, ByVal SourcePort As Integer) As String Implements ISMS.SendSmartMessageToQueue
 
-        Dim objWrt As New SmartMessageRequest(DestinationNumber, TextMessage, Engine.DeliveryReportEnabled, Engine.Index, SourcePort, DestinationPort, 2)
+        Dim objWrt As New SmartMessageRequest(DestinationNumber, TextMessage, Engine.DeliveryReportEnabled, Engine.ValidityIndex, SourcePort, DestinationPort, 2)
 
         ThreadPool.RegisterWaitForSingleObject(Engine.ResponseSignal, New WaitOrTimerCallback(AddressOf QueueSmartMessageCallback), objWrt, -1, True)
 
@@ -1731,7 +1731,7 @@ Salida:     Me.RaisePendingException()
 
     Public Function SendSmartMessageToQueue(ByVal DestinationNumber As String, ByVal TextMessage As String, ByVal DestinationPort As Integer, ByVal Priority As QueuePriority) As String Implements ISMS.SendSmartMessageToQueue
 
-        Dim objWrt As New SmartMessageRequest(DestinationNumber, TextMessage, Engine.DeliveryReportEnabled, Engine.Index, 0, DestinationPort, CInt(Priority))
+        Dim objWrt As New SmartMessageRequest(DestinationNumber, TextMessage, Engine.DeliveryReportEnabled, Engine.ValidityIndex, 0, DestinationPort, CInt(Priority))
 
         ThreadPool.RegisterWaitForSingleObject(Engine.ResponseSignal, New WaitOrTimerCallback(AddressOf QueueSmartMessageCallback), objWrt, -1, True)
 
@@ -1755,7 +1755,7 @@ Salida:     Me.RaisePendingException()
 
     Public Function SendSmartMessageToQueue(ByVal DestinationNumber As String, ByVal TextMessage As String, ByVal DestinationPort As Integer, ByVal SourcePort As Integer, ByVal Priority As QueuePriority) As String Implements ISMS.SendSmartMessageToQueue
 
-        Dim objWrt As New SmartMessageRequest(DestinationNumber, TextMessage, Engine.DeliveryReportEnabled, Engine.Index, SourcePort, DestinationPort, CInt(Priority))
+        Dim objWrt As New SmartMessageRequest(DestinationNumber, TextMessage, Engine.DeliveryReportEnabled, Engine.ValidityIndex, SourcePort, DestinationPort, CInt(Priority))
 
         ThreadPool.RegisterWaitForSingleObject(Engine.ResponseSignal, New WaitOrTimerCallback(AddressOf QueueSmartMessageCallback), objWrt, -1, True)
 
@@ -1779,7 +1779,7 @@ Salida:     Me.RaisePendingException()
 
     Public Function SendSMSToQueue(ByVal DestinationNumber As String, ByVal TextMessage As String) As String Implements ISMS.SendSMSToQueue
 
-        Dim objWrt As New SmsRequest(DestinationNumber, TextMessage, False, Engine.EncodingBits, Engine.LongMessageMode, Engine.DeliveryReportEnabled, Engine.Index, 2)
+        Dim objWrt As New SmsRequest(DestinationNumber, TextMessage, False, Engine.EncodingBits, Engine.LongMessageMode, Engine.DeliveryReportEnabled, Engine.ValidityIndex, 2)
 
         ThreadPool.RegisterWaitForSingleObject(Engine.ResponseSignal, New WaitOrTimerCallback(AddressOf QueueSmsCallback), objWrt, -1, True)
 
@@ -1803,7 +1803,7 @@ Salida:     Me.RaisePendingException()
 
     Public Function SendSMSToQueue(ByVal DestinationNumber As String, ByVal TextMessage As String, ByVal Priority As QueuePriority) As String Implements ISMS.SendSMSToQueue
 
-        Dim objWrt As New SmsRequest(DestinationNumber, TextMessage, False, Engine.EncodingBits, Engine.LongMessageMode, Engine.DeliveryReportEnabled, Engine.Index, CInt(Priority))
+        Dim objWrt As New SmsRequest(DestinationNumber, TextMessage, False, Engine.EncodingBits, Engine.LongMessageMode, Engine.DeliveryReportEnabled, Engine.ValidityIndex, CInt(Priority))
 
         ThreadPool.RegisterWaitForSingleObject(Engine.ResponseSignal, New WaitOrTimerCallback(AddressOf QueueSmsCallback), objWrt, -1, True)
 
@@ -1828,7 +1828,7 @@ Salida:     Me.RaisePendingException()
 
     Public Function SendSMSToQueue(ByVal DestinationNumber As String, ByVal TextMessage As String, ByVal Priority As QueuePriority, ByVal AlertMessage As Boolean) As String Implements ISMS.SendSMSToQueue
 
-        Dim objWrt As New SmsRequest(DestinationNumber, TextMessage, AlertMessage, Engine.EncodingBits, Engine.LongMessageMode, Engine.DeliveryReportEnabled, Engine.Index, CInt(Priority))
+        Dim objWrt As New SmsRequest(DestinationNumber, TextMessage, AlertMessage, Engine.EncodingBits, Engine.LongMessageMode, Engine.DeliveryReportEnabled, Engine.ValidityIndex, CInt(Priority))
 
         ThreadPool.RegisterWaitForSingleObject(Engine.ResponseSignal, New WaitOrTimerCallback(AddressOf QueueSmsCallback), objWrt, -1, True)
 
@@ -2960,12 +2960,12 @@ Salida:     Me.RaisePendingException()
 
             Engine.ReportPendingError()
 
-            Dim calidad As Integer = Engine.ReadRawLevel()
+            Dim calidad As Integer = Engine.ReadSignalStrength()
 
-            ' A reading of 99 from ReadRawLevel is treated as no reading, and -1 is then returned.
-            ' Otherwise the property returns Engine.Percent, not the raw value.
+            ' A reading of 99 from ReadSignalStrength is treated as no reading, and -1 is then returned.
+            ' Otherwise the property returns Engine.SignalPercent, not the raw value.
             If calidad <> 99 Then
-                objWrt._numericValue = Engine.Percent
+                objWrt._numericValue = Engine.SignalPercent
             Else
                 If Engine.CurrentErrorCode = Nothing Then Engine.ReportError(3001, StringTable.GetString(131266), StringTable.GetString(131356), System.DateTime.Now)
             End If
@@ -2990,7 +2990,7 @@ Salida:     Me.RaisePendingException()
 
             Engine.ReportPendingError()
 
-            Dim calidad As Integer = Engine.ReadRawLevel()
+            Dim calidad As Integer = Engine.ReadSignalStrength()
 
             ' The raw level is returned unchanged, including 99.
             objWrt._numericValue = calidad
@@ -3015,7 +3015,7 @@ Salida:     Me.RaisePendingException()
         Try
             Engine.ReportPendingError()
 
-            Dim Cadena As String = Engine.ReadProductName()
+            Dim Cadena As String = Engine.ReadServiceCentre()
 
             objWrt._text = Cadena
 
@@ -3041,10 +3041,10 @@ Salida:     Me.RaisePendingException()
         Try
             Engine.ReportPendingError()
 
-            ' Nothing is sent to TryLookup as an empty string.
+            ' Nothing is sent to SetServiceCentre as an empty string.
             If objWrt._text Is Nothing Then objWrt._text = ""
 
-            If Engine.TryLookup(objWrt._text) = False AndAlso Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2025, StringTable.GetString(131718), StringTable.GetString(131760), System.DateTime.Now)
+            If Engine.SetServiceCentre(objWrt._text) = False AndAlso Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2025, StringTable.GetString(131718), StringTable.GetString(131760), System.DateTime.Now)
 
         Catch excn1 As Exception
             Engine.Logger.WriteTimestampedLine(StringTable.GetString(131778) & excn1.Message, System.DateTime.Now)
@@ -3063,7 +3063,7 @@ Salida:     Me.RaisePendingException()
         Try
             Engine.ReportPendingError()
 
-            Dim Cadena As String = Engine.FetchValue()
+            Dim Cadena As String = Engine.ReadNetworkName()
 
             objWrt._text = Cadena
 

@@ -347,7 +347,7 @@ Partial Public Class vCalendar
             ' timedOut argument is always False.
             Dim objParameters As _
             New SendRequest(vDestination, vStartDateTime, vEndDateTime, vEventDuration, vDescription, _
-                                    vSummary, vLocation, _objSend.Index, _objSend.DeliveryReportEnabled, 2)
+                                    vSummary, vLocation, _objSend.ValidityIndex, _objSend.DeliveryReportEnabled, 2)
 
             'Queue up the current user object
             ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
@@ -383,7 +383,7 @@ Partial Public Class vCalendar
         Public Function SendToQueue() As String Implements IvCalendar.SendToQueue
             Dim objParameters As _
             New SendRequest(vDestination, vStartDateTime, vEndDateTime, vEventDuration, vDescription, _
-                                vSummary, vLocation, _objSend.Index, _objSend.DeliveryReportEnabled, 2)
+                                vSummary, vLocation, _objSend.ValidityIndex, _objSend.DeliveryReportEnabled, 2)
 
             'Queue up the current user object
             ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
@@ -415,7 +415,7 @@ Partial Public Class vCalendar
             ' differs.
             Dim objParameters As _
             New SendRequest(vDestination, vStartDateTime, vEndDateTime, vEventDuration, vDescription, _
-                                vSummary, vLocation, _objSend.Index, _objSend.DeliveryReportEnabled, CInt(Priority))
+                                vSummary, vLocation, _objSend.ValidityIndex, _objSend.DeliveryReportEnabled, CInt(Priority))
 
             'Queue up the current user object
             ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
@@ -443,7 +443,7 @@ Partial Public Class vCalendar
         Public Function SendFile(ByVal vCalendarFile As String) As String Implements IvCalendar.SendFile
             Dim objParameters As _
                New FileSendRequest(vDestination, vCalendarFile, _
-                    _objSend.Index, _objSend.DeliveryReportEnabled, 2)
+                    _objSend.ValidityIndex, _objSend.DeliveryReportEnabled, 2)
 
             'Queue up the current user object
             ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
@@ -473,7 +473,7 @@ Partial Public Class vCalendar
         Public Function SendFileToQueue(ByVal vCalendarFile As String) As String Implements IvCalendar.SendFileToQueue
             Dim objParameters As _
                New FileSendRequest(vDestination, vCalendarFile, _
-                    _objSend.Index, _objSend.DeliveryReportEnabled, 2)
+                    _objSend.ValidityIndex, _objSend.DeliveryReportEnabled, 2)
 
             'Queue up the current user object
             ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
@@ -503,7 +503,7 @@ Partial Public Class vCalendar
         Public Function SendFileToQueue(ByVal vCalendarFile As String, ByVal Priority As QueuePriority) As String Implements IvCalendar.SendFileToQueue
             Dim objParameters As _
                New FileSendRequest(vDestination, vCalendarFile, _
-                    _objSend.Index, _objSend.DeliveryReportEnabled, CInt(Priority))
+                    _objSend.ValidityIndex, _objSend.DeliveryReportEnabled, CInt(Priority))
 
             'Queue up the current user object
             ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
