@@ -21,13 +21,13 @@ Partial Friend Class SerialModem
             Dim delivered As Boolean
             Dim chars() As Char = StringTable.GetString(46004).ToCharArray()
 
-            Dim local_submitedTime As DateTime
-            Dim submitedTime As DateTime
+            Dim dischargeTime As DateTime
+            Dim submitTime As DateTime
             Dim reportArgs As garmeLin.NewDeliveryReportEventArgs
             Dim waitState As WaitState
             Dim pdu As String = ""
-            Dim byte_value As Int32 = 0
-            Dim arrWords() As String
+            Dim smscLength As Int32 = 0
+            Dim parts() As String
             Dim smscType As String = ""
             Dim smscNumber As String = ""
             Dim firstOctet As String = ""
@@ -39,7 +39,7 @@ Partial Friend Class SerialModem
             Dim addressLength As Int32 = 0
             Dim addressType As String = ""
             Dim sender As String = ""
-            Dim tpvd1 As String = ""
+            Dim submitStamp As String = ""
             Dim submitYear As String = ""
             Dim submitMonth As String = ""
             Dim submitDay As String = ""
@@ -47,9 +47,9 @@ Partial Friend Class SerialModem
             Dim submitMinute As String = ""
             Dim submitSecond As String = ""
             Dim submitZone As String = ""
-            local_submitedTime = Nothing
-            Dim ttxtSendDudi As String = ""
-            submitedTime = Nothing
+            dischargeTime = Nothing
+            Dim dischargeStamp As String = ""
+            submitTime = Nothing
             Dim dischargeDay As String = ""
             Dim dischargeMonth As String = ""
             Dim dischargeYear As String = ""
@@ -59,12 +59,11 @@ Partial Friend Class SerialModem
             Dim dischargeZone As String = ""
             Dim statusOctet As String = ""
             delivered = False
-            Dim tempttxtSendDudi As String = ""
-            Dim tpvd2 As String = ""
-            Dim timezoneSubmitStamp As Long = 0
-            Dim TimezoneSubmitStampInt As Int32 = 0
-            Dim timezoneStamp As Long = 0
-            Dim TimezoneStampInt As Int32 = 0
+            Dim rawReport As String = ""
+            Dim submitZoneMinutes As Long = 0
+            Dim submitZoneOffset As Int32 = 0
+            Dim dischargeZoneMinutes As Long = 0
+            Dim dischargeZoneOffset As Int32 = 0
 
             Try
                 'process delivery report
@@ -88,7 +87,7 @@ AddressOf RunCommand, waitState, -1, True)
                             ' the queue between the While test and taking the lock.
                             If _responseBuffer.DeliveryReports.Count <= 0 Then Exit Sub
                             ' Collection indexes start at 1, so this takes the first queued item.
-                            tempttxtSendDudi = _responseBuffer.DeliveryReports(1).ToString()
+                            rawReport = _responseBuffer.DeliveryReports(1).ToString()
                             _responseBuffer.DeliveryReports.Remove(1)
                         Catch
                         Finally
@@ -100,38 +99,38 @@ StringTable.GetString(46130), DateTime.Now)
                         ReportPendingError()
                         Exit Sub
                     End If
-                    Logger.WriteTimestampedLine(StringTable.GetString(46148) & tempttxtSendDudi, _
+                    Logger.WriteTimestampedLine(StringTable.GetString(46148) & rawReport, _
 System.DateTime.Now)
                     'delivery report processing
                     Try
 
-                        tempttxtSendDudi = _
-tempttxtSendDudi.Trim(chars).ToUpper().Trim().Replace( _
+                        rawReport = _
+rawReport.Trim(chars).ToUpper().Trim().Replace( _
 StringTable.GetString(46176), "").Trim()
-                        If tempttxtSendDudi.Contains(StringTable.GetString(46190)) = _
+                        If rawReport.Contains(StringTable.GetString(46190)) = _
 False Then
                             Throw New Exception(StringTable.GetString(46198))
                         End If
 
-                        arrWords = tempttxtSendDudi.Split(New String() { _
+                        parts = rawReport.Split(New String() { _
 StringTable.GetString(46300)}, StringSplitOptions.None)
 
-                        If arrWords.GetUpperBound(0) < 1 Then _
+                        If parts.GetUpperBound(0) < 1 Then _
 Throw New Exception(StringTable.GetString(46308))
-                        pdu = arrWords(1).ToUpper()
+                        pdu = parts(1).ToUpper()
                         'SMSC length
-                        byte_value = CInt(ParseHex( _
+                        smscLength = CInt(ParseHex( _
 Left(pdu, 2)) * 2)
 
                         pdu = Right(pdu, pdu.Length - 2)
 
                         ' A zero length means the PDU carries no SMSC number.
-                        If byte_value > 0 Then
+                        If smscLength > 0 Then
                             smscType = Left(pdu, 2)
                             pdu = Right(pdu, pdu.Length - 2)
 
                             smscNumber = SwapCharPairs(Left(pdu, _
-byte_value - 2))
+smscLength - 2))
 
                             'remove trailing filler character
                             If String.Compare(Right(smscNumber, 1), _
@@ -144,9 +143,9 @@ True) = 0 Then
                                 smscNumber = StringTable.GetString(46456) & smscNumber
                             End If
 
-                            ' Removes byte_value - 2 characters, because the type octet was
+                            ' Removes smscLength - 2 characters, because the type octet was
                             ' already removed at the step above.
-                            pdu = Right(pdu, pdu.Length - byte_value + 2)
+                            pdu = Right(pdu, pdu.Length - smscLength + 2)
                         End If
 
                         firstOctet = Left(pdu, 2)
@@ -159,7 +158,7 @@ True) = 0 Then
                         ' An unexpected message type is taken to mean there is no SMSC field, so
                         ' the PDU is parsed again from its first character.
                         If messageTypeBits <> StringTable.GetString(46462) Then
-                            pdu = arrWords(1).ToUpper()
+                            pdu = parts(1).ToUpper()
                             firstOctet = Left(pdu, 2)
                             pdu = Right(pdu, pdu.Length - 2)
 
@@ -178,7 +177,7 @@ True) = 0 Then
                         ' This value of the bit also triggers a parse from the start without the
                         ' SMSC field. If it persists, the report is rejected.
                         If statusQualifier = StringTable.GetString(46560) Then
-                            pdu = arrWords(1).ToUpper()
+                            pdu = parts(1).ToUpper()
                             firstOctet = Left(pdu, 2)
                             pdu = Right(pdu, pdu.Length - 2)
 
@@ -238,63 +237,63 @@ Then
                         pdu = Right(pdu, pdu.Length - addressLength)
 
                         'Submited
-                        tpvd1 = SwapCharPairs(Left(pdu, 14))
-                        submitYear = Mid(tpvd1, 1, 2)
-                        submitMonth = Mid(tpvd1, 3, 2)
-                        submitDay = Mid(tpvd1, 5, 2)
-                        submitHour = Mid(tpvd1, 7, 2)
-                        submitMinute = Mid(tpvd1, 9, 2)
-                        submitSecond = Mid(tpvd1, 11, 2)
-                        submitZone = Mid(tpvd1, 13, 2)
+                        submitStamp = SwapCharPairs(Left(pdu, 14))
+                        submitYear = Mid(submitStamp, 1, 2)
+                        submitMonth = Mid(submitStamp, 3, 2)
+                        submitDay = Mid(submitStamp, 5, 2)
+                        submitHour = Mid(submitStamp, 7, 2)
+                        submitMinute = Mid(submitStamp, 9, 2)
+                        submitSecond = Mid(submitStamp, 11, 2)
+                        submitZone = Mid(submitStamp, 13, 2)
 
 
                         ' now get DateTime
                         ' dd/MM/yyyy:HH:mm:ss
-                        submitedTime = DateSerial(StringTable.GetString(46858) & submitYear, _
+                        submitTime = DateSerial(StringTable.GetString(46858) & submitYear, _
 submitMonth, submitDay)
-                        submitedTime = DateAdd( _
+                        submitTime = DateAdd( _
 StringTable.GetString(46866), CLng(submitHour) * 3600 + CLng(submitMinute) * 60 + CLng( _
-submitSecond), submitedTime)
+submitSecond), submitTime)
 
                         '-- Calculate Submited offset (local time zone - gmt)
                         ' calulate timezone offset
                         If Mid(MapToCodes(submitZone), 1, 1) = _
 StringTable.GetString(46872) Then
                             Try
-                                timezoneSubmitStamp = CLng(submitZone) * 15
+                                submitZoneMinutes = CLng(submitZone) * 15
                             Catch ex As Exception
-                                timezoneSubmitStamp = 0
+                                submitZoneMinutes = 0
                             End Try
-                            TimezoneSubmitStampInt = CInt(timezoneSubmitStamp)
+                            submitZoneOffset = CInt(submitZoneMinutes)
                         Else
                             Try
-                                timezoneSubmitStamp = CLng(DecodeBitGroups(StringTable.GetString( _
+                                submitZoneMinutes = CLng(DecodeBitGroups(StringTable.GetString( _
 46878) & Mid(MapToCodes(submitZone), 2, 7), 2)) * 15
                             Catch ex As Exception
-                                timezoneSubmitStamp = 0
+                                submitZoneMinutes = 0
                             End Try
-                            TimezoneSubmitStampInt = -CInt(timezoneSubmitStamp)
+                            submitZoneOffset = -CInt(submitZoneMinutes)
                         End If
 
                         ' discard timestamp
                         pdu = Right(pdu, pdu.Length - 14)
 
                         'TimeStamp
-                        ttxtSendDudi = SwapCharPairs(Left(pdu, 14))
-                        dischargeYear = Mid(ttxtSendDudi, 1, 2)
-                        dischargeMonth = Mid(ttxtSendDudi, 3, 2)
-                        dischargeDay = Mid(ttxtSendDudi, 5, 2)
-                        dischargeHour = Mid(ttxtSendDudi, 7, 2)
-                        dischargeMinute = Mid(ttxtSendDudi, 9, 2)
-                        dischargeSecond = Mid(ttxtSendDudi, 11, 2)
-                        dischargeZone = Mid(ttxtSendDudi, 13, 2)
+                        dischargeStamp = SwapCharPairs(Left(pdu, 14))
+                        dischargeYear = Mid(dischargeStamp, 1, 2)
+                        dischargeMonth = Mid(dischargeStamp, 3, 2)
+                        dischargeDay = Mid(dischargeStamp, 5, 2)
+                        dischargeHour = Mid(dischargeStamp, 7, 2)
+                        dischargeMinute = Mid(dischargeStamp, 9, 2)
+                        dischargeSecond = Mid(dischargeStamp, 11, 2)
+                        dischargeZone = Mid(dischargeStamp, 13, 2)
                         ' now get DateTime
                         ' dd/MM/yyyy:HH:mm:ss
-                        local_submitedTime = _
+                        dischargeTime = _
 DateSerial(StringTable.GetString(46884) & dischargeYear, dischargeMonth, dischargeDay)
-                        local_submitedTime = DateAdd( _
+                        dischargeTime = DateAdd( _
 StringTable.GetString(46892), CLng(dischargeHour) * 3600 + CLng(dischargeMinute) * 60 + CLng( _
-dischargeSecond), local_submitedTime)
+dischargeSecond), dischargeTime)
 
 
                         '-- Calculate offset (local time zone - gmt)
@@ -302,19 +301,19 @@ dischargeSecond), local_submitedTime)
                         If Mid(MapToCodes(dischargeZone), 1, 1) = _
 StringTable.GetString(46898) Then
                             Try
-                                timezoneStamp = CLng(dischargeZone) * 15
+                                dischargeZoneMinutes = CLng(dischargeZone) * 15
                             Catch ex As Exception
-                                timezoneStamp = 0
+                                dischargeZoneMinutes = 0
                             End Try
-                            TimezoneStampInt = CInt(timezoneStamp)
+                            dischargeZoneOffset = CInt(dischargeZoneMinutes)
                         Else
                             Try
-                                timezoneStamp = CLng(DecodeBitGroups(StringTable.GetString( _
+                                dischargeZoneMinutes = CLng(DecodeBitGroups(StringTable.GetString( _
 46904) & Mid(MapToCodes(dischargeZone), 2, 7), 2)) * 15
                             Catch ex As Exception
-                                timezoneStamp = 0
+                                dischargeZoneMinutes = 0
                             End Try
-                            TimezoneStampInt = -CInt(timezoneStamp)
+                            dischargeZoneOffset = -CInt(dischargeZoneMinutes)
                         End If
 
                         ' discard timestamp
@@ -347,7 +346,7 @@ StringTable.GetString(46898) Then
                         End If
 
                         ' create event args to return to UI layer
-                        reportArgs = New garmeLin.NewDeliveryReportEventArgs(messageRef, sender, delivered, local_submitedTime, TimezoneStampInt, submitedTime, TimezoneSubmitStampInt)
+                        reportArgs = New garmeLin.NewDeliveryReportEventArgs(messageRef, sender, delivered, dischargeTime, dischargeZoneOffset, submitTime, submitZoneOffset)
 
                         ' The event runs on the thread pool so subscribers do not block this loop.
                         ' Events from separate reports may therefore arrive out of order.

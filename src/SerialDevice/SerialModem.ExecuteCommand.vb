@@ -34,21 +34,20 @@ Partial Friend Class SerialModem ' COMMUNICATION WITH PORT
 
 #Region " SEND "
 
-    Friend Function ExecuteCommand(ByVal ass_Code As Integer, ByVal add_param_to_send As Boolean) As Boolean
+    Friend Function ExecuteCommand(ByVal messageType As Integer, ByVal logUnsupported As Boolean) As Boolean
         Dim sent As String = ""
         Dim rec As String = ""
-        Dim q As Long = 0
 
-        Dim ts As Double = 0
+        Dim elapsedMs As Double = 0
 
-        Dim qui As DateTime = DateTime.UtcNow
+        Dim sentAt As DateTime = DateTime.UtcNow
 
         ' all additional characters to be deleted at beginning and end of received string
         Dim trimbeginning() As Char = "213".ToCharArray
 
         Dim t As Integer, x As Integer
 
-        Dim v_rec() As String
+        Dim replies() As String
 
         ErrorMessage = ""
         ErrorCode = 0
@@ -56,7 +55,7 @@ Partial Friend Class SerialModem ' COMMUNICATION WITH PORT
         Dim pass As Boolean = False
 
         ' diagnostic
-        Logger.WriteTimestampedLine("expediteCMD." & ass_Code.ToString & ".time", DateTime.Now)
+        Logger.WriteTimestampedLine("expediteCMD." & messageType.ToString & ".time", DateTime.Now)
 
         ReportStore.ClearQueue()
 
@@ -114,13 +113,13 @@ Partial Friend Class SerialModem ' COMMUNICATION WITH PORT
 
         Try
 
-            ' ass_Code 0 sends A0 once, 1 sends A1 once, and 2 sends A1 then A0 because the loop
+            ' messageType 0 sends A0 once, 1 sends A1 once, and 2 sends A1 then A0 because the loop
             ' counts down from t to x. Any other value leaves t and x at 0, so A0 is sent once.
             Dim xy As Integer
 
             ' generation of send and receive commands
 
-            Select Case ass_Code
+            Select Case messageType
                 Case Is = 0
                     x = 0
                     t = 0
@@ -152,7 +151,7 @@ Partial Friend Class SerialModem ' COMMUNICATION WITH PORT
                     Return False
                 End If
 
-                Dim Errore As Boolean = False
+                Dim replyComplete As Boolean = False
                 sent = "" & "A" & xy.ToString & ""
                 rec = ""
 
@@ -184,15 +183,15 @@ Partial Friend Class SerialModem ' COMMUNICATION WITH PORT
 
                     ' For example, with MinSendIntervalMs 200 and the last send 150 ms ago, this
                     ' sleeps 50 ms before writing.
-                    ts = DateTime.UtcNow.Subtract(_lastSendTime).TotalMilliseconds
-                    If ts < MinSendIntervalMs Then
+                    elapsedMs = DateTime.UtcNow.Subtract(_lastSendTime).TotalMilliseconds
+                    If elapsedMs < MinSendIntervalMs Then
                         ' thread sleep to pass milliseconds needed since last command
-                        Thread.Sleep(CInt(MinSendIntervalMs - ts))
+                        Thread.Sleep(CInt(MinSendIntervalMs - elapsedMs))
                     End If
 
                     _lastSendTime = DateTime.UtcNow
                     objComm.Write(sent)
-                    qui = DateTime.UtcNow
+                    sentAt = DateTime.UtcNow
 
                     ' diagnostic
                     Logger.WriteTimestampedLine("expediteCMD.invio_cmd." + sent, DateTime.Now)
@@ -220,14 +219,14 @@ Partial Friend Class SerialModem ' COMMUNICATION WITH PORT
                 End Try
 
                 ' DateDiff counts whole seconds, so the timeout is only as precise as one second.
-                Do While Not Errore AndAlso DateDiff(DateInterval.Second, qui, DateTime.UtcNow) < ResponseTimeoutMs / 1000
+                Do While Not replyComplete AndAlso DateDiff(DateInterval.Second, sentAt, DateTime.UtcNow) < ResponseTimeoutMs / 1000
                     Thread.Sleep(CInt(PollIntervalMs / 2))
                     rec &= DrainPendingText()
                     ' A reply equal to the sent command, ignoring case, is only its echo and is
                     ' not checked for reply patterns.
                     If rec.Length > 0 AndAlso String.Compare(rec, sent, True) <> 0 Then
                         If (rec.ToUpper.Contains(Resources2.StringTable.GetString(25204)) AndAlso rec.ToUpper.Contains(Resources2.StringTable.GetString(25228))) OrElse (rec.ToUpper.Contains(Resources2.StringTable.GetString(25238)) AndAlso Not rec.ToUpper.Contains(Resources2.StringTable.GetString(25246))) Then
-                            Errore = True
+                            replyComplete = True
                             Exit Do
                         End If
                     End If
@@ -250,10 +249,10 @@ Partial Friend Class SerialModem ' COMMUNICATION WITH PORT
                 ' diagnostic
                 Logger.WriteTimestampedLine(Resources2.StringTable.GetString(25274) + rec, DateTime.Now)
 
-                ' Errore is set only by the first reply check, and that is the success path.
+                ' replyComplete is set only by the first reply check, and that is the success path.
                 ' Leaving the loop by timeout or by the other end marker is reported here as
                 ' failure.
-                If Not Errore Then
+                If Not replyComplete Then
                     ErrorMessage = Resources2.StringTable.GetString(25290)
                     ErrorCode = 5009
                     ' The port is closed only when nothing at all arrived. A partial reply keeps
@@ -275,10 +274,10 @@ Partial Friend Class SerialModem ' COMMUNICATION WITH PORT
                 End If
 
                 If rec.Length > 0 AndAlso rec.ToUpper.Contains(Resources2.StringTable.GetString(25392)) Then
-                    v_rec = rec.ToUpper.Split(New String() {Resources2.StringTable.GetString(25408)}, StringSplitOptions.None)
-                    For i As Integer = 0 To v_rec.GetUpperBound(0)
-                        If v_rec(i).Trim.Length > 0 Then
-                            ProcessIncomingMessage(v_rec(i).Trim, add_param_to_send)
+                    replies = rec.ToUpper.Split(New String() {Resources2.StringTable.GetString(25408)}, StringSplitOptions.None)
+                    For i As Integer = 0 To replies.GetUpperBound(0)
+                        If replies(i).Trim.Length > 0 Then
+                            ProcessIncomingMessage(replies(i).Trim, logUnsupported)
                         End If
                         System.Windows.Forms.Application.DoEvents()
                     Next

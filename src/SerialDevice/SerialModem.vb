@@ -328,26 +328,24 @@ Namespace SerialDevice
             End If
         End Sub
 
-        Friend Function NormalizeNumber(ByVal HH As String, ByVal bValidHH As Boolean, ByVal bValidMM As Boolean, ByVal bValidSS As Boolean) As String
-            If bValidHH Then
+        Friend Function NormalizeNumber(ByVal text As String, ByVal removeSubscriptTwo As Boolean, ByVal removeSubscriptOne As Boolean, ByVal removeSubscriptFour As Boolean) As String
+            If removeSubscriptTwo Then
                 ' InStr is 1-based and returns 0 when the character is missing. Only in this
                 ' branch is the result upper-cased and the other two subscript digits also
                 ' removed.
-                If InStr(HH.ToUpper, ChrW(&H2082)) >= 1 Then
-                    HH = HH.ToUpper.Replace(ChrW(&H2082), "").Replace(ChrW(&H2083), "").Replace(ChrW(&H2080), "")
+                If InStr(text.ToUpper, ChrW(&H2082)) >= 1 Then
+                    text = text.ToUpper.Replace(ChrW(&H2082), "").Replace(ChrW(&H2083), "").Replace(ChrW(&H2080), "")
                 Else
-                    HH = HH.Replace(ChrW(&H2082), "")
+                    text = text.Replace(ChrW(&H2082), "")
                 End If
             End If
             ' The three flags act independently; any mix of them may apply.
-            If bValidMM Then HH = HH.Replace(ChrW(&H2081), "")
-            If bValidSS Then HH = HH.Replace(ChrW(&H2084), "")
+            If removeSubscriptOne Then text = text.Replace(ChrW(&H2081), "")
+            If removeSubscriptFour Then text = text.Replace(ChrW(&H2084), "")
 
             ' Trim strips whitespace at both ends only; characters inside the number stay as they
             ' are.
-            Dim returned As String = HH.Trim
-
-            Return returned
+            Return text.Trim
         End Function
 
         ' Value of 2 or 4 hex digits, either case; bad input throws
