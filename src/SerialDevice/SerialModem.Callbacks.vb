@@ -50,34 +50,34 @@ Namespace SerialDevice
         End Sub
 #End Region
 
-#Region "Send and await status"
+#Region "Read a storage entry"
         <MethodImplAttribute(MethodImplOptions.NoInlining)> _
-        Private Sub SendAndAwaitStatus(ByVal e As Object, ByVal timedOut As Boolean)
+        Private Sub ReadStorageEntry(ByVal e As Object, ByVal timedOut As Boolean)
             With DirectCast(e, DecodeRequest)
-                Dim sameMode As Boolean = True
+                Dim sameStorage As Boolean = True
                 Try
                     ' Exiting here still runs Finally, so the waiters are released.
                     If StringTable.GetFlag(68) Then Exit Sub
 
-                    ' Switches mode only when .Text differs from .Tag, ignoring case. The original
-                    ' mode is restored below only in that case.
-                    If String.Compare(.Text, .Tag, True) <> 0 Then
-                        sameMode = False
-                        SelectStorage(.Text)
+                    ' Switches storage only when .Storage differs from .PreviousStorage, ignoring case. The
+                    ' previous storage is restored below only in that case.
+                    If String.Compare(.Storage, .PreviousStorage, True) <> 0 Then
+                        sameStorage = False
+                        SelectStorage(.Storage)
                         System.Threading.Thread.Sleep(50)
                     ElseIf Not _storageSelected Then
-                        SelectStorage(.Text)
+                        SelectStorage(.Storage)
                         System.Threading.Thread.Sleep(50)
                     End If
-                    .Recipient = SendCommand(StringTable.GetString(42310) & .Address & StringTable.GetString(42330)).ToUpper
+                    .Reply = SendCommand(StringTable.GetString(42310) & .EntryIndex & StringTable.GetString(42330)).ToUpper
 
-                    If _autoDeleteNewMessage OrElse .RequiresAck Then
+                    If _autoDeleteNewMessage OrElse .DeleteAfterRead Then
                         Dim status As String = ""
                         ' At most 5 polls of about 1 s each (100 + 900 ms). A matching status
                         ' skips the 900 ms wait, and after the fifth poll it gives up quietly.
                         For attempt As Integer = 1 To 5
                             System.Threading.Thread.Sleep(100)
-                            status = SendCommand(StringTable.GetString(42336) & .Address & StringTable.GetString(42356))
+                            status = SendCommand(StringTable.GetString(42336) & .EntryIndex & StringTable.GetString(42356))
                             If status.Length > 0 Then
                                 If status.ToUpper.Contains(StringTable.GetString(42362)) Then
                                     If Not status.ToUpper.Contains(StringTable.GetString(42370)) Then
@@ -89,13 +89,13 @@ Namespace SerialDevice
                         Next
                     End If
 
-                    If sameMode = False Then
+                    If sameStorage = False Then
                         System.Threading.Thread.Sleep(50)
-                        SelectStorage(.Tag)
+                        SelectStorage(.PreviousStorage)
                     End If
                 Catch ex As Exception
-                    ' A failed query still switches back to the original mode.
-                    If sameMode = False Then SelectStorage(.Tag)
+                    ' A failed query still switches back to the previous storage.
+                    If sameStorage = False Then SelectStorage(.PreviousStorage)
                 Finally
                     'Set Wait Accepted
                     .CompletedSignal.Set()

@@ -130,15 +130,15 @@ Partial Friend Class SerialModem
                     entryIndex = entryParts(1).Trim()
 
                     request = New DecodeRequest(entryIndex, entryPrefix, source, False)
-                    ' SendAndAwaitStatus runs once, when ResponseSignal is set. The -1 means the
+                    ' ReadStorageEntry runs once, when ResponseSignal is set. The -1 means the
                     ' wait has no timeout.
-                    ThreadPool.RegisterWaitForSingleObject(ResponseSignal, New WaitOrTimerCallback(AddressOf SendAndAwaitStatus), request, -1, True)
+                    ThreadPool.RegisterWaitForSingleObject(ResponseSignal, New WaitOrTimerCallback(AddressOf ReadStorageEntry), request, -1, True)
 
                     ' This blocks without a time limit until the request signals completion. The
                     ' thread waits for as long as it takes.
                     request.CompletedSignal.WaitOne()
 
-                    response = request.Recipient
+                    response = request.Reply
 
                     If Not (request Is Nothing) Then request = Nothing
 

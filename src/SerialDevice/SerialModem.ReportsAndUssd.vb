@@ -32,12 +32,12 @@ Partial Friend Class SerialModem
         Dim trimChars As Char()
         Dim source As String = DefaultStorage
         trimChars = StringTable.GetString(46956).ToCharArray()
-        Dim number As String = ""
-        Dim header As String = ""
+        Dim storage As String = ""
+        Dim entryIndex As String = ""
         Dim parts() As String
         Dim pduParts() As String
         Dim request As DecodeRequest
-        Dim recipientData As String = ""
+        Dim reply As String = ""
         Dim pdu As String = ""
         Dim numberLength As Integer = 0
         Dim typeOfAddress As String = ""
@@ -117,33 +117,33 @@ Partial Friend Class SerialModem
                             Throw New Exception(StringTable.GetString(47152))
                         End If
                         parts = rawMessage.Split(StringTable.GetString(47252).ToCharArray)
-                        ' At least two fields are needed: the number before the separator and the
-                        ' header after it.
+                        ' At least two fields are needed: the storage before the separator and the
+                        ' entry index after it.
                         If parts.GetUpperBound(0) < 1 Then _
                             Throw New Exception(StringTable.GetString(47258))
                         ''extracts index[0] from split "MobileNo"
-                        number = parts(0).Replace(StringTable.GetString(47390),
+                        storage = parts(0).Replace(StringTable.GetString(47390),
                                                   "").Trim
                         ''extracts index[1] from split sender MsgTime,Sender Name
-                        header = parts(1).Trim
-                        request = New DecodeRequest(header,
-                                                    number, source, True)
-                        ThreadPool.RegisterWaitForSingleObject(ResponseSignal, AddressOf SendAndAwaitStatus, request, -1, True)
+                        entryIndex = parts(1).Trim
+                        request = New DecodeRequest(entryIndex,
+                                                    storage, source, True)
+                        ThreadPool.RegisterWaitForSingleObject(ResponseSignal, AddressOf ReadStorageEntry, request, -1, True)
                         ' The callback runs once on a pool thread after ResponseSignal is set.
                         ' WaitOne has no timeout, so this thread stays blocked until that callback
                         ' sets request.CompletedSignal.
                         request.CompletedSignal.WaitOne()
-                        recipientData = request.Recipient
+                        reply = request.Reply
                         If Not (request Is Nothing) Then request = Nothing
-                        If recipientData.Trim(trimChars).Trim().Length <= 0 OrElse
-                            recipientData.Contains(StringTable.GetString(47396)) Then _
+                        If reply.Trim(trimChars).Trim().Length <= 0 OrElse
+                            reply.Contains(StringTable.GetString(47396)) Then _
                             Throw New Exception(StringTable.GetString(47410))
-                        recipientData = NormalizeNumber(recipientData, True, False,
+                        reply = NormalizeNumber(reply, True, False,
                                                         False).Trim(trimChars).Trim()
-                        If recipientData.Contains(StringTable.GetString(47464)) = False Then Throw New Exception()
+                        If reply.Contains(StringTable.GetString(47464)) = False Then Throw New Exception()
                         ' Only the text after the first separator is used as the PDU. Without a
                         ' second part the reply is skipped.
-                        pduParts = recipientData.Split(New String(0) {StringTable.GetString(47472)},
+                        pduParts = reply.Split(New String(0) {StringTable.GetString(47472)},
                                                        StringSplitOptions.None)
                         If pduParts.GetUpperBound(0) < 1 Then Throw New Exception()
                         pdu = pduParts(1).ToUpper

@@ -91,24 +91,24 @@ Partial Friend Class SerialModem : Implements IDisposable
     End Class
 
 	Private Class DecodeRequest
-		Friend Address As String = ""
-		Friend Recipient As String = ""
-		Friend Text As String = ""
-		Friend Tag As String = ""
+		Friend EntryIndex As String = ""
+		Friend Reply As String = ""
+		Friend Storage As String = ""
+		Friend PreviousStorage As String = ""
 		''' <summary>
 		''' AutoResetEvent starts unsignalled. Each Set releases one waiter and resets itself.
 		''' </summary>
 		Friend CompletedSignal As New Threading.AutoResetEvent(False)
-		Friend RequiresAck As Boolean = False
+		Friend DeleteAfterRead As Boolean = False
 
 		''' <summary>
-		''' Flash is kept as RequiresAck and OrgText as Tag. Recipient stays empty.
+		''' The reply stays empty until ReadStorageEntry reads the entry.
 		''' </summary>
-		Public Sub New(ByVal Number As String, ByVal Text As String, ByVal OrgText As String, ByVal Flash As Boolean)
-			Address = Number
-			Me.Text = Text
-			Tag = OrgText
-			RequiresAck = Flash
+		Public Sub New(ByVal entryIndex As String, ByVal storage As String, ByVal previousStorage As String, ByVal deleteAfterRead As Boolean)
+			Me.EntryIndex = entryIndex
+			Me.Storage = storage
+			Me.PreviousStorage = previousStorage
+			Me.DeleteAfterRead = deleteAfterRead
 		End Sub
 	End Class
 
