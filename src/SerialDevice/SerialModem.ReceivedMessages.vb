@@ -4,9 +4,6 @@ Namespace SerialDevice
 Partial Friend Class SerialModem
     Implements IDisposable
 
-    Friend _partialMessagesLock As Collection
-
-
     ''' <summary>
     ''' Drains queued raw responses one at a time. Each one is decoded as a received message PDU and
     ''' handed to handlers on pool threads. Matches WaitOrTimerCallback, and both parameters are
@@ -442,7 +439,7 @@ Partial Friend Class SerialModem
 
                     If totalParts > 1 AndAlso Me.IsMultipartEnabled Then
 
-                        If Monitor.TryEnter(Me._partialMessagesLock, Me._lockTimeout) Then
+                        If Monitor.TryEnter(Me.PartialMessagesLock, Me._lockTimeout) Then
 
                             Try
 
@@ -490,7 +487,7 @@ Partial Friend Class SerialModem
                             Catch ex As Exception
 
                             Finally
-                                Monitor.Exit(Me._partialMessagesLock)
+                                Monitor.Exit(Me.PartialMessagesLock)
                             End Try
 
                         Else
@@ -503,7 +500,7 @@ Partial Friend Class SerialModem
 
                             If found Then
 
-                                If Monitor.TryEnter(Me._partialMessagesLock, Me._lockTimeout) Then
+                                If Monitor.TryEnter(Me.PartialMessagesLock, Me._lockTimeout) Then
 
                                     Try
 
@@ -536,7 +533,7 @@ Partial Friend Class SerialModem
                                     Catch ex As Exception
 
                                     Finally
-                                        Monitor.Exit(Me._partialMessagesLock)
+                                        Monitor.Exit(Me.PartialMessagesLock)
                                     End Try
 
                                 Else
@@ -597,7 +594,7 @@ Partial Friend Class SerialModem
         Catch ex As Exception
         Finally
 
-            If Monitor.TryEnter(Me._partialMessagesLock, Me._lockTimeout) Then
+            If Monitor.TryEnter(Me.PartialMessagesLock, Me._lockTimeout) Then
                 Try
                     If Me.PartialMessages.Count > 0 Then
                         For itemIndex = Me.PartialMessages.Count To 1 Step -1
@@ -612,7 +609,7 @@ Partial Friend Class SerialModem
                     End If
                 Catch ex As Exception
                 Finally
-                    Monitor.Exit(Me._partialMessagesLock)
+                    Monitor.Exit(Me.PartialMessagesLock)
                 End Try
             Else
                 ReportError(9011, Resources2.StringTable.GetString(45684), Resources2.StringTable.GetString(45796), System.DateTime.Now)

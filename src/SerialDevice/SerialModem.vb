@@ -205,7 +205,6 @@ Namespace SerialDevice
         Friend Sub New()
             _queueLock = New Collection
             PartialMessagesLock = New Collection
-            _partialMessagesLock = PartialMessagesLock
             PartialMessages = New Collection
             _completedCommands = New Collection
             _pendingCommands = New Collection
