@@ -16,7 +16,7 @@ Namespace MessageQueue
             ' Entries are keyed by the ID as text. Any failure of Add is swallowed, so a record
             ' that could not be added leaves no trace.
             Try
-                myGsm._pendingCommands.Add(p1, ID.ToString)
+                myGsm._readMessageParts.Add(p1, ID.ToString)
 
                 p1 = Nothing
             Catch ex As System.Exception
@@ -28,7 +28,7 @@ Namespace MessageQueue
                 Dim m1 As New garmeLin.Message(myQueueSMS, ID, Number, Text, StoreTime, PDUMessage, Typ, OrgText)
                 ' Completed messages use the same keying by ID text. A failure to construct or add
                 ' the message is swallowed.
-                myGsm._completedCommands.Add(m1, ID.ToString)
+                myGsm._inboxMessages.Add(m1, ID.ToString)
                 If m1 IsNot Nothing Then
                     m1 = Nothing
                 End If
@@ -38,7 +38,7 @@ Namespace MessageQueue
 
         Friend Sub ClearQueue()
             Try
-                myGsm._pendingCommands.Clear()
+                myGsm._readMessageParts.Clear()
             Catch ex As System.Exception
                 myGsm.Logger.WriteTimestampedLine("Gsm_SendPinCode: " & ex.Message, System.DateTime.Now)
             End Try
@@ -47,7 +47,7 @@ Namespace MessageQueue
 		Friend Function GetQueueCount() As Long
 			Try
 				' If counting fails, the error is logged and the function returns 0.
-				Return myGsm._pendingCommands.Count
+				Return myGsm._readMessageParts.Count
 			Catch ex As System.Exception
 				myGsm.Logger.WriteTimestampedLine("Gsm_SendPinCode: " & ex.Message, System.DateTime.Now)
 			End Try
@@ -55,7 +55,7 @@ Namespace MessageQueue
 
 		Friend Sub RemoveItem(ByVal ID As Integer)
 			Try
-				myGsm._pendingCommands.Remove(ID.ToString)
+				myGsm._readMessageParts.Remove(ID.ToString)
 			Catch ex As System.Exception
 				myGsm.Logger.WriteTimestampedLine("Gsm_SendPinCode: " & ex.Message, System.DateTime.Now)
 			End Try
@@ -65,7 +65,7 @@ Namespace MessageQueue
 			Dim q1 As MessageRecords.MessageRecord = Nothing
 			Try
 				' Returns Nothing when the lookup or the cast fails.
-				q1 = CType(myGsm._pendingCommands(ID.ToString), MessageRecords.MessageRecord)
+				q1 = CType(myGsm._readMessageParts(ID.ToString), MessageRecords.MessageRecord)
 			Catch ex As System.Exception
                 myGsm.Logger.WriteTimestampedLine("iD1SendQueue.GetRandomPincode: " & ex.Message, System.DateTime.Now)
 			End Try

@@ -5,7 +5,7 @@ Partial Friend Class SerialModem ' COMMUNICATION WITH PORT
     Implements IDisposable
 
     Friend Logger As Diagnostics2.FileLogWriter
-    Friend ReportStore As MessageQueue.MessageQueueAdapter
+    Friend SimStore As MessageQueue.MessageQueueAdapter
     Private _responseBuffer As Buffers.MessageBuckets
     Private _queueLock As Collection
     Friend CurrentErrorCode As Long
@@ -26,7 +26,7 @@ Partial Friend Class SerialModem ' COMMUNICATION WITH PORT
     Friend LastErrorCode As Long
     Friend ErrorMessage As String
     Friend ErrorCode As Long
-    Friend _pendingCommands As Collection
+    Friend _readMessageParts As Collection
     Friend IsBusy As Boolean
     Friend _isWaiting2 As Boolean
 
@@ -57,7 +57,7 @@ Partial Friend Class SerialModem ' COMMUNICATION WITH PORT
         ' diagnostic
         Logger.WriteTimestampedLine("expediteCMD." & messageType.ToString & ".time", DateTime.Now)
 
-        ReportStore.ClearQueue()
+        SimStore.ClearQueue()
 
         ' Open port if necessary
         If Not objComm.IsOpen Then
@@ -285,10 +285,10 @@ Partial Friend Class SerialModem ' COMMUNICATION WITH PORT
 
             Next xy
 
-            Logger.WriteTimestampedLine("expediteCMD.received_detail." & _pendingCommands.Count.ToString & Resources2.StringTable.GetString(25488), DateTime.Now)
+            Logger.WriteTimestampedLine("expediteCMD.received_detail." & _readMessageParts.Count.ToString & Resources2.StringTable.GetString(25488), DateTime.Now)
 
-            ' Queued commands are flushed only after every send in the loop got a valid reply.
-            FlushPendingCommands()
+            ' The read parts become inbox messages only after every send in the loop got a valid reply.
+            AssembleInboxMessages()
 
             pass = True
 

@@ -324,7 +324,7 @@ Namespace SerialDevice
                         messageText = Left(messageText, textLength)
                     End If
 
-                    ReportStore.AddQueuedMessage(messageIndex, 0, address, messageText, sentTime, sentTimeText, zoneOffset, smscNumber, reference, totalParts, partNumber)
+                    SimStore.AddQueuedMessage(messageIndex, 0, address, messageText, sentTime, sentTimeText, zoneOffset, smscNumber, reference, totalParts, partNumber)
                     result = True
                     GoTo label_fin
 

@@ -125,16 +125,16 @@ Namespace SerialDevice
         ''' keyed 1..n as SMS.inbox reads them. Record fields hold the arguments by position:
         ''' TotalParts = reference, ReferenceNumber = part count, Smsc = time text, Sender = SMSC.
         ''' </summary>
-        Friend Sub FlushPendingCommands()
+        Friend Sub AssembleInboxMessages()
             Dim text As String
             Try
-                For Each first As MessageRecords.MessageRecord In _pendingCommands
+                For Each first As MessageRecords.MessageRecord In _readMessageParts
                     If first.SequenceNumber > 1 AndAlso InboxConcatenate Then Continue For
                     text = first.Text
                     Dim slots As New List(Of Integer) From {first.Index}
                     For seq As Integer = 2 To If(InboxConcatenate, first.ReferenceNumber, 1)
                         Dim found As Boolean = False
-                        For Each part As MessageRecords.MessageRecord In _pendingCommands
+                        For Each part As MessageRecords.MessageRecord In _readMessageParts
                             If part.Phone = first.Phone AndAlso part.TotalParts = first.TotalParts AndAlso part.ReferenceNumber = first.ReferenceNumber AndAlso part.SequenceNumber = seq Then
                                 text &= part.Text
                                 slots.Add(part.Index)
@@ -144,12 +144,12 @@ Namespace SerialDevice
                         Next
                         If Not found Then Exit For
                     Next
-                    ReportStore.AddMessage(_completedCommands.Count + 1, first.Phone, first.Sender, text, first.TimeStamp, first.Smsc, first.TimeZone)
-                    CType(_completedCommands(_completedCommands.Count), garmeLin.Message)._memoryIndexes.AddRange(slots)
+                    SimStore.AddMessage(_inboxMessages.Count + 1, first.Phone, first.Sender, text, first.TimeStamp, first.Smsc, first.TimeZone)
+                    CType(_inboxMessages(_inboxMessages.Count), garmeLin.Message)._memoryIndexes.AddRange(slots)
                 Next
-                ReportStore.ClearQueue()
+                SimStore.ClearQueue()
             Catch ex As Exception
-                Logger.WriteTimestampedLine("FlushPendingCommands: " & ex.Message, Date.Now)
+                Logger.WriteTimestampedLine("AssembleInboxMessages: " & ex.Message, Date.Now)
             End Try
         End Sub
 

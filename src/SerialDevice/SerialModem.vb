@@ -111,7 +111,7 @@ Namespace SerialDevice
         Friend WaitSeconds As Double
         Friend LastActivity As Date
         Friend _busy As Boolean
-        Friend _completedCommands As Collection
+        Friend _inboxMessages As Collection
         Friend PartialMessages As Collection
         Friend ReceivedMessages As Collection
         Private _currentCommand As String
@@ -206,8 +206,8 @@ Namespace SerialDevice
             _queueLock = New Collection
             PartialMessagesLock = New Collection
             PartialMessages = New Collection
-            _completedCommands = New Collection
-            _pendingCommands = New Collection
+            _inboxMessages = New Collection
+            _readMessageParts = New Collection
             _responseBuffer = New Buffers.MessageBuckets
             ResponseSignal = New AutoResetEvent(False)
             ' The drain gates start open, so the first drain can run

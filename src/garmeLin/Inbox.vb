@@ -72,7 +72,7 @@ Public Class Inbox
     Public ReadOnly Property Count() As Integer Implements IInbox.Count
         Get
             _objSend.ReportPendingError()
-            Return _objSend._completedCommands.Count
+            Return _objSend._inboxMessages.Count
         End Get
     End Property
 
@@ -80,8 +80,8 @@ Public Class Inbox
     Public Function Clear() As Boolean Implements IInbox.Clear
         _objSend.ReportPendingError()
         Try
-            _objSend._completedCommands.Clear()
-            _objSend.ReportStore.ClearQueue()
+            _objSend._inboxMessages.Clear()
+            _objSend.SimStore.ClearQueue()
             Return True
         Catch ex As Exception
             _objSend.Logger.WriteTimestampedLine("Inbox.Clear: " & ex.Message, System.DateTime.Now)
@@ -94,7 +94,7 @@ Public Class Inbox
 
         Try
             _objSend.ReportPendingError()
-            _objSend._completedCommands.Clear()
+            _objSend._inboxMessages.Clear()
             _objSend.InboxConcatenate = _concatenate
 
             ' ExecuteCommand's codes 0, 1 and 2 are MessageType's values.
@@ -102,7 +102,7 @@ Public Class Inbox
 
             If objParameters._succeeded Then
                 If objParameters._cleanUp Then
-                    For Each objMessage As Message In _objSend._completedCommands
+                    For Each objMessage As Message In _objSend._inboxMessages
                         objMessage._DeleteFromModem()
                     Next
                 End If

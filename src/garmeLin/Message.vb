@@ -53,7 +53,7 @@ Public Class Message
         Try
             objSend.ReportPendingError()
             If _DeleteFromModem() Then
-                objSend._completedCommands.Remove(Index.ToString)
+                objSend._inboxMessages.Remove(Index.ToString)
                 objParameters._succeeded = True
             End If
         Catch ex As Exception

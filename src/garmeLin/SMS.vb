@@ -181,11 +181,11 @@ Public Class SMS
         Me._simStore = New MessageQueueAdapter(Me)
         Me._inbox2 = New Inbox(Me)
 
-        ' Logger, License and ReportStore must be assigned before the HashText calls below,
+        ' Logger, License and SimStore must be assigned before the HashText calls below,
         ' because HashText writes its failures through Engine.Logger.
         Engine.Logger = _logWriter
         Engine.License = _licenseInfo
-        Engine.ReportStore = _simStore
+        Engine.SimStore = _simStore
 
         ' Five hashed values are built from StringTable entries, Engine.ModeSeed and
         ' XorWithRandomKey. In this class only their equality with BaseTag matters. BaseTag equal
@@ -341,9 +341,9 @@ Public Class SMS
             ' Indexes are 1-based, and stored messages are keyed by the index as text, so Index 3
             ' looks up key "3". Out of range sets SelectedIndex to 0, records 5001 and returns
             ' Nothing. A lookup that throws is logged, and Nothing is returned.
-            If Index > 0 AndAlso Index <= Engine._completedCommands.Count Then
+            If Index > 0 AndAlso Index <= Engine._inboxMessages.Count Then
                 Engine.SelectedIndex = Index
-                Msg = Engine._completedCommands(Index.ToString)
+                Msg = Engine._inboxMessages(Index.ToString)
             Else
                 Engine.SelectedIndex = 0
                 Engine.ReportError(5001, StringTable.GetString(125668), StringTable.GetString(125726), System.DateTime.Now)
