@@ -60,10 +60,9 @@ Partial Friend Class SerialModem : Implements IDisposable
 	'Zusammenfassung:
 	'  IDisposable-Implementierung
 	Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
-		' _connected acts as the already-disposed flag here. Resources are released only while it
-		' is False, and every call sets it True, so later calls do nothing. Dispose(False)
-		' releases nothing.
-		If _connected = False Then
+		' Resources are released only while _disposed is False, and every call sets it True, so
+		' later calls do nothing. Dispose(False) releases nothing.
+		If _disposed = False Then
 			If disposing Then
 				' A failure while disposing the port is swallowed so that the licence is still
 				' released.
@@ -78,7 +77,7 @@ Partial Friend Class SerialModem : Implements IDisposable
                 End If
             End If
         End If
-        _connected = True
+        _disposed = True
     End Sub
 
 	Public Overloads Sub Dispose() Implements IDisposable.Dispose

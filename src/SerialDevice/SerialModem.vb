@@ -200,7 +200,6 @@ Namespace SerialDevice
 
         Private Const intEvent_Msg As Integer = 1
 
-        Private _connected As Boolean
 
         Friend Sub New()
             _queueLock = New Collection
