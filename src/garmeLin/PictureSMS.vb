@@ -81,12 +81,12 @@ Public Class PictureSMS
 
     'Sends the picture message
     Public Function Send() As String Implements IPictureSMS.Send
-        Return _Run(2, False)
+        Return _Run(QueuePriority.Normal, False)
     End Function
 
     'Sends the picture message to the SMS queue
     Public Function SendToQueue() As String Implements IPictureSMS.SendToQueue
-        Return _Run(2, True)
+        Return _Run(QueuePriority.Normal, True)
     End Function
 
     'Sends the picture message to the SMS queue with the priority given

@@ -45,7 +45,7 @@ Friend Class PortMessage
             ._validity = _objSend.ValidityIndex, ._acknowledge = _objSend.DeliveryReportEnabled, ._priority = Priority, ._toQueue = ToQueue}
 
         ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
-                        New WaitOrTimerCallback(AddressOf _SendTimeout), objParameters, -1, True)
+                        New WaitOrTimerCallback(AddressOf _SendCallback), objParameters, -1, True)
         Do While objParameters.IsPending
             Thread.Sleep(1)
             Call System.Windows.Forms.Application.DoEvents()
@@ -55,7 +55,7 @@ Friend Class PortMessage
     End Function
 
     'This sub will send the message, or add it to the SMS queue, and keep the response
-    Private Sub _SendTimeout(ByVal state As Object, ByVal timedOut As Boolean)
+    Private Sub _SendCallback(ByVal state As Object, ByVal timedOut As Boolean)
         Dim objParameters As SendRequest = DirectCast(state, SendRequest)
         Dim strPayload As String
         Try

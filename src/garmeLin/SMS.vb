@@ -1579,9 +1579,8 @@ Salida:     Me.RaisePendingException()
     Public Function SendSMS(ByVal DestinationNumber As String, ByVal TextMessage As String) As String Implements ISMS.SendSMS
 
         ' Encoding, long-message mode, the delivery report flag and Engine.ValidityIndex are copied into
-        ' the request now, so later property changes do not affect this message. Priority 2
-        ' matches Normal in the obsolete EnumQueuePriority.
-        Dim objWrt As New SmsRequest(DestinationNumber, TextMessage, False, Engine.EncodingBits, Engine.LongMessageMode, Engine.DeliveryReportEnabled, Engine.ValidityIndex, 2)
+        ' the request now, so later property changes do not affect this message.
+        Dim objWrt As New SmsRequest(DestinationNumber, TextMessage, False, Engine.EncodingBits, Engine.LongMessageMode, Engine.DeliveryReportEnabled, Engine.ValidityIndex, QueuePriority.Normal)
 
         ThreadPool.RegisterWaitForSingleObject(Engine.ResponseSignal, New WaitOrTimerCallback(AddressOf SendSmsCallback), objWrt, -1, True)
 
@@ -1608,7 +1607,7 @@ Salida:     Me.RaisePendingException()
 
     Public Function SendSMS(ByVal DestinationNumber As String, ByVal TextMessage As String, ByVal AlertMessage As Boolean) As String Implements ISMS.SendSMS
 
-        Dim objWrt As New SmsRequest(DestinationNumber, TextMessage, AlertMessage, Engine.EncodingBits, Engine.LongMessageMode, Engine.DeliveryReportEnabled, Engine.ValidityIndex, 2)
+        Dim objWrt As New SmsRequest(DestinationNumber, TextMessage, AlertMessage, Engine.EncodingBits, Engine.LongMessageMode, Engine.DeliveryReportEnabled, Engine.ValidityIndex, QueuePriority.Normal)
 
         ThreadPool.RegisterWaitForSingleObject(Engine.ResponseSignal, New WaitOrTimerCallback(AddressOf SendSmsCallback), objWrt, -1, True)
 
@@ -1634,7 +1633,7 @@ Salida:     Me.RaisePendingException()
 
     Public Function SendSmartMessage(ByVal DestinationNumber As String, ByVal TextMessage As String, ByVal DestinationPort As Integer) As String Implements ISMS.SendSmartMessage
 
-        Dim objWrt As New SmartMessageRequest(DestinationNumber, TextMessage, Engine.DeliveryReportEnabled, Engine.ValidityIndex, 0, DestinationPort, 2)
+        Dim objWrt As New SmartMessageRequest(DestinationNumber, TextMessage, Engine.DeliveryReportEnabled, Engine.ValidityIndex, 0, DestinationPort, QueuePriority.Normal)
 
         ThreadPool.RegisterWaitForSingleObject(Engine.ResponseSignal, New WaitOrTimerCallback(AddressOf SendSmartMessageCallback), objWrt, -1, True)
 
@@ -1658,7 +1657,7 @@ Salida:     Me.RaisePendingException()
 
     Public Function SendSmartMessage(ByVal DestinationNumber As String, ByVal TextMessage As String, ByVal DestinationPort As Integer, ByVal SourcePort As Integer) As String Implements ISMS.SendSmartMessage
 
-        Dim objWrt As New SmartMessageRequest(DestinationNumber, TextMessage, Engine.DeliveryReportEnabled, Engine.ValidityIndex, SourcePort, DestinationPort, 2)
+        Dim objWrt As New SmartMessageRequest(DestinationNumber, TextMessage, Engine.DeliveryReportEnabled, Engine.ValidityIndex, SourcePort, DestinationPort, QueuePriority.Normal)
 
         ThreadPool.RegisterWaitForSingleObject(Engine.ResponseSignal, New WaitOrTimerCallback(AddressOf SendSmartMessageCallback), objWrt, -1, True)
 
@@ -1682,7 +1681,7 @@ Salida:     Me.RaisePendingException()
 
     Public Function SendSmartMessageToQueue(ByVal DestinationNumber As String, ByVal TextMessage As String, ByVal DestinationPort As Integer) As String Implements ISMS.SendSmartMessageToQueue
 
-        Dim objWrt As New SmartMessageRequest(DestinationNumber, TextMessage, Engine.DeliveryReportEnabled, Engine.ValidityIndex, 0, DestinationPort, 2)
+        Dim objWrt As New SmartMessageRequest(DestinationNumber, TextMessage, Engine.DeliveryReportEnabled, Engine.ValidityIndex, 0, DestinationPort, QueuePriority.Normal)
 
         ThreadPool.RegisterWaitForSingleObject(Engine.ResponseSignal, New WaitOrTimerCallback(AddressOf QueueSmartMessageCallback), objWrt, -1, True)
 
@@ -1707,7 +1706,7 @@ Salida:     Me.RaisePendingException()
 
     Public Function SendSmartMessageToQueue(ByVal DestinationNumber As String, ByVal TextMessage As String, ByVal DestinationPort As Integer, ByVal SourcePort As Integer) As String Implements ISMS.SendSmartMessageToQueue
 
-        Dim objWrt As New SmartMessageRequest(DestinationNumber, TextMessage, Engine.DeliveryReportEnabled, Engine.ValidityIndex, SourcePort, DestinationPort, 2)
+        Dim objWrt As New SmartMessageRequest(DestinationNumber, TextMessage, Engine.DeliveryReportEnabled, Engine.ValidityIndex, SourcePort, DestinationPort, QueuePriority.Normal)
 
         ThreadPool.RegisterWaitForSingleObject(Engine.ResponseSignal, New WaitOrTimerCallback(AddressOf QueueSmartMessageCallback), objWrt, -1, True)
 
@@ -1779,7 +1778,7 @@ Salida:     Me.RaisePendingException()
 
     Public Function SendSMSToQueue(ByVal DestinationNumber As String, ByVal TextMessage As String) As String Implements ISMS.SendSMSToQueue
 
-        Dim objWrt As New SmsRequest(DestinationNumber, TextMessage, False, Engine.EncodingBits, Engine.LongMessageMode, Engine.DeliveryReportEnabled, Engine.ValidityIndex, 2)
+        Dim objWrt As New SmsRequest(DestinationNumber, TextMessage, False, Engine.EncodingBits, Engine.LongMessageMode, Engine.DeliveryReportEnabled, Engine.ValidityIndex, QueuePriority.Normal)
 
         ThreadPool.RegisterWaitForSingleObject(Engine.ResponseSignal, New WaitOrTimerCallback(AddressOf QueueSmsCallback), objWrt, -1, True)
 
@@ -3348,7 +3347,7 @@ Salida:     Me.RaisePendingException()
     End Class
 
     ''' <summary>
-    ''' Captures the send settings at call time. Priority defaults to 2 when omitted.
+    ''' Captures the send settings at call time. Priority defaults to Normal when omitted.
     ''' </summary>
     Private Class SmsRequest
         Friend _isBusy As Boolean = True
@@ -3362,7 +3361,7 @@ Salida:     Me.RaisePendingException()
         Friend _resultText As String = ""
         Friend _priority As Integer
 
-        Public Sub New(ByVal destinationNumber As String, ByVal textMessage As String, ByVal alertMessage As Boolean, ByVal dataCoding As Integer, ByVal longMessageMode As Integer, ByVal deliveryReport As Boolean, ByVal validity As Integer, Optional ByVal priority As Integer = 2)
+        Public Sub New(ByVal destinationNumber As String, ByVal textMessage As String, ByVal alertMessage As Boolean, ByVal dataCoding As Integer, ByVal longMessageMode As Integer, ByVal deliveryReport As Boolean, ByVal validity As Integer, Optional ByVal priority As Integer = QueuePriority.Normal)
             _destinationNumber = destinationNumber
             _textMessage = textMessage
             _alertMessage = alertMessage
@@ -3388,7 +3387,7 @@ Salida:     Me.RaisePendingException()
         Friend _destinationPort As Integer = 0
         Friend _priority As Integer
 
-        Public Sub New(ByVal destinationNumber As String, ByVal textMessage As String, ByVal deliveryReport As Boolean, ByVal validity As Integer, ByVal sourcePort As Integer, ByVal destinationPort As Integer, Optional ByVal priority As Integer = 2)
+        Public Sub New(ByVal destinationNumber As String, ByVal textMessage As String, ByVal deliveryReport As Boolean, ByVal validity As Integer, ByVal sourcePort As Integer, ByVal destinationPort As Integer, Optional ByVal priority As Integer = QueuePriority.Normal)
             _destinationNumber = destinationNumber
             _textMessage = textMessage
             _deliveryReport = deliveryReport

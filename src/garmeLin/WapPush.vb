@@ -138,12 +138,12 @@ Public Class WapPush
 
     'Sends the push message
     Public Function Send() As String Implements IWapPush.Send
-        Return _Run(2, False)
+        Return _Run(QueuePriority.Normal, False)
     End Function
 
     'Sends the push message to the SMS queue
     Public Function SendToQueue() As String Implements IWapPush.SendToQueue
-        Return _Run(2, True)
+        Return _Run(QueuePriority.Normal, True)
     End Function
 
     'Sends the push message to the SMS queue with the priority given

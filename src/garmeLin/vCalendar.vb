@@ -44,8 +44,6 @@ Partial Public Class vCalendar
     'Will be the SMS object that owns this vCalendar object.
     Private _objSMS As SMS
 
-    Private Const DefaultThreadCount As Integer = 1
-
         ''' <summary>
         ''' The engine is read once from the owning SMS object, and this instance keeps using it for
         ''' every later call.
@@ -138,8 +136,6 @@ Partial Public Class vCalendar
                 Return vEndDateTime
             End Get
             Set(ByVal Value As Date)
-                Dim iCheckMaxLength As Integer = 0
-
                 _objSend.ReportPendingError()
 
                 'Store the new value for the end date and time
@@ -347,11 +343,11 @@ Partial Public Class vCalendar
             ' timedOut argument is always False.
             Dim objParameters As _
             New SendRequest(vDestination, vStartDateTime, vEndDateTime, vEventDuration, vDescription, _
-                                    vSummary, vLocation, _objSend.ValidityIndex, _objSend.DeliveryReportEnabled, 2)
+                                    vSummary, vLocation, _objSend.ValidityIndex, _objSend.DeliveryReportEnabled, QueuePriority.Normal)
 
             'Queue up the current user object
             ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
-                            New WaitOrTimerCallback(AddressOf _SendCalTimeout), _
+                            New WaitOrTimerCallback(AddressOf _SendCalCallback), _
                             objParameters, _
                             -1, True)
 
@@ -383,11 +379,11 @@ Partial Public Class vCalendar
         Public Function SendToQueue() As String Implements IvCalendar.SendToQueue
             Dim objParameters As _
             New SendRequest(vDestination, vStartDateTime, vEndDateTime, vEventDuration, vDescription, _
-                                vSummary, vLocation, _objSend.ValidityIndex, _objSend.DeliveryReportEnabled, 2)
+                                vSummary, vLocation, _objSend.ValidityIndex, _objSend.DeliveryReportEnabled, QueuePriority.Normal)
 
             'Queue up the current user object
             ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
-                            New WaitOrTimerCallback(AddressOf _SendCalToQueueTimeout), _
+                            New WaitOrTimerCallback(AddressOf _SendCalToQueueCallback), _
                             objParameters, _
                             -1, True)
 
@@ -419,7 +415,7 @@ Partial Public Class vCalendar
 
             'Queue up the current user object
             ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
-                            New WaitOrTimerCallback(AddressOf _SendCalToQueueTimeout), _
+                            New WaitOrTimerCallback(AddressOf _SendCalToQueueCallback), _
                             objParameters, _
                             -1, True)
 
@@ -443,11 +439,11 @@ Partial Public Class vCalendar
         Public Function SendFile(ByVal vCalendarFile As String) As String Implements IvCalendar.SendFile
             Dim objParameters As _
                New FileSendRequest(vDestination, vCalendarFile, _
-                    _objSend.ValidityIndex, _objSend.DeliveryReportEnabled, 2)
+                    _objSend.ValidityIndex, _objSend.DeliveryReportEnabled, QueuePriority.Normal)
 
             'Queue up the current user object
             ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
-                            New WaitOrTimerCallback(AddressOf _SendCalFileTimeout), _
+                            New WaitOrTimerCallback(AddressOf _SendCalFileCallback), _
                             objParameters, _
                             -1, True)
 
@@ -473,11 +469,11 @@ Partial Public Class vCalendar
         Public Function SendFileToQueue(ByVal vCalendarFile As String) As String Implements IvCalendar.SendFileToQueue
             Dim objParameters As _
                New FileSendRequest(vDestination, vCalendarFile, _
-                    _objSend.ValidityIndex, _objSend.DeliveryReportEnabled, 2)
+                    _objSend.ValidityIndex, _objSend.DeliveryReportEnabled, QueuePriority.Normal)
 
             'Queue up the current user object
             ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
-                            New WaitOrTimerCallback(AddressOf _SendCalFileToQueueTimeout), _
+                            New WaitOrTimerCallback(AddressOf _SendCalFileToQueueCallback), _
                             objParameters, _
                             -1, True)
 
@@ -507,7 +503,7 @@ Partial Public Class vCalendar
 
             'Queue up the current user object
             ThreadPool.RegisterWaitForSingleObject(_objSend.ResponseSignal, _
-                            New WaitOrTimerCallback(AddressOf _SendCalFileToQueueTimeout), _
+                            New WaitOrTimerCallback(AddressOf _SendCalFileToQueueCallback), _
                             objParameters, _
                             -1, True)
 
@@ -586,13 +582,13 @@ Partial Public Class vCalendar
                 If vEndDateTime = Nothing Then
                     vEventDuration = StringTable.GetString(133796)
                 Else
-                    Dim intDuration As Long = 0
+                    Dim lngIntervalCount As Long = 0
 
                     Dim strIntervalType As String = ""
 
                     ' This is a whole-minute count. The setters accept an end only when this count
                     ' against the start is above zero.
-                    intDuration = DateDiff(DateInterval.Minute, vStartDateTime, vEndDateTime)
+                    lngIntervalCount = DateDiff(DateInterval.Minute, vStartDateTime, vEndDateTime)
 
                     'Calculate in minutes
                     strIntervalType = StringTable.GetString(133802)
@@ -601,23 +597,23 @@ Partial Public Class vCalendar
                     ' stays 90 minutes, 120 becomes 2 hours, and 2880 becomes 48 hours and then 2
                     ' days. The / operator is floating division, but it is exact here because the
                     ' remainder is zero.
-                    If intDuration Mod 60 = 0 Then
+                    If lngIntervalCount Mod 60 = 0 Then
 
                         'Calculate in hours
-                        intDuration = CLng(intDuration / 60)
+                        lngIntervalCount = CLng(lngIntervalCount / 60)
                         'Set the units of time contained to hours
                         strIntervalType = StringTable.GetString(133808)
 
-                        If intDuration Mod 24 = 0 Then
+                        If lngIntervalCount Mod 24 = 0 Then
                             'Calculate in days 
-                            intDuration = CLng(intDuration / 24)
+                            lngIntervalCount = CLng(lngIntervalCount / 24)
                             'Set the units of time contained to days
                             strIntervalType = StringTable.GetString(133814)
                         End If
                     End If
 
                     'Assign the value of the duration
-                    vEventDuration = intDuration.ToString() & strIntervalType
+                    vEventDuration = lngIntervalCount.ToString() & strIntervalType
                 End If
             End If
         Else
@@ -632,7 +628,7 @@ Partial Public Class vCalendar
     End Sub
 
     'This sub will send a calendar and keep the response
-    Private Sub _SendCalTimeout(ByVal state As Object, _
+    Private Sub _SendCalCallback(ByVal state As Object, _
                                 ByVal timedOut As Boolean)
         ' Runs on a thread-pool thread once ResponseSignal is signalled. Every exit, including
         ' each Exit Sub inside the Try, passes through Finally. Finally clears IsPending, which
@@ -640,7 +636,7 @@ Partial Public Class vCalendar
         ' Finally, a failed send would leave Send waiting forever.
         Dim objParameters As SendRequest = DirectCast(state, SendRequest)
 
-        Dim strTmp As String = ""
+        Dim strContents As String = ""
 
         Dim strResponse As String = ""
 
@@ -677,23 +673,23 @@ Partial Public Class vCalendar
             If _objSend.BaseTag = _objSend.LastTag Then
                 ' The prefix is written into the request only, so the object's own fields keep
                 ' their unprefixed values across repeated sends.
-                objParameters.Subject = objParameters._prefix + objParameters.Subject
-                objParameters.Location2 = objParameters._prefix + objParameters.Location2
+                objParameters.Description = objParameters._prefix + objParameters.Description
+                objParameters.Summary = objParameters._prefix + objParameters.Summary
             End If
 
             'Get the vCalendar file contents
-            strTmp = _GetCalContents(objParameters)
+            strContents = _GetCalContents(objParameters)
 
             ' An empty result means _GetCalContents has already reported the reason, so nothing
             ' more is logged here.
-            If strTmp.Length <= 0 Then
+            If strContents.Length <= 0 Then
                 objParameters._succeeded = False
                 Exit Sub
             End If
 
             'Create the vCalendar message
-            strResponse = _objSend._SendCalendar(strTmp, _
-                objParameters.Destination, objParameters._priority, _
+            strResponse = _objSend._SendCalendar(strContents, _
+                objParameters.Destination, objParameters._validity, _
                 objParameters._acknowledge)
 
             'Check to see if any errors came about
@@ -724,13 +720,13 @@ Partial Public Class vCalendar
     End Sub
 
     'This sub will add calendars to the SMS queue
-    Private Sub _SendCalToQueueTimeout(ByVal state As Object, _
+    Private Sub _SendCalToQueueCallback(ByVal state As Object, _
                                         ByVal timedOut As Boolean)
-        ' Queue counterpart of _SendCalTimeout. It runs the same checks and prefixing, but hands
+        ' Queue counterpart of _SendCalCallback. It runs the same checks and prefixing, but hands
         ' the content to objQueue instead of the modem, and its only result is _queueId.
         Dim objParameters As SendRequest = DirectCast(state, SendRequest)
 
-        Dim strTmp As String = ""
+        Dim strContents As String = ""
 
         Try
             _objSend.ReportPendingError()
@@ -754,14 +750,14 @@ Partial Public Class vCalendar
             'Check to see if the descriptive fields
             'need to be given a prefix
             If _objSend.BaseTag = _objSend.LastTag Then
-                objParameters.Subject = objParameters._prefix + objParameters.Subject
-                objParameters.Location2 = objParameters._prefix + objParameters.Location2
+                objParameters.Description = objParameters._prefix + objParameters.Description
+                objParameters.Summary = objParameters._prefix + objParameters.Summary
             End If
 
             'Get the vCalendar file contents
-            strTmp = _GetCalContents(objParameters)
+            strContents = _GetCalContents(objParameters)
 
-            If strTmp.Length <= 0 Then
+            If strContents.Length <= 0 Then
                 Exit Sub
             End If
 
@@ -769,8 +765,8 @@ Partial Public Class vCalendar
             'and submit it to the SMS queue
             objParameters._queueId = _
                     _objSMS.objQueue._AddItemToQueue(objParameters.Destination, _
-                                                    strTmp, objParameters._retryCount, _
-                                                    objParameters._priority, _
+                                                    strContents, objParameters._priority, _
+                                                    objParameters._validity, _
                                                     objParameters._acknowledge)
 
         Catch ex As Exception
@@ -920,35 +916,35 @@ Partial Public Class vCalendar
         'At least the description or the summary needs to
         'be provided for use to be sending a calendar
         'file that means something
-        If objParameters.Subject.Trim().Length = 0 AndAlso _
-            objParameters.Location2.Trim().Length = 0 Then
+        If objParameters.Description.Trim().Length = 0 AndAlso _
+            objParameters.Summary.Trim().Length = 0 Then
             'Log an error in the message
             _objSend.ReportError(8043, _
                                 StringTable.GetString(134994), _
                                 StringTable.GetString(135118), _
                                 System.DateTime.Now)
-            ' Content is rejected only when Subject and Location2 are both blank; either one alone
+            ' Content is rejected only when Description and Summary are both blank; either one alone
             ' is enough.
             Return ""
         End If
 
-        ' Output order is the header, then Subject, Location2 and _organizer when non-blank, each
+        ' Output order is the header, then Description, Summary and Location when non-blank, each
         ' passed through _AddControlCharacters, then start, end and the closing text.
         strContents = StringTable.GetString(135140)
 
-        If objParameters.Subject.Trim.Length > 0 Then
+        If objParameters.Description.Trim.Length > 0 Then
             strContents = strContents + StringTable.GetString(135228) + _
-                _objSend._AddControlCharacters(objParameters.Subject)
+                _objSend._AddControlCharacters(objParameters.Description)
         End If
 
-        If objParameters.Location2.Trim.Length > 0 Then
+        If objParameters.Summary.Trim.Length > 0 Then
             strContents = strContents + StringTable.GetString(135312) + _
-                _objSend._AddControlCharacters(objParameters.Location2)
+                _objSend._AddControlCharacters(objParameters.Summary)
         End If
 
-        If objParameters._organizer.Trim.Length > 0 Then
+        If objParameters.Location.Trim.Length > 0 Then
             strContents = strContents + StringTable.GetString(135388) + _
-                _objSend._AddControlCharacters(objParameters._organizer)
+                _objSend._AddControlCharacters(objParameters.Location)
         End If
 
         strContents = strContents + StringTable.GetString(135466) + _
@@ -964,7 +960,7 @@ Partial Public Class vCalendar
     End Function
 
     'This sub will send calendar files and keep the response
-    Private Sub _SendCalFileTimeout(ByVal state As Object, _
+    Private Sub _SendCalFileCallback(ByVal state As Object, _
                                     ByVal timedOut As Boolean)
         ' Reads a calendar file and sends it. When BaseTag equals LastTag (compared
         ' case-insensitively), the file is rebuilt line by line so that selected properties get
@@ -1200,8 +1196,8 @@ Partial Public Class vCalendar
                     If strContents.Replace(StringTable.GetString(138206), "").Trim.Length > 0 Then
                         'Create the vCalendar message
                         objParameters._fileResult = _objSend._SendCalendar(strContents, _
-                            objParameters.Destination2, objParameters._priority, _
-                            objParameters._isQueued)
+                            objParameters.Destination, objParameters._validity, _
+                            objParameters._acknowledge)
                     Else
                         'Log a text that there was a blank file
                         _objSend.ReportError(8090, _
@@ -1249,10 +1245,10 @@ Partial Public Class vCalendar
     End Sub
 
     'This sub will add calendar files to the SMS queue
-    Private Sub _SendCalFileToQueueTimeout(ByVal state As Object, _
+    Private Sub _SendCalFileToQueueCallback(ByVal state As Object, _
                                             ByVal timedOut As Boolean)
-        ' Queue counterpart of _SendCalFileTimeout. It reads and rebuilds the file the same way,
-        ' but checks Destination2 and adds the content to objQueue; its result is _messageId.
+        ' Queue counterpart of _SendCalFileCallback. It reads and rebuilds the file the same way,
+        ' but checks Destination and adds the content to objQueue; its result is _messageId.
         Dim strFileLines() As String = Nothing
 
         Dim objParameters As FileSendRequest = DirectCast(state, FileSendRequest)
@@ -1260,7 +1256,7 @@ Partial Public Class vCalendar
         Dim strContents As String = ""
 
         Try
-            If objParameters.Destination2.Length <= 0 Then
+            If objParameters.Destination.Length <= 0 Then
                 _objSend.ReportError(8023, StringTable.GetString(138590), StringTable.GetString(138668), System.DateTime.Now)
                 Exit Sub
             End If
@@ -1461,9 +1457,9 @@ Partial Public Class vCalendar
                     If strContents.Replace(StringTable.GetString(141228), "").Trim.Length > 0 Then
                         'Create the vCalendar message
                         'and submit it to the SMS queue
-                        objParameters._messageId = _objSMS.objQueue._AddItemToQueue(objParameters.Destination2, _
-                            strContents, objParameters._retryLimit, _
-                            objParameters._priority, objParameters._isQueued)
+                        objParameters._messageId = _objSMS.objQueue._AddItemToQueue(objParameters.Destination, _
+                            strContents, objParameters._priority, _
+                            objParameters._validity, objParameters._acknowledge)
                         ' Successful queuing leaves here, so reaching the lines below means the
                         ' content was blank.
                         Exit Sub
@@ -1536,19 +1532,19 @@ Partial Public Class vCalendar
         'will be sent to the SMS center
         Friend FilePath As String = ""
 
-        Friend Destination2 As String = ""
+        Friend Destination As String = ""
 
         Friend _succeeded As Boolean = False
 
         Friend _fileResult As String = ""
 
-        Friend _retryLimit As Integer
+        Friend _priority As Integer
 
         Friend _messageId As String
 
-        Friend _priority As Integer
+        Friend _validity As Integer
 
-        Friend _isQueued As Boolean = False
+        Friend _acknowledge As Boolean = False
 
         ''' <summary>
         ''' Text placed in front of the values of the selected properties when a file is rebuilt
@@ -1557,17 +1553,17 @@ Partial Public Class vCalendar
         Friend _header As String = StringTable.GetString(142022)
 
         Public Sub New(ByVal Destination As String, ByVal CalFilePath As String, _
-                ByVal Index As Integer, _
-                ByVal IsQueued As Boolean, _
-                Optional ByVal Priority As Integer = 2)
+                ByVal Validity As Integer, _
+                ByVal Acknowledge As Boolean, _
+                Optional ByVal Priority As Integer = QueuePriority.Normal)
 
-            Destination2 = Destination
+            Me.Destination = Destination
             FilePath = CalFilePath
 
-            _priority = Index
-            _isQueued = IsQueued
+            _validity = Validity
+            _acknowledge = Acknowledge
 
-            _retryLimit = Priority
+            _priority = Priority
 
         End Sub
     End Class
@@ -1585,23 +1581,23 @@ Partial Public Class vCalendar
         Friend EndTime As Date
         Friend Duration As String
 
-        Friend Subject As String
-        Friend Location2 As String
+        Friend Description As String
+        Friend Summary As String
 
         Friend Destination As String
 
-        Friend _priority As Integer
+        Friend _validity As Integer
 
-        Friend _organizer As String
+        Friend Location As String
 
         ''' <summary>
-        ''' Prepended to Subject and Location2 when BaseTag equals LastTag.
+        ''' Prepended to Description and Summary when BaseTag equals LastTag.
         ''' </summary>
         Friend _prefix As String
 
         Friend _succeeded As Boolean
 
-        Friend _retryCount As Integer
+        Friend _priority As Integer
 
         Friend _queueId As String
 
@@ -1611,20 +1607,20 @@ Partial Public Class vCalendar
 
         Public Sub New(ByVal Destination As String, ByVal StartDateTime As Date, ByVal EndDateTime As Date, _
                 ByVal EventDuration As String, ByVal Description As String, ByVal Summary As String, _
-                ByVal Location As String, ByVal Index As Integer, ByVal IsQueued As Boolean, _
-                Optional ByVal Priority As Integer = 2)
+                ByVal Location As String, ByVal Validity As Integer, ByVal Acknowledge As Boolean, _
+                Optional ByVal Priority As Integer = QueuePriority.Normal)
 
             Me.Destination = Destination
             StartTime = StartDateTime
             EndTime = EndDateTime
             Duration = EventDuration
-            Subject = Description
-            Location2 = Summary
-            _organizer = Location
+            Me.Description = Description
+            Me.Summary = Summary
+            Me.Location = Location
 
-            _priority = Index
-            _acknowledge = IsQueued
-            _retryCount = Priority
+            _validity = Validity
+            _acknowledge = Acknowledge
+            _priority = Priority
 
             _prefix = StringTable.GetString(142022)
             _response = ""

@@ -235,17 +235,17 @@ Public Class vCard
 
     'Sends the vCard object
     Public Function Send() As String Implements IvCard.Send
-        Return _Run(Nothing, 2, False)
+        Return _Run(Nothing, QueuePriority.Normal, False)
     End Function
 
     'Sends a vCard (.vcf) file
     Public Function SendFile(ByVal vCardFile As String) As String Implements IvCard.SendFile
-        Return _Run(If(vCardFile, ""), 2, False)
+        Return _Run(If(vCardFile, ""), QueuePriority.Normal, False)
     End Function
 
     'Sends the vCard object to the SMS queue
     Public Function SendToQueue() As String Implements IvCard.SendToQueue
-        Return _Run(Nothing, 2, True)
+        Return _Run(Nothing, QueuePriority.Normal, True)
     End Function
 
     'Sends the vCard object to the SMS queue with the priority given
@@ -255,7 +255,7 @@ Public Class vCard
 
     'Sends a vCard file to the SMS queue
     Public Function SendFileToQueue(ByVal vCardFile As String) As String Implements IvCard.SendFileToQueue
-        Return _Run(If(vCardFile, ""), 2, True)
+        Return _Run(If(vCardFile, ""), QueuePriority.Normal, True)
     End Function
 
     'Sends a vCard file to the SMS queue with the priority given
