@@ -96,15 +96,15 @@ Partial Public Class License
 
     '//deixar private
     Private Sub ThrowForStatus()
-        Dim ciVal As String
+        Dim errorType As String
         If Me._gateway.PendingErrorType.Length <= 0 Then
             Return
         End If
         ' Matching is done on the upper-cased status. A value that matches no case returns without
         ' throwing.
-        ciVal = Me._gateway.PendingErrorType.ToUpper
+        errorType = Me._gateway.PendingErrorType.ToUpper
 
-        Select Case ciVal
+        Select Case errorType
             Case Resources2.StringTable.GetString(115858)
 
                 Throw New GeneralException(Resources2.StringTable.GetString(115876) & Me._gateway.CurrentErrorCode.ToString & Resources2.StringTable.GetString(115892) & Me._gateway.CurrentErrorText)

@@ -23,13 +23,12 @@ Public Class Message
     Friend _memoryIndexes As New List(Of Integer)
 
     ''' <summary>
-    ''' Built by MessageQueueAdapter.AddMessage; by position PDUMessage is the RFC time text, Typ the
-    ''' time zone and OrgText the service centre.
+    ''' Built by MessageQueueAdapter.AddMessage.
     ''' </summary>
-    Friend Sub New(ByVal sms As SMS, ByVal ID As Integer, ByVal Number As String, ByVal Text As String, ByVal StoreTime As Date, ByVal PDUMessage As String, ByVal Typ As Integer, ByVal OrgText As String)
+    Friend Sub New(ByVal sms As SMS, ByVal ID As Integer, ByVal Number As String, ByVal Text As String, ByVal StoreTime As Date, ByVal TimeStampRFC As String, ByVal TimeZone As Integer, ByVal SMSC As String)
         _objSMS = sms
         Index = ID : Phone = Number : Me.Text = Text : TimeStamp = StoreTime
-        TimeStampRFC = PDUMessage : TimeZone = Typ : SMSC = OrgText
+        Me.TimeStampRFC = TimeStampRFC : Me.TimeZone = TimeZone : Me.SMSC = SMSC
     End Sub
 
     'Deletes the message from the modem's memory and from the inbox.

@@ -147,16 +147,16 @@ Public Class Queue
         Dim code As Long = 0
         Dim text As String = ""
         Dim ok As Boolean = False
-        Dim p As QueuePriority = CType(item.Priority, QueuePriority)
+        Dim priority As QueuePriority = CType(item.Priority, QueuePriority)
 
         Try
             Select Case item.Kind
-                Case QueueItemKind.Sms : RaiseEvent QueuedSmsSending(New QueueSMSSendingEventArgs(item.Key, item.Destination, p))
-                Case QueueItemKind.WapPush : RaiseEvent QueuedWapPushSending(New QueueWapPushSendingEventArgs(item.Key, item.Destination, p))
-                Case QueueItemKind.VCard : RaiseEvent QueuedVCardSending(New QueueVCardSendingEventArgs(item.Key, item.Destination, p))
-                Case QueueItemKind.VCalendar : RaiseEvent QueuedVCalendarSending(New QueueVCalendarSendingEventArgs(item.Key, item.Destination, p))
-                Case QueueItemKind.SmartMessage : RaiseEvent QueuedSmartMessageSending(New QueueSmartMessageSendingEventArgs(item.Key, item.Destination, p))
-                Case QueueItemKind.PictureSms : RaiseEvent QueuedPictureSmsSending(New QueuePictureSMSSendingEventArgs(item.Key, item.Destination, p))
+                Case QueueItemKind.Sms : RaiseEvent QueuedSmsSending(New QueueSMSSendingEventArgs(item.Key, item.Destination, priority))
+                Case QueueItemKind.WapPush : RaiseEvent QueuedWapPushSending(New QueueWapPushSendingEventArgs(item.Key, item.Destination, priority))
+                Case QueueItemKind.VCard : RaiseEvent QueuedVCardSending(New QueueVCardSendingEventArgs(item.Key, item.Destination, priority))
+                Case QueueItemKind.VCalendar : RaiseEvent QueuedVCalendarSending(New QueueVCalendarSendingEventArgs(item.Key, item.Destination, priority))
+                Case QueueItemKind.SmartMessage : RaiseEvent QueuedSmartMessageSending(New QueueSmartMessageSendingEventArgs(item.Key, item.Destination, priority))
+                Case QueueItemKind.PictureSms : RaiseEvent QueuedPictureSmsSending(New QueuePictureSMSSendingEventArgs(item.Key, item.Destination, priority))
             End Select
 
             _objSend.ResponseSignal.WaitOne()

@@ -130,7 +130,7 @@ Public Class SMS
     Friend _vCalendarFeature As vCalendar
     Friend _simStore As MessageQueueAdapter
     Friend _pictureSmsFeature As PictureSMS
-    Friend _inbox2 As Inbox
+    Friend _inbox As Inbox
 
 #Region "Constructors"
 
@@ -179,7 +179,7 @@ Public Class SMS
         Me._vCardFeature = New vCard(Me)
         Me._vCalendarFeature = New vCalendar(Me)
         Me._simStore = New MessageQueueAdapter(Me)
-        Me._inbox2 = New Inbox(Me)
+        Me._inbox = New Inbox(Me)
 
         ' Logger, License and SimStore must be assigned before the HashText calls below,
         ' because HashText writes its failures through Engine.Logger.
@@ -319,8 +319,8 @@ Public Class SMS
         ' Create builds both objects, and the Port setter replaces both when the port changes. The
         ' Nothing checks matter only if a field has been cleared.
         If _simStore Is Nothing Then _simStore = New MessageQueueAdapter(Me)
-        If _inbox2 Is Nothing Then _inbox2 = New Inbox(Me)
-        Return (_inbox2)
+        If _inbox Is Nothing Then _inbox = New Inbox(Me)
+        Return (_inbox)
 
     End Function
 
@@ -371,11 +371,7 @@ Public Class SMS
     Public ReadOnly Property About() As String Implements ISMS.About
         Get
 
-            Dim licNumber As String = ""
-
-            licNumber = Engine.GetFullVersionInfo()
-
-            Return (licNumber)
+            Return Engine.GetFullVersionInfo()
 
         End Get
     End Property
@@ -435,13 +431,13 @@ Public Class SMS
                                 Engine.IsAuthorized = False
 
                                 If Me._simStore Is Nothing = False Then Me._simStore = Nothing
-                                If Me._inbox2 Is Nothing = False Then Me._inbox2 = Nothing
+                                If Me._inbox Is Nothing = False Then Me._inbox = Nothing
 
                                 ' Fresh store and inbox objects are built for the new port. An
                                 ' Inbox obtained from inbox() before the switch is not the one
                                 ' used afterwards.
                                 Me._simStore = New MessageQueueAdapter(Me)
-                                Me._inbox2 = New Inbox(Me)
+                                Me._inbox = New Inbox(Me)
 
                             End If
 
@@ -1492,8 +1488,7 @@ Salida:     Me.RaisePendingException()
         Get
             ' This property reads and writes Engine.CloseAfterSend directly, with no pending-error
             ' check and no exception.
-            Dim res As Boolean = Engine.CloseAfterSend
-            Return (res)
+            Return Engine.CloseAfterSend
         End Get
         Set(ByVal Value As Boolean)
             Engine.CloseAfterSend = Value
@@ -1591,10 +1586,9 @@ Salida:     Me.RaisePendingException()
 
         ' On failure this still holds the value preset in SendSmsCallback, and the error is thrown
         ' by RaisePendingException below.
-        Dim tmp As String = objWrt._resultText
+        SendSMS = objWrt._resultText
 
         If objWrt Is Nothing = False Then objWrt = Nothing
-        SendSMS = tmp
         Me.RaisePendingException()
     End Function
 
@@ -1616,10 +1610,9 @@ Salida:     Me.RaisePendingException()
             System.Windows.Forms.Application.DoEvents()
         Loop
 
-        Dim tmp As String = objWrt._resultText
+        SendSMS = objWrt._resultText
 
         If objWrt Is Nothing = False Then objWrt = Nothing
-        SendSMS = tmp
         Me.RaisePendingException()
 
     End Function
@@ -1642,10 +1635,9 @@ Salida:     Me.RaisePendingException()
             System.Windows.Forms.Application.DoEvents()
         Loop
 
-        Dim tmp As String = objWrt._resultText
+        SendSmartMessage = objWrt._resultText
 
         If objWrt Is Nothing = False Then objWrt = Nothing
-        SendSmartMessage = tmp
         Me.RaisePendingException()
 
     End Function
@@ -1666,10 +1658,9 @@ Salida:     Me.RaisePendingException()
             System.Windows.Forms.Application.DoEvents()
         Loop
 
-        Dim tmp As String = objWrt._resultText
+        SendSmartMessage = objWrt._resultText
 
         If objWrt Is Nothing = False Then objWrt = Nothing
-        SendSmartMessage = tmp
         Me.RaisePendingException()
 
     End Function
@@ -1690,10 +1681,9 @@ Salida:     Me.RaisePendingException()
             System.Windows.Forms.Application.DoEvents()
         Loop
 
-        Dim tmp As String = objWrt._resultText
+        SendSmartMessageToQueue = objWrt._resultText
 
         If objWrt Is Nothing = False Then objWrt = Nothing
-        SendSmartMessageToQueue = tmp
         Me.RaisePendingException()
 
     End Function
@@ -1715,10 +1705,9 @@ Salida:     Me.RaisePendingException()
             System.Windows.Forms.Application.DoEvents()
         Loop
 
-        Dim tmp As String = objWrt._resultText
+        SendSmartMessageToQueue = objWrt._resultText
 
         If objWrt Is Nothing = False Then objWrt = Nothing
-        SendSmartMessageToQueue = tmp
         Me.RaisePendingException()
 
     End Function
@@ -1739,10 +1728,9 @@ Salida:     Me.RaisePendingException()
             System.Windows.Forms.Application.DoEvents()
         Loop
 
-        Dim tmp As String = objWrt._resultText
+        SendSmartMessageToQueue = objWrt._resultText
 
         If objWrt Is Nothing = False Then objWrt = Nothing
-        SendSmartMessageToQueue = tmp
         Me.RaisePendingException()
 
     End Function
@@ -1763,10 +1751,9 @@ Salida:     Me.RaisePendingException()
             System.Windows.Forms.Application.DoEvents()
         Loop
 
-        Dim tmp As String = objWrt._resultText
+        SendSmartMessageToQueue = objWrt._resultText
 
         If objWrt Is Nothing = False Then objWrt = Nothing
-        SendSmartMessageToQueue = tmp
         Me.RaisePendingException()
 
     End Function
@@ -1787,10 +1774,9 @@ Salida:     Me.RaisePendingException()
             System.Windows.Forms.Application.DoEvents()
         Loop
 
-        Dim tmp As String = objWrt._resultText
+        SendSMSToQueue = objWrt._resultText
 
         If objWrt Is Nothing = False Then objWrt = Nothing
-        SendSMSToQueue = tmp
         Me.RaisePendingException()
 
     End Function
@@ -1811,10 +1797,9 @@ Salida:     Me.RaisePendingException()
             System.Windows.Forms.Application.DoEvents()
         Loop
 
-        Dim tmp As String = objWrt._resultText
+        SendSMSToQueue = objWrt._resultText
 
         If objWrt Is Nothing = False Then objWrt = Nothing
-        SendSMSToQueue = tmp
         Me.RaisePendingException()
 
     End Function
@@ -1836,10 +1821,9 @@ Salida:     Me.RaisePendingException()
             System.Windows.Forms.Application.DoEvents()
         Loop
 
-        Dim tmp As String = objWrt._resultText
+        SendSMSToQueue = objWrt._resultText
 
         If objWrt Is Nothing = False Then objWrt = Nothing
-        SendSMSToQueue = tmp
         Me.RaisePendingException()
 
     End Function
@@ -2121,7 +2105,6 @@ Salida:     Me.RaisePendingException()
 
     Public Function IsError() As Boolean Implements ISMS.IsError
 
-        Dim Cadena As String = ""
         IsError = False
 
         ' A CurrentErrorCode of zero means no error.
@@ -2238,8 +2221,6 @@ Salida:     Me.RaisePendingException()
 
     Public Function Command(ByVal ATCommand As String) As String Implements ISMS.Command
 
-        Dim Respuesta As String
-
         Dim objWrt As New CallState
         objWrt._text = ATCommand
         ThreadPool.RegisterWaitForSingleObject(Engine.ResponseSignal, New WaitOrTimerCallback(AddressOf CommandCallback), objWrt, -1, True)
@@ -2249,9 +2230,7 @@ Salida:     Me.RaisePendingException()
             System.Windows.Forms.Application.DoEvents()
         Loop
 
-        Respuesta = objWrt._text
-
-        Command = Respuesta
+        Command = objWrt._text
         Me.RaisePendingException()
 
     End Function
@@ -2490,10 +2469,10 @@ Salida:     Me.RaisePendingException()
                 Exit Sub
             End If
 
-        Catch excn1 As Exception
+        Catch ex As Exception
             ' Exceptions are logged and not rethrown. An exception leaving a thread-pool callback
             ' would end the process and never reach the waiting caller.
-            Engine.Logger.WriteTimestampedLine(StringTable.GetString(128906) & excn1.Message, System.DateTime.Now)
+            Engine.Logger.WriteTimestampedLine(StringTable.GetString(128906) & ex.Message, System.DateTime.Now)
             Exit Sub
         Finally
             objWrt._isBusy = False
@@ -2527,8 +2506,8 @@ Salida:     Me.RaisePendingException()
                 Engine.ReportError(4007, StringTable.GetString(129032), StringTable.GetString(129088), System.DateTime.Now)
             End If
 
-        Catch excn1 As Exception
-            Engine.Logger.WriteTimestampedLine(StringTable.GetString(129106) & excn1.Message, System.DateTime.Now)
+        Catch ex As Exception
+            Engine.Logger.WriteTimestampedLine(StringTable.GetString(129106) & ex.Message, System.DateTime.Now)
         Finally
 
             objWrt._isBusy = False
@@ -2605,8 +2584,8 @@ Salida:     Me.RaisePendingException()
                 Exit Sub
             End If
 
-        Catch excn1 As Exception
-            Engine.Logger.WriteTimestampedLine(StringTable.GetString(129694) & excn1.Message, System.DateTime.Now)
+        Catch ex As Exception
+            Engine.Logger.WriteTimestampedLine(StringTable.GetString(129694) & ex.Message, System.DateTime.Now)
             Exit Sub
         Finally
 
@@ -2665,8 +2644,8 @@ Salida:     Me.RaisePendingException()
             objWrt._resultText = objQueue.EnqueueSmartMessage(objWrt._destinationNumber, objWrt._textMessage, objWrt._priority, objWrt._deliveryReport, objWrt._validity, objWrt._destinationPort, objWrt._sourcePort)
             Exit Sub
 
-        Catch excn1 As Exception
-            Engine.Logger.WriteTimestampedLine(StringTable.GetString(130158) & excn1.Message, System.DateTime.Now)
+        Catch ex As Exception
+            Engine.Logger.WriteTimestampedLine(StringTable.GetString(130158) & ex.Message, System.DateTime.Now)
             Exit Sub
         Finally
             objWrt._isBusy = False
@@ -2684,8 +2663,8 @@ Salida:     Me.RaisePendingException()
             Engine.ReportPendingError()
             ' The result comes from Engine.VerifyKey with the full command string.
             objWrt._succeeded = Engine.VerifyKey(objWrt._command)
-        Catch excn1 As Exception
-            Engine.Logger.WriteTimestampedLine(StringTable.GetString(130240) & excn1.Message, System.DateTime.Now)
+        Catch ex As Exception
+            Engine.Logger.WriteTimestampedLine(StringTable.GetString(130240) & ex.Message, System.DateTime.Now)
         Finally
             objWrt._isBusy = False
             Engine.ResponseSignal.Set()
@@ -2720,7 +2699,7 @@ Salida:     Me.RaisePendingException()
                 If Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2001, StringTable.GetString(130324), StringTable.GetString(130396), System.DateTime.Now)
             End If
 
-        Catch excn1 As Exception
+        Catch ex As Exception
         Finally
             ' Exceptions in this callback are swallowed without a log line. Only an error already
             ' recorded by the engine reaches the caller.
@@ -2762,7 +2741,7 @@ Salida:     Me.RaisePendingException()
                 If Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2003, StringTable.GetString(130582), StringTable.GetString(130646), System.DateTime.Now)
             End If
 
-        Catch excn1 As Exception
+        Catch ex As Exception
         Finally
             objWrt._isBusy = False
             Engine.ResponseSignal.Set()
@@ -2779,7 +2758,7 @@ Salida:     Me.RaisePendingException()
             ' OpenPort's result becomes the return value of Connect. An exception is swallowed and
             ' leaves it False.
             objWrt._succeeded = Engine.OpenPort()
-        Catch excn1 As Exception
+        Catch ex As Exception
         Finally
             objWrt._isBusy = False
             Engine.ResponseSignal.Set()
@@ -2796,7 +2775,7 @@ Salida:     Me.RaisePendingException()
             ' ClosePort's result becomes the return value of Disconnect. An exception leaves it
             ' False.
             objWrt._succeeded = Engine.ClosePort()
-        Catch excn1 As Exception
+        Catch ex As Exception
         Finally
             objWrt._isBusy = False
             Engine.ResponseSignal.Set()
@@ -2815,7 +2794,7 @@ Salida:     Me.RaisePendingException()
             ' running request.
             objWrt._succeeded = Engine.CheckConnection()
 
-        Catch excn1 As Exception
+        Catch ex As Exception
         Finally
             objWrt._isBusy = False
             Engine.ResponseSignal.Set()
@@ -2837,8 +2816,8 @@ Salida:     Me.RaisePendingException()
                 If Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2005, StringTable.GetString(130664), StringTable.GetString(130728), System.DateTime.Now)
             End If
 
-        Catch excn1 As Exception
-            Engine.Logger.WriteTimestampedLine(StringTable.GetString(130746) & excn1.Message, System.DateTime.Now)
+        Catch ex As Exception
+            Engine.Logger.WriteTimestampedLine(StringTable.GetString(130746) & ex.Message, System.DateTime.Now)
             Exit Sub
         Finally
             objWrt._isBusy = False
@@ -2862,8 +2841,8 @@ Salida:     Me.RaisePendingException()
                 If Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2006, StringTable.GetString(130800), StringTable.GetString(130850), System.DateTime.Now)
             End If
 
-        Catch excn1 As Exception
-            Engine.Logger.WriteTimestampedLine(StringTable.GetString(130868) & excn1.Message, System.DateTime.Now)
+        Catch ex As Exception
+            Engine.Logger.WriteTimestampedLine(StringTable.GetString(130868) & ex.Message, System.DateTime.Now)
             Exit Sub
         Finally
             objWrt._isBusy = False
@@ -2888,8 +2867,8 @@ Salida:     Me.RaisePendingException()
                 If Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2007, StringTable.GetString(130908), StringTable.GetString(130956), System.DateTime.Now)
             End If
 
-        Catch excn1 As Exception
-            Engine.Logger.WriteTimestampedLine(StringTable.GetString(130974) & excn1.Message, System.DateTime.Now)
+        Catch ex As Exception
+            Engine.Logger.WriteTimestampedLine(StringTable.GetString(130974) & ex.Message, System.DateTime.Now)
             Exit Sub
         Finally
             objWrt._isBusy = False
@@ -2913,8 +2892,8 @@ Salida:     Me.RaisePendingException()
                 If Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2029, StringTable.GetString(131012), StringTable.GetString(131072), System.DateTime.Now)
             End If
 
-        Catch excn1 As Exception
-            Engine.Logger.WriteTimestampedLine(StringTable.GetString(131090) & excn1.Message, System.DateTime.Now)
+        Catch ex As Exception
+            Engine.Logger.WriteTimestampedLine(StringTable.GetString(131090) & ex.Message, System.DateTime.Now)
             Exit Sub
         Finally
             objWrt._isBusy = False
@@ -2939,8 +2918,8 @@ Salida:     Me.RaisePendingException()
                 If Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2008, StringTable.GetString(131128), StringTable.GetString(131202), System.DateTime.Now)
             End If
 
-        Catch excn1 As Exception
-            Engine.Logger.WriteTimestampedLine(StringTable.GetString(131220) & excn1.Message, System.DateTime.Now)
+        Catch ex As Exception
+            Engine.Logger.WriteTimestampedLine(StringTable.GetString(131220) & ex.Message, System.DateTime.Now)
             Exit Sub
         Finally
             objWrt._isBusy = False
@@ -2969,8 +2948,8 @@ Salida:     Me.RaisePendingException()
                 If Engine.CurrentErrorCode = Nothing Then Engine.ReportError(3001, StringTable.GetString(131266), StringTable.GetString(131356), System.DateTime.Now)
             End If
 
-        Catch excn1 As Exception
-            Engine.Logger.WriteTimestampedLine(StringTable.GetString(131374) & excn1.Message, System.DateTime.Now)
+        Catch ex As Exception
+            Engine.Logger.WriteTimestampedLine(StringTable.GetString(131374) & ex.Message, System.DateTime.Now)
             Exit Sub
         Finally
             objWrt._isBusy = False
@@ -2997,8 +2976,8 @@ Salida:     Me.RaisePendingException()
                 If Engine.CurrentErrorCode = Nothing Then Engine.ReportError(3001, StringTable.GetString(131432), StringTable.GetString(131522), System.DateTime.Now)
             End If
 
-        Catch excn1 As Exception
-            Engine.Logger.WriteTimestampedLine(StringTable.GetString(131540) & excn1.Message, System.DateTime.Now)
+        Catch ex As Exception
+            Engine.Logger.WriteTimestampedLine(StringTable.GetString(131540) & ex.Message, System.DateTime.Now)
             Exit Sub
         Finally
             objWrt._isBusy = False
@@ -3023,8 +3002,8 @@ Salida:     Me.RaisePendingException()
                 If Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2024, StringTable.GetString(131602), StringTable.GetString(131662), System.DateTime.Now)
             End If
 
-        Catch excn1 As Exception
-            Engine.Logger.WriteTimestampedLine(StringTable.GetString(131680) & excn1.Message, System.DateTime.Now)
+        Catch ex As Exception
+            Engine.Logger.WriteTimestampedLine(StringTable.GetString(131680) & ex.Message, System.DateTime.Now)
             Exit Sub
         Finally
             objWrt._isBusy = False
@@ -3045,8 +3024,8 @@ Salida:     Me.RaisePendingException()
 
             If Engine.SetServiceCentre(objWrt._text) = False AndAlso Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2025, StringTable.GetString(131718), StringTable.GetString(131760), System.DateTime.Now)
 
-        Catch excn1 As Exception
-            Engine.Logger.WriteTimestampedLine(StringTable.GetString(131778) & excn1.Message, System.DateTime.Now)
+        Catch ex As Exception
+            Engine.Logger.WriteTimestampedLine(StringTable.GetString(131778) & ex.Message, System.DateTime.Now)
             Exit Sub
         Finally
             objWrt._isBusy = False
@@ -3068,8 +3047,8 @@ Salida:     Me.RaisePendingException()
 
             If Cadena.Length = Nothing AndAlso Engine.CurrentErrorCode = Nothing Then Engine.ReportError(3009, StringTable.GetString(131816), StringTable.GetString(131888), System.DateTime.Now)
 
-        Catch excn1 As Exception
-            Engine.Logger.WriteTimestampedLine(StringTable.GetString(131906) & excn1.Message, System.DateTime.Now)
+        Catch ex As Exception
+            Engine.Logger.WriteTimestampedLine(StringTable.GetString(131906) & ex.Message, System.DateTime.Now)
             Exit Sub
         Finally
             objWrt._isBusy = False
@@ -3093,8 +3072,8 @@ Salida:     Me.RaisePendingException()
             ' On an exception this line is skipped and the property returns 0.
             objWrt._numericValue = Engine.StatusCode
 
-        Catch excn1 As Exception
-            Engine.Logger.WriteTimestampedLine(StringTable.GetString(132036) & excn1.Message, System.DateTime.Now)
+        Catch ex As Exception
+            Engine.Logger.WriteTimestampedLine(StringTable.GetString(132036) & ex.Message, System.DateTime.Now)
             Exit Sub
         Finally
             objWrt._isBusy = False
@@ -3119,8 +3098,8 @@ Salida:     Me.RaisePendingException()
             If Engine.VersionText.Length <= Nothing AndAlso Engine.CurrentErrorCode = Nothing Then Engine.ReportError(2027, StringTable.GetString(132090), StringTable.GetString(132138), System.DateTime.Now)
             objWrt._text = Engine.VersionText
 
-        Catch excn1 As Exception
-            Engine.Logger.WriteTimestampedLine(StringTable.GetString(132156) & excn1.Message, System.DateTime.Now)
+        Catch ex As Exception
+            Engine.Logger.WriteTimestampedLine(StringTable.GetString(132156) & ex.Message, System.DateTime.Now)
             Exit Sub
         Finally
             objWrt._isBusy = False
@@ -3150,7 +3129,7 @@ Salida:     Me.RaisePendingException()
 
             objWrt._text = Engine.SendCommand(ATCommand)
 
-        Catch excn1 As Exception
+        Catch ex As Exception
         Finally
             objWrt._isBusy = False
             Engine.ResponseSignal.Set()
@@ -3171,7 +3150,7 @@ Salida:     Me.RaisePendingException()
             Engine._collectDeliveryReports = objWrt._enabled
             Engine.ApplyIndicationSettings(2)
 
-        Catch excn1 As Exception
+        Catch ex As Exception
         Finally
             objWrt._isBusy = False
             Engine.ResponseSignal.Set()
@@ -3195,7 +3174,7 @@ Salida:     Me.RaisePendingException()
             Engine._newMessageIndication = objWrt._enabled
             Engine.ApplyIndicationSettings(1)
 
-        Catch excn1 As Exception
+        Catch ex As Exception
         Finally
             objWrt._isBusy = False
             Engine.ResponseSignal.Set()
@@ -3213,7 +3192,7 @@ Salida:     Me.RaisePendingException()
             Engine._autoDeleteNewMessage = objWrt._enabled
             Engine.ApplyIndicationSettings(3)
 
-        Catch excn1 As Exception
+        Catch ex As Exception
         Finally
             objWrt._isBusy = False
             Engine.ResponseSignal.Set()
@@ -3231,7 +3210,7 @@ Salida:     Me.RaisePendingException()
             ' Incoming call indication uses RefreshStatus, not ApplyIndicationSettings.
             Engine.RefreshStatus()
 
-        Catch excn1 As Exception
+        Catch ex As Exception
         Finally
             objWrt._isBusy = False
             Engine.ResponseSignal.Set()
@@ -3250,19 +3229,19 @@ Salida:     Me.RaisePendingException()
         ' nothing. Nearly every public member ends with this call, so errors from its callback
         ' surface on the caller's thread.
         If Engine.PendingErrorType.Length <= Nothing Then Exit Sub
-        Dim error1 As String = Engine.PendingErrorType.ToUpper
+        Dim errorType As String = Engine.PendingErrorType.ToUpper
 
-        If error1 = StringTable.GetString(132298) Then Throw New GeneralException(StringTable.GetString(132316) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132332) & Engine.CurrentErrorText)
-        If error1 = StringTable.GetString(132340) Then Throw New SMSSendException(StringTable.GetString(132358) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132374) & Engine.CurrentErrorText)
-        If error1 = StringTable.GetString(132382) Then Throw New SMSReadException(StringTable.GetString(132400) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132416) & Engine.CurrentErrorText)
-        If error1 = StringTable.GetString(132424) Then Throw New SMSDeleteException(StringTable.GetString(132446) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132462) & Engine.CurrentErrorText)
+        If errorType = StringTable.GetString(132298) Then Throw New GeneralException(StringTable.GetString(132316) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132332) & Engine.CurrentErrorText)
+        If errorType = StringTable.GetString(132340) Then Throw New SMSSendException(StringTable.GetString(132358) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132374) & Engine.CurrentErrorText)
+        If errorType = StringTable.GetString(132382) Then Throw New SMSReadException(StringTable.GetString(132400) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132416) & Engine.CurrentErrorText)
+        If errorType = StringTable.GetString(132424) Then Throw New SMSDeleteException(StringTable.GetString(132446) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132462) & Engine.CurrentErrorText)
 
-        If error1 = StringTable.GetString(132470) Then Throw New WapPushException(StringTable.GetString(132488) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132504) & Engine.CurrentErrorText)
-        If error1 = StringTable.GetString(132512) Then Throw New vCardException(StringTable.GetString(132526) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132542) & Engine.CurrentErrorText)
-        If error1 = StringTable.GetString(132550) Then Throw New vCalendarException(StringTable.GetString(132572) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132588) & Engine.CurrentErrorText)
-        If error1 = StringTable.GetString(132596) Then Throw New SmartMessageException(StringTable.GetString(132624) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132640) & Engine.CurrentErrorText)
+        If errorType = StringTable.GetString(132470) Then Throw New WapPushException(StringTable.GetString(132488) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132504) & Engine.CurrentErrorText)
+        If errorType = StringTable.GetString(132512) Then Throw New vCardException(StringTable.GetString(132526) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132542) & Engine.CurrentErrorText)
+        If errorType = StringTable.GetString(132550) Then Throw New vCalendarException(StringTable.GetString(132572) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132588) & Engine.CurrentErrorText)
+        If errorType = StringTable.GetString(132596) Then Throw New SmartMessageException(StringTable.GetString(132624) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132640) & Engine.CurrentErrorText)
 
-        If error1 = StringTable.GetString(132648) Then Throw New PictureSMSException(StringTable.GetString(132680) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132696) & Engine.CurrentErrorText)
+        If errorType = StringTable.GetString(132648) Then Throw New PictureSMSException(StringTable.GetString(132680) & Engine.CurrentErrorCode.ToString & StringTable.GetString(132696) & Engine.CurrentErrorText)
 
     End Sub
 
