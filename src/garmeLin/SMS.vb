@@ -547,9 +547,9 @@ Salida:     Me.RaisePendingException()
             Engine.ReportPendingError()
 
 
-            ' 0 to 4 covers None, Odd, Even, Mark and Space. The Select maps by name, so
+            ' None to Space covers Odd, Even and Mark too. The Select maps by name, so
             ' garmeLin.Parity and Ports.Parity need not share numbers.
-            If CInt(Value) >= 0 AndAlso CInt(Value) <= 4 Then
+            If Value >= garmeLin.Parity.None AndAlso Value <= garmeLin.Parity.Space Then
                 Select Case Value
                     Case garmeLin.Parity.None
                         Engine.objComm.Parity = Ports.Parity.None
@@ -599,8 +599,8 @@ Salida:     Me.RaisePendingException()
 
 
             Engine.ReportPendingError()
-            ' The accepted range is 4 to 8, and the value is passed to the port unchanged.
-            If CInt(Value) >= 4 AndAlso CInt(Value) <= 8 Then
+            ' The accepted range is Four to Eight, and the value is passed to the port unchanged.
+            If Value >= garmeLin.DataBits.Four AndAlso Value <= garmeLin.DataBits.Eight Then
                 Engine.objComm.DataBits = Value
                 Engine._dataBits = Value
                 _logWriter.WriteTimestampedLine(StringTable.GetString(126402) & CStr(Value), System.DateTime.Now)
@@ -641,9 +641,9 @@ Salida:     Me.RaisePendingException()
 
             Engine.ReportPendingError()
 
-            ' 1 to 3 covers One, OnePointFive and Two. The Select maps by name into
+            ' One to OnePointFive covers Two too. The Select maps by name into
             ' Ports.StopBits.
-            If CInt(Value) >= 1 AndAlso CInt(Value) <= 3 Then
+            If Value >= garmeLin.StopBits.One AndAlso Value <= garmeLin.StopBits.OnePointFive Then
                 Select Case Value
                     Case garmeLin.StopBits.One
                         Engine.objComm.StopBits = Ports.StopBits.One
@@ -1285,9 +1285,9 @@ Salida:     Me.RaisePendingException()
             Engine.ReportPendingError()
 
 
-            ' 0 to 3 are the four modes named in the summary. Anything else records 4002 and keeps
+            ' Truncate to Concatenate are the four modes named in the summary. Anything else records 4002 and keeps
             ' the current mode.
-            If CInt(Value) >= 0 AndAlso CInt(Value) <= 3 Then
+            If Value >= garmeLin.LongMessage.Truncate AndAlso Value <= garmeLin.LongMessage.Concatenate Then
                 Engine.LongMessageMode = Value
                 _logWriter.WriteTimestampedLine(StringTable.GetString(127530) & Value.ToString, System.DateTime.Now)
             Else
@@ -1991,8 +1991,8 @@ Salida:     Me.RaisePendingException()
 
             ' A log level can be set only once a log folder is known. Otherwise 9003 is recorded.
             If _logWriter.GetFilePath().Trim().Length > 0 Then
-                ' 0 to 2 are the three log levels. Anything else records 9001.
-                If CInt(Value) >= 0 AndAlso CInt(Value) <= 2 Then
+                ' NoLog to ErrorEventLog are the three log levels. Anything else records 9001.
+                If Value >= garmeLin.LogType.NoLog AndAlso Value <= garmeLin.LogType.ErrorEventLog Then
                     ' The level is set before the two lines below, so they are written under the
                     ' new level.
                     _logWriter.SetLevel(CInt(Value))
