@@ -201,7 +201,7 @@ Public Class SMS
         Engine.BaseTag = Engine.LastTag
 
         ' Logging starts at level 0, with the folder taken from Engine._assemblyFolder.
-        _logWriter.SetLevel(0)
+        _logWriter.SetLevel(garmeLin.LogType.NoLog)
         _logWriter.SetFilePath(Engine._assemblyFolder)
 
         ' Engine and queue events are relayed through the On... handlers, so subscribers receive
