@@ -10,27 +10,27 @@ Namespace MessageQueue
             myGsm = myQueueSMS.Engine
         End Sub
 
-        Friend Sub AddQueuedMessage(ByVal ID As Integer, ByVal MessageID As Integer, ByVal Number As String, ByVal Message As String, ByVal SetDate As Date, ByVal PDUType As String, ByVal PDULength As Integer, ByVal PDUMessage As String, ByVal UDHLength As Integer, ByVal Reftyp As Integer, ByVal PartCounttyp As Integer)
-            Dim p1 As New MessageRecords.MessageRecord(ID, MessageID, Number, Message, SetDate, PDUType, PDULength, PDUMessage, UDHLength, Reftyp, PartCounttyp)
+        Friend Sub AddQueuedMessage(ByVal ID As Integer, ByVal MessageID As Integer, ByVal Number As String, ByVal Message As String, ByVal SetDate As Date, ByVal TimeStampRFC As String, ByVal TimeZone As Integer, ByVal Smsc As String, ByVal ReferenceNumber As Integer, ByVal TotalParts As Integer, ByVal SequenceNumber As Integer)
+            Dim record As New MessageRecords.MessageRecord(ID, MessageID, Number, Message, SetDate, TimeStampRFC, TimeZone, Smsc, ReferenceNumber, TotalParts, SequenceNumber)
 
             ' Entries are keyed by the ID as text. Any failure of Add is swallowed, so a record
             ' that could not be added leaves no trace.
             Try
-                myGsm._readMessageParts.Add(p1, ID.ToString)
+                myGsm._readMessageParts.Add(record, ID.ToString)
 
-                p1 = Nothing
+                record = Nothing
             Catch ex As System.Exception
             End Try
         End Sub
 
-        Friend Sub AddMessage(ByVal ID As Integer, ByVal Number As String, ByVal OrgText As String, ByVal Text As String, ByVal StoreTime As Date, ByVal PDUMessage As String, ByVal Typ As Integer)
+        Friend Sub AddMessage(ByVal ID As Integer, ByVal Number As String, ByVal Smsc As String, ByVal Text As String, ByVal StoreTime As Date, ByVal TimeStampRFC As String, ByVal TimeZone As Integer)
             Try
-                Dim m1 As New garmeLin.Message(myQueueSMS, ID, Number, Text, StoreTime, PDUMessage, Typ, OrgText)
+                Dim inboxMessage As New garmeLin.Message(myQueueSMS, ID, Number, Text, StoreTime, TimeStampRFC, TimeZone, Smsc)
                 ' Completed messages use the same keying by ID text. A failure to construct or add
                 ' the message is swallowed.
-                myGsm._inboxMessages.Add(m1, ID.ToString)
-                If m1 IsNot Nothing Then
-                    m1 = Nothing
+                myGsm._inboxMessages.Add(inboxMessage, ID.ToString)
+                If inboxMessage IsNot Nothing Then
+                    inboxMessage = Nothing
                 End If
             Catch ex As System.Exception
             End Try
@@ -62,14 +62,14 @@ Namespace MessageQueue
 		End Sub
 
 		Friend Function GetQueuedMessage(ByVal ID As Integer) As MessageRecords.MessageRecord
-			Dim q1 As MessageRecords.MessageRecord = Nothing
+			Dim record As MessageRecords.MessageRecord = Nothing
 			Try
 				' Returns Nothing when the lookup or the cast fails.
-				q1 = CType(myGsm._readMessageParts(ID.ToString), MessageRecords.MessageRecord)
+				record = CType(myGsm._readMessageParts(ID.ToString), MessageRecords.MessageRecord)
 			Catch ex As System.Exception
                 myGsm.Logger.WriteTimestampedLine("iD1SendQueue.GetRandomPincode: " & ex.Message, System.DateTime.Now)
 			End Try
-			Return q1
+			Return record
 		End Function
 
     End Class

@@ -8,17 +8,17 @@ Friend Class MessageRecord
     Friend Phone As String
     Friend Text As String
     Friend TimeStamp As DateTime
-    Friend Smsc As String
+    Friend TimeStampRFC As String
     Friend TimeZone As Integer
-    Friend Sender As String
-    Friend TotalParts As Integer
+    Friend Smsc As String
     Friend ReferenceNumber As Integer
+    Friend TotalParts As Integer
     Friend SequenceNumber As Integer
 
-    Friend Sub New(ByVal Index As Integer, ByVal Length As Integer, ByVal Phone As String, ByVal Text As String, ByVal TimeStamp As DateTime, ByVal Smsc As String, _
-                   ByVal TimeZone As Integer, ByVal Sender As String, ByVal TotalParts As Integer, ByVal ReferenceNumber As Integer, ByVal SequenceNumber As Integer)
-        Me.Index = Index : Me.Length = Length : Me.Phone = Phone : Me.Text = Text : Me.TimeStamp = TimeStamp : Me.Smsc = Smsc
-        Me.TimeZone = TimeZone : Me.Sender = Sender : Me.TotalParts = TotalParts : Me.ReferenceNumber = ReferenceNumber : Me.SequenceNumber = SequenceNumber
+    Friend Sub New(ByVal Index As Integer, ByVal Length As Integer, ByVal Phone As String, ByVal Text As String, ByVal TimeStamp As DateTime, ByVal TimeStampRFC As String, _
+                   ByVal TimeZone As Integer, ByVal Smsc As String, ByVal ReferenceNumber As Integer, ByVal TotalParts As Integer, ByVal SequenceNumber As Integer)
+        Me.Index = Index : Me.Length = Length : Me.Phone = Phone : Me.Text = Text : Me.TimeStamp = TimeStamp : Me.TimeStampRFC = TimeStampRFC
+        Me.TimeZone = TimeZone : Me.Smsc = Smsc : Me.ReferenceNumber = ReferenceNumber : Me.TotalParts = TotalParts : Me.SequenceNumber = SequenceNumber
     End Sub
 End Class
 End Namespace

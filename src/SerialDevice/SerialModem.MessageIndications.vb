@@ -470,9 +470,9 @@ Partial Friend Class SerialModem
 
                                         part = CType(PartialMessages.Item(index), TimedMessageRecord)
 
-                                        If part.TotalParts = referenceNumber Then
+                                        If part.ReferenceNumber = referenceNumber Then
                                             If part.SequenceNumber = seq Then
-                                                If part.ReferenceNumber = totalParts Then
+                                                If part.TotalParts = totalParts Then
                                                     If part.Phone = sender Then
 
                                                         merged = merged & part.Text
@@ -525,9 +525,9 @@ Partial Friend Class SerialModem
 
                                                 part = CType(PartialMessages.Item(index), TimedMessageRecord)
 
-                                                If part.TotalParts = referenceNumber Then
+                                                If part.ReferenceNumber = referenceNumber Then
                                                     If part.SequenceNumber = seq Then
-                                                        If part.ReferenceNumber = totalParts Then
+                                                        If part.TotalParts = totalParts Then
                                                             If part.Phone = sender Then
 
                                                                 PartialMessages.Remove(index)

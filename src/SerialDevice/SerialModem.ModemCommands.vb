@@ -122,8 +122,7 @@ Namespace SerialDevice
 
         ''' <summary>
         ''' Moves the records ExecuteCommand gathered into whole messages, parts joined in sequence,
-        ''' keyed 1..n as SMS.inbox reads them. Record fields hold the arguments by position:
-        ''' TotalParts = reference, ReferenceNumber = part count, Smsc = time text, Sender = SMSC.
+        ''' keyed 1..n as SMS.inbox reads them.
         ''' </summary>
         Friend Sub AssembleInboxMessages()
             Dim text As String
@@ -132,10 +131,10 @@ Namespace SerialDevice
                     If first.SequenceNumber > 1 AndAlso InboxConcatenate Then Continue For
                     text = first.Text
                     Dim slots As New List(Of Integer) From {first.Index}
-                    For seq As Integer = 2 To If(InboxConcatenate, first.ReferenceNumber, 1)
+                    For seq As Integer = 2 To If(InboxConcatenate, first.TotalParts, 1)
                         Dim found As Boolean = False
                         For Each part As MessageRecords.MessageRecord In _readMessageParts
-                            If part.Phone = first.Phone AndAlso part.TotalParts = first.TotalParts AndAlso part.ReferenceNumber = first.ReferenceNumber AndAlso part.SequenceNumber = seq Then
+                            If part.Phone = first.Phone AndAlso part.ReferenceNumber = first.ReferenceNumber AndAlso part.TotalParts = first.TotalParts AndAlso part.SequenceNumber = seq Then
                                 text &= part.Text
                                 slots.Add(part.Index)
                                 found = True
@@ -144,7 +143,7 @@ Namespace SerialDevice
                         Next
                         If Not found Then Exit For
                     Next
-                    SimStore.AddMessage(_inboxMessages.Count + 1, first.Phone, first.Sender, text, first.TimeStamp, first.Smsc, first.TimeZone)
+                    SimStore.AddMessage(_inboxMessages.Count + 1, first.Phone, first.Smsc, text, first.TimeStamp, first.TimeStampRFC, first.TimeZone)
                     CType(_inboxMessages(_inboxMessages.Count), garmeLin.Message)._memoryIndexes.AddRange(slots)
                 Next
                 SimStore.ClearQueue()

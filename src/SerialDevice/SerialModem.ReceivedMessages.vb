@@ -459,15 +459,9 @@ Partial Friend Class SerialModem
 
                                     For itemIndex = 1 To Me.PartialMessages.Count
                                         part = DirectCast(Me.PartialMessages(itemIndex), TimedMessageRecords.TimedMessageRecord)
-                                        ' Records are built with referenceNumber and totalParts in
-                                        ' that argument order, so this match reads TotalParts
-                                        ' against referenceNumber and ReferenceNumber against
-                                        ' totalParts. Keep the constructor call, this test and the
-                                        ' one in the removal loop in step, or no part will ever
-                                        ' match.
-                                        If part.TotalParts = referenceNumber AndAlso _
+                                        If part.ReferenceNumber = referenceNumber AndAlso _
                                             part.SequenceNumber = partIndex AndAlso _
-                                            part.ReferenceNumber = totalParts AndAlso _
+                                            part.TotalParts = totalParts AndAlso _
                                             part.Phone = sender Then
 
                                             combinedText = combinedText & part.Text
@@ -510,14 +504,14 @@ Partial Friend Class SerialModem
 
                                                 part = DirectCast(Me.PartialMessages(itemIndex), TimedMessageRecords.TimedMessageRecord)
 
-                                                ' Same crossed field match as the assembly loop. It
+                                                ' Same match as the assembly loop. It
                                                 ' removes one record per sequence number, newest
                                                 ' first, so a duplicate of a part stays in the
                                                 ' collection until the age sweep in the Finally
                                                 ' block.
-                                                If part.TotalParts = referenceNumber AndAlso _
+                                                If part.ReferenceNumber = referenceNumber AndAlso _
                                                     part.SequenceNumber = partIndex AndAlso _
-                                                    part.ReferenceNumber = totalParts AndAlso _
+                                                    part.TotalParts = totalParts AndAlso _
                                                     part.Phone = sender Then
 
                                                     Me.PartialMessages.Remove(itemIndex)

@@ -5,21 +5,21 @@ Friend Class TimedMessageRecord
     Friend Phone As String
     Friend Text As String
     Friend TimeStamp As DateTime
-    Friend Smsc As String
+    Friend TimeStampRFC As String
     Friend TimeZone As Integer
-    Friend Sender As String
-    Friend TotalParts As Integer
+    Friend Smsc As String
     Friend ReferenceNumber As Integer
+    Friend TotalParts As Integer
     Friend SequenceNumber As Integer
     ''' <summary>
     ''' This is the only field beyond MessageRecord's, and the two classes share no base type.
     ''' </summary>
     Friend ReceivedTimeStamp As DateTime
 
-    Friend Sub New(ByVal Index As Integer, ByVal Length As Integer, ByVal Phone As String, ByVal Text As String, ByVal TimeStamp As DateTime, ByVal Smsc As String, _
-                   ByVal TimeZone As Integer, ByVal Sender As String, ByVal TotalParts As Integer, ByVal ReferenceNumber As Integer, ByVal SequenceNumber As Integer)
-        Me.Index = Index : Me.Length = Length : Me.Phone = Phone : Me.Text = Text : Me.TimeStamp = TimeStamp : Me.Smsc = Smsc
-        Me.TimeZone = TimeZone : Me.Sender = Sender : Me.TotalParts = TotalParts : Me.ReferenceNumber = ReferenceNumber : Me.SequenceNumber = SequenceNumber
+    Friend Sub New(ByVal Index As Integer, ByVal Length As Integer, ByVal Phone As String, ByVal Text As String, ByVal TimeStamp As DateTime, ByVal TimeStampRFC As String, _
+                   ByVal TimeZone As Integer, ByVal Smsc As String, ByVal ReferenceNumber As Integer, ByVal TotalParts As Integer, ByVal SequenceNumber As Integer)
+        Me.Index = Index : Me.Length = Length : Me.Phone = Phone : Me.Text = Text : Me.TimeStamp = TimeStamp : Me.TimeStampRFC = TimeStampRFC
+        Me.TimeZone = TimeZone : Me.Smsc = Smsc : Me.ReferenceNumber = ReferenceNumber : Me.TotalParts = TotalParts : Me.SequenceNumber = SequenceNumber
         ReceivedTimeStamp = DateTime.Now
     End Sub
 End Class
