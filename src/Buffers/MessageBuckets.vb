@@ -1,29 +1,29 @@
 Namespace Buffers
 Friend Class MessageBuckets
-    Friend Prefix As String
-    Friend Suffix As String
-    Friend Inbox As Collection
-    Friend Outbox As Collection
-    Friend DeliveryReports As Collection
-    Friend UssdSessions As Collection
+    Friend ReceivedText As String
+    Friend PendingUssdReply As String
+    Friend MessageIndications As Collection
+    Friend ReceivedPdus As Collection
+    Friend DeliveryReportPdus As Collection
+    Friend StoredReportIndications As Collection
     Friend IncomingCalls As Collection
-    Friend Contacts As Collection
-    Friend Templates As Collection
+    Friend DecodedReports As Collection
+    Friend UssdReplies As Collection
 
     ''' <summary>
-    ''' All collections start empty and Prefix and Suffix start as empty strings, so no member is
+    ''' All collections start empty and ReceivedText and PendingUssdReply start as empty strings, so no member is
     ''' Nothing after construction.
     ''' </summary>
     Friend Sub New()
-        Prefix = ""
-        Suffix = String.Empty
-        Inbox = New Collection
-        Outbox = New Collection
-        DeliveryReports = New Collection
-        UssdSessions = New Collection
+        ReceivedText = ""
+        PendingUssdReply = String.Empty
+        MessageIndications = New Collection
+        ReceivedPdus = New Collection
+        DeliveryReportPdus = New Collection
+        StoredReportIndications = New Collection
         IncomingCalls = New Collection
-        Contacts = New Collection
-        Templates = New Collection
+        DecodedReports = New Collection
+        UssdReplies = New Collection
 
     End Sub
 End Class

@@ -13,7 +13,7 @@ Namespace SerialDevice
         ''' <summary>
         ''' Hands the caller the leftover text collected while IsBusy and clears it, both under
         ''' _queueLock. If the lock is not taken within _lockTimeout, error 9011 is reported and ""
-        ''' is returned with Prefix left as it was.
+        ''' is returned with ReceivedText left as it was.
         ''' </summary>
         Private Function DrainPendingText() As String
 
@@ -22,8 +22,8 @@ Namespace SerialDevice
             Try
                 If Monitor.TryEnter(_queueLock, _lockTimeout) Then
                     Try
-                        result = _responseBuffer.Prefix
-                        _responseBuffer.Prefix = ""
+                        result = _responseBuffer.ReceivedText
+                        _responseBuffer.ReceivedText = ""
                         Exit Try
 
                     Catch ex As Exception
@@ -127,8 +127,8 @@ Namespace SerialDevice
 
                             ' Only data holding one of the seven tags, or continuing a pending
                             ' numeric reply, is split and sorted. Any other text is left whole in
-                            ' received and goes to Prefix below.
-                            If Not String.IsNullOrEmpty(_responseBuffer.Suffix) OrElse received.ToUpper().Trim().Contains("#UPDREKVTU#") OrElse received.ToUpper().Trim().Contains("#UPDQLCCIU#") OrElse received.ToUpper().Trim().Contains("#UPDQLCVTU#") OrElse received.ToUpper().Trim().Contains("#UPRCVTU#") OrElse received.ToUpper().Trim().Contains("#UPDRCL#") OrElse received.ToUpper().Trim().Contains("#ACK_QLC#") OrElse received.ToUpper().Trim().Contains("#UPDRCVTU#") Then
+                            ' received and goes to ReceivedText below.
+                            If Not String.IsNullOrEmpty(_responseBuffer.PendingUssdReply) OrElse received.ToUpper().Trim().Contains("#UPDREKVTU#") OrElse received.ToUpper().Trim().Contains("#UPDQLCCIU#") OrElse received.ToUpper().Trim().Contains("#UPDQLCVTU#") OrElse received.ToUpper().Trim().Contains("#UPRCVTU#") OrElse received.ToUpper().Trim().Contains("#UPDRCL#") OrElse received.ToUpper().Trim().Contains("#ACK_QLC#") OrElse received.ToUpper().Trim().Contains("#UPDRCVTU#") Then
 
                                 ' Frames are separated by "####". RemoveEmptyEntries drops the
                                 ' empty pieces that back-to-back separators would leave.
@@ -164,7 +164,7 @@ Namespace SerialDevice
                                                     ' BlockedAddress.
                                                     If _newMessageIndication Then
                                                         If BaseTag <> BlockedAddress Then
-                                                            _responseBuffer.Outbox.Add(combined)
+                                                            _responseBuffer.ReceivedPdus.Add(combined)
                                                         End If
 
                                                     End If
@@ -178,7 +178,7 @@ Namespace SerialDevice
 
                                                 If _newMessageIndication Then
                                                     If BaseTag <> BlockedAddress Then
-                                                        _responseBuffer.Inbox.Add(parts(index))
+                                                        _responseBuffer.MessageIndications.Add(parts(index))
 
                                                     End If
 
@@ -207,7 +207,7 @@ Namespace SerialDevice
                                                     Logger.WriteTimestampedLine("DATAIN......(kiosk)-->  " & combined, Date.Now)
 
                                                     If _collectDeliveryReports Then
-                                                        _responseBuffer.DeliveryReports.Add(combined)
+                                                        _responseBuffer.DeliveryReportPdus.Add(combined)
 
                                                     End If
 
@@ -218,7 +218,7 @@ Namespace SerialDevice
                                             ElseIf parts(index).ToUpper().Trim().StartsWith("#UPDRCL#LPIU#") Then
                                                 Logger.WriteTimestampedLine("DATAIN......(kiosk)-->  " & parts(index), Date.Now)
                                                 If _collectDeliveryReports Then
-                                                    _responseBuffer.UssdSessions.Add(parts(index))
+                                                    _responseBuffer.StoredReportIndications.Add(parts(index))
 
                                                 End If
 
@@ -242,24 +242,24 @@ Namespace SerialDevice
                                         ElseIf parts(index).ToUpper().Trim().StartsWith("#UPDREKVTU#") Then
                                             Logger.WriteTimestampedLine("DATAIN......(kiosk)--> " & parts(index), Date.Now)
                                             With _responseBuffer
-                                                ' Suffix holds a numeric reply in progress. It
+                                                ' PendingUssdReply holds a numeric reply in progress. It
                                                 ' persists across events, so the reply can span
                                                 ' several reads. It is complete once its last piece
                                                 ' is numeric. Example: "" becomes
                                                 ' "#####UPDREKVTU#A", whose last piece is not
                                                 ' numeric. A later untagged "12" makes it
                                                 ' "#####UPDREKVTU#A####12", which is queued if
-                                                ' allowed. Suffix is cleared whether or not it was
+                                                ' allowed. PendingUssdReply is cleared whether or not it was
                                                 ' queued.
-                                                .Suffix &= "####" & parts(index)
-                                                Dim pieces As String() = .Suffix.Split(New String() {"####"}, StringSplitOptions.None)
+                                                .PendingUssdReply &= "####" & parts(index)
+                                                Dim pieces As String() = .PendingUssdReply.Split(New String() {"####"}, StringSplitOptions.None)
                                                 If pieces.Length >= 2 AndAlso IsNumeric(pieces(pieces.GetUpperBound(0)).Trim()) Then
                                                     If _newUssdIndication AndAlso BaseTag <> BlockedAddress AndAlso BaseTag <> DisabledStatus Then
-                                                        .Templates.Add(_responseBuffer.Suffix)
+                                                        .UssdReplies.Add(_responseBuffer.PendingUssdReply)
 
                                                     End If
 
-                                                    .Suffix = String.Empty
+                                                    .PendingUssdReply = String.Empty
 
                                                 End If
 
@@ -275,7 +275,7 @@ Namespace SerialDevice
                                         ' Untagged parts are plain leftover text only while no
                                         ' numeric reply is pending. Otherwise they count as its
                                         ' continuation.
-                                        If String.IsNullOrEmpty(_responseBuffer.Suffix) Then
+                                        If String.IsNullOrEmpty(_responseBuffer.PendingUssdReply) Then
                                             If received.Length <= 0 Then
                                                 received = parts(index)
 
@@ -287,15 +287,15 @@ Namespace SerialDevice
                                         Else
                                             Logger.WriteTimestampedLine("DATAIN......(kiosk)--> " & parts(index), Date.Now)
                                             With _responseBuffer
-                                                .Suffix &= "####" & parts(index)
-                                                Dim pieces As String() = .Suffix.Split(New String() {"####"}, StringSplitOptions.None)
+                                                .PendingUssdReply &= "####" & parts(index)
+                                                Dim pieces As String() = .PendingUssdReply.Split(New String() {"####"}, StringSplitOptions.None)
                                                 If pieces.Length >= 2 AndAlso IsNumeric(pieces(pieces.GetUpperBound(0))) Then
                                                     If _newUssdIndication AndAlso BaseTag <> BlockedAddress AndAlso BaseTag <> DisabledStatus Then
-                                                        .Templates.Add(_responseBuffer.Suffix)
+                                                        .UssdReplies.Add(_responseBuffer.PendingUssdReply)
 
                                                     End If
 
-                                                    .Suffix = String.Empty
+                                                    .PendingUssdReply = String.Empty
 
                                                 End If
 
@@ -316,27 +316,27 @@ Namespace SerialDevice
                                     ThreadPool.RegisterWaitForSingleObject(IncomingCallsFinished, New WaitOrTimerCallback(AddressOf ProcessIncomingCalls), Nothing, -1, True)
                                 End If
 
-                                If (_responseBuffer.Outbox.Count() > 0) Then
+                                If (_responseBuffer.ReceivedPdus.Count() > 0) Then
                                     ThreadPool.RegisterWaitForSingleObject(ReceivedMessagesFinished, New WaitOrTimerCallback(AddressOf ProcessReceivedMessages), Nothing, -1, True)
 
                                 End If
 
-                                If (_responseBuffer.Inbox.Count() > 0) Then
+                                If (_responseBuffer.MessageIndications.Count() > 0) Then
                                     ThreadPool.RegisterWaitForSingleObject(MessageIndicationsFinished, New WaitOrTimerCallback(AddressOf ProcessMessageIndications), Nothing, -1, True)
 
                                 End If
 
-                                If _responseBuffer.DeliveryReports.Count > 0 Then
+                                If _responseBuffer.DeliveryReportPdus.Count > 0 Then
                                     ThreadPool.RegisterWaitForSingleObject(DeliveryReportPdusFinished, New WaitOrTimerCallback(AddressOf ProcessDeliveryReportPdus), Nothing, -1, True)
 
                                 End If
 
-                                If _responseBuffer.UssdSessions.Count > 0 Then
+                                If _responseBuffer.StoredReportIndications.Count > 0 Then
                                     ThreadPool.RegisterWaitForSingleObject(StoredReportsFinished, New WaitOrTimerCallback(AddressOf ProcessStoredDeliveryReports), Nothing, -1, True)
 
                                 End If
 
-                                If (_responseBuffer.Templates.Count() > 0) Then
+                                If (_responseBuffer.UssdReplies.Count() > 0) Then
                                     ThreadPool.RegisterWaitForSingleObject(UssdFinished, New WaitOrTimerCallback(AddressOf ProcessUssdMessages), Nothing, -1, True)
 
                                 End If
@@ -353,13 +353,13 @@ Namespace SerialDevice
 
                     End Try
 
-                    ' Leftover text is kept only while IsBusy. Otherwise Prefix is emptied. An
-                    ' empty read leaves Prefix unchanged.
+                    ' Leftover text is kept only while IsBusy. Otherwise ReceivedText is emptied. An
+                    ' empty read leaves ReceivedText unchanged.
                     If received.Length > 0 Then
                         If Not IsBusy Then
-                            _responseBuffer.Prefix = ""
+                            _responseBuffer.ReceivedText = ""
                         Else
-                            _responseBuffer.Prefix &= received
+                            _responseBuffer.ReceivedText &= received
 
                         End If
 

@@ -67,7 +67,7 @@ Partial Friend Class SerialModem
 
             Try
                 'process delivery report
-                While _responseBuffer.DeliveryReports.Count > 0
+                While _responseBuffer.DeliveryReportPdus.Count > 0
                     ' The wait has no timeout, so this thread blocks until waitState.Signal is
                     ' set.
                     If _isWaiting Then
@@ -85,10 +85,10 @@ AddressOf RunCommand, waitState, -1, True)
                         Try
                             ' The count is checked again because another thread may have emptied
                             ' the queue between the While test and taking the lock.
-                            If _responseBuffer.DeliveryReports.Count <= 0 Then Exit Sub
+                            If _responseBuffer.DeliveryReportPdus.Count <= 0 Then Exit Sub
                             ' Collection indexes start at 1, so this takes the first queued item.
-                            rawReport = _responseBuffer.DeliveryReports(1).ToString()
-                            _responseBuffer.DeliveryReports.Remove(1)
+                            rawReport = _responseBuffer.DeliveryReportPdus(1).ToString()
+                            _responseBuffer.DeliveryReportPdus.Remove(1)
                         Catch
                         Finally
                             Monitor.Exit(_queueLock)

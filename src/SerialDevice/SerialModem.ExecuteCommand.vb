@@ -164,7 +164,7 @@ Partial Friend Class SerialModem ' COMMUNICATION WITH PORT
                     ' ErrorMessage and ErrorCode.
                     If Monitor.TryEnter(_queueLock, _lockTimeout) Then
                         Try
-                            _responseBuffer.Prefix = "" ' flush the received string before sending command
+                            _responseBuffer.ReceivedText = "" ' flush the received string before sending command
                         Catch ex As Exception
                         Finally
                             Monitor.Exit(_queueLock)

@@ -445,7 +445,7 @@ Namespace SerialDevice
                     report = New garmeLin.NewDeliveryReportEventArgs(messageReference, address, delivered, dischargeTime, dischargeZoneOffset, sentTime, centreZoneOffset)
                     ' The report is stored under the message index as text, to be picked up by
                     ' ProcessDeliveryReports.
-                    _responseBuffer.Contacts.Add(report, messageIndex.ToString, Nothing, Nothing)
+                    _responseBuffer.DecodedReports.Add(report, messageIndex.ToString, Nothing, Nothing)
                     Logger.WriteTimestampedLine("Receive DELIVERY REPORT(MMSC) for " & messageIndex.ToString & " , TODO FUNCTION must implementation", DateTime.Now)
                     ' Each report adds its own single use wait on DeliveryReportsFinished with no timeout.
                     ' ProcessDeliveryReports runs on a pool thread once the event is set.

@@ -80,20 +80,20 @@ Partial Friend Class SerialModem
 
         Try
 
-            While _responseBuffer.Inbox.Count > 0
+            While _responseBuffer.MessageIndications.Count > 0
 
                 If (Monitor.TryEnter(_queueLock, _lockTimeout)) Then
                     Try
                         ' The count is checked again inside the lock because another thread may
                         ' have emptied the inbox since the While test.
-                        If _responseBuffer.Inbox.Count <= 0 Then
+                        If _responseBuffer.MessageIndications.Count <= 0 Then
                             Exit Sub
                         End If
 
                         ' Collection is 1-based, so the oldest queued entry is read and then
                         ' removed.
-                        rawEntry = _responseBuffer.Inbox(1).ToString()
-                        _responseBuffer.Inbox.Remove(1)
+                        rawEntry = _responseBuffer.MessageIndications(1).ToString()
+                        _responseBuffer.MessageIndications.Remove(1)
                     Catch ex As Exception
                         'ignore error
                     Finally
@@ -502,7 +502,7 @@ Partial Friend Class SerialModem
                         Else
                             ReportError(9011, StringTable.GetString(43720), StringTable.GetString(43834), DateTime.Now)
                             ReportPendingError()
-                            ' The entry has already been removed from Inbox, so this part is not
+                            ' The entry has already been removed from MessageIndications, so this part is not
                             ' retried.
                             Exit Sub
                         End If

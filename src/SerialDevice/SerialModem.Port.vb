@@ -99,12 +99,12 @@ Partial Friend Class SerialModem
             Try
                 objComm.DiscardOutBuffer()
                 objComm.DiscardInBuffer()
-                ' _queueLock guards _responseBuffer.Prefix. If the lock is not taken within
+                ' _queueLock guards _responseBuffer.ReceivedText. If the lock is not taken within
                 ' _lockTimeout, the port is closed and error 9011 is reported rather than opening
                 ' with stale data.
                 If Monitor.TryEnter(_queueLock, _lockTimeout) = True Then
                     Try
-                        _responseBuffer.Prefix = ""
+                        _responseBuffer.ReceivedText = ""
                     Catch ex As Exception
                     Finally
                         Monitor.Exit(_queueLock)
@@ -292,7 +292,7 @@ Partial Friend Class SerialModem
 
             If Monitor.TryEnter(_queueLock, _lockTimeout) = True Then
                 Try
-                    _responseBuffer.Prefix = ""
+                    _responseBuffer.ReceivedText = ""
                 Catch ex As Exception
                 Finally
                     Monitor.Exit(_queueLock)
@@ -327,7 +327,7 @@ Partial Friend Class SerialModem
 
             If Monitor.TryEnter(_queueLock, _lockTimeout) = True Then
                 Try
-                    _responseBuffer.Prefix = ""
+                    _responseBuffer.ReceivedText = ""
                 Catch ex2 As Exception
                 Finally
                     Monitor.Exit(_queueLock)
@@ -387,7 +387,7 @@ Partial Friend Class SerialModem
         objComm.DiscardInBuffer()
         If Monitor.TryEnter(_queueLock, _lockTimeout) = True Then
             Try
-                _responseBuffer.Prefix = ""
+                _responseBuffer.ReceivedText = ""
             Catch ex As Exception
             Finally
                 Monitor.Exit(_queueLock)
@@ -450,10 +450,10 @@ Partial Friend Class SerialModem
                     Try
                         ' Text left over from an earlier exchange is logged and dropped, so it
                         ' cannot be read as this command's reply.
-                        If _responseBuffer.Prefix.Trim.Length > 0 Then
-                            Logger.WriteTimestampedLine(StringTable.GetString(3296) & _responseBuffer.Prefix, Date.Now)
+                        If _responseBuffer.ReceivedText.Trim.Length > 0 Then
+                            Logger.WriteTimestampedLine(StringTable.GetString(3296) & _responseBuffer.ReceivedText, Date.Now)
                         End If
-                        _responseBuffer.Prefix = ""
+                        _responseBuffer.ReceivedText = ""
                     Catch ex As Exception
                     Finally
                         Monitor.Exit(_queueLock)

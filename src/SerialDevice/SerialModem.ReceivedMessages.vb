@@ -68,7 +68,7 @@ Partial Friend Class SerialModem
 
         Try
 
-            While Me._responseBuffer.Outbox.Count > 0
+            While Me._responseBuffer.ReceivedPdus.Count > 0
 
                 ' While _isWaiting is set, RunCommand is registered on ResponseSignal with no
                 ' timeout (-1), for one run only. This thread blocks until waitState.Signal is
@@ -88,13 +88,13 @@ Partial Friend Class SerialModem
                     Try
                         ' The count is checked again under the lock because the loop test above is
                         ' made without it.
-                        If Me._responseBuffer.Outbox.Count <= 0 Then
+                        If Me._responseBuffer.ReceivedPdus.Count <= 0 Then
                             Exit Sub
                         End If
                         ' The Collection is 1-based. Taking item 1 and removing it gives first-in,
                         ' first-out order.
-                        rawMessage = Me._responseBuffer.Outbox(1).ToString
-                        Me._responseBuffer.Outbox.Remove(1)
+                        rawMessage = Me._responseBuffer.ReceivedPdus(1).ToString
+                        Me._responseBuffer.ReceivedPdus.Remove(1)
                     Catch ex As Exception
                     Finally
                         Monitor.Exit(Me._queueLock)
@@ -629,17 +629,17 @@ Partial Friend Class SerialModem
 
         Try
 
-            While Me._responseBuffer.Contacts.Count > 0
+            While Me._responseBuffer.DecodedReports.Count > 0
 
                 ' This uses the same lock as the message queue. A timeout reports error 9011 and
                 ' stops draining.
                 If Monitor.TryEnter(Me._queueLock, Me._lockTimeout) Then
                     Try
-                        If Me._responseBuffer.Contacts.Count <= 0 Then
+                        If Me._responseBuffer.DecodedReports.Count <= 0 Then
                             Exit Sub
                         End If
-                        report = DirectCast(Me._responseBuffer.Contacts(1), garmeLin.NewDeliveryReportEventArgs)
-                        Me._responseBuffer.Contacts.Remove(1)
+                        report = DirectCast(Me._responseBuffer.DecodedReports(1), garmeLin.NewDeliveryReportEventArgs)
+                        Me._responseBuffer.DecodedReports.Remove(1)
                     Catch ex As Exception
                         Me.Logger.WriteTimestampedLine(Resources2.StringTable.GetString(45814) & ex.Message, System.DateTime.Now)
                     Finally

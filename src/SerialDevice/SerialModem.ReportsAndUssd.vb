@@ -74,16 +74,16 @@ Partial Friend Class SerialModem
 
         Try
             Try
-                Do While _responseBuffer.UssdSessions.Count > 0
+                Do While _responseBuffer.StoredReportIndications.Count > 0
                     If System.Threading.Monitor.TryEnter(_queueLock, _lockTimeout) Then
                         Try
                             ' Re-checked inside the lock, because another thread may have emptied
                             ' the queue after the loop test.
-                            If _responseBuffer.UssdSessions.Count > 0 Then
+                            If _responseBuffer.StoredReportIndications.Count > 0 Then
                                 ' Collection indices start at 1, so the oldest queued reply is
                                 ' taken first.
-                                rawMessage = _responseBuffer.UssdSessions.Item(1).ToString
-                                _responseBuffer.UssdSessions.Remove(1)
+                                rawMessage = _responseBuffer.StoredReportIndications.Item(1).ToString
+                                _responseBuffer.StoredReportIndications.Remove(1)
                             Else
                                 ' Exit Sub inside this Try still runs both Finally blocks,
                                 ' releasing the lock and setting StoredReportsFinished.
@@ -429,7 +429,7 @@ Partial Friend Class SerialModem
         Dim groupKey As String = "" : Dim charsetKey As String = ""
         Try
             Try
-                Do While _responseBuffer.Templates.Count > 0
+                Do While _responseBuffer.UssdReplies.Count > 0
                     ' Every field is reset per reply, so values from the previous reply cannot
                     ' leak into this one.
                     rawMessage = "" : status = -1 : schemeBits = ""
@@ -443,9 +443,9 @@ Partial Friend Class SerialModem
                     If System.Threading.Monitor.TryEnter(_queueLock, _lockTimeout) Then
                         Try
                             '##################################################
-                            If _responseBuffer.Templates.Count > 0 Then
-                                rawMessage = _responseBuffer.Templates.Item(1).ToString
-                                _responseBuffer.Templates.Remove(1)
+                            If _responseBuffer.UssdReplies.Count > 0 Then
+                                rawMessage = _responseBuffer.UssdReplies.Item(1).ToString
+                                _responseBuffer.UssdReplies.Remove(1)
                             Else
                                 Exit Sub
                             End If

@@ -393,7 +393,7 @@ Namespace SerialDevice
                                     ' and the port is closed.
                                     If Threading.Monitor.TryEnter(_queueLock, _lockTimeout) Then
                                         Try
-                                            _responseBuffer.Prefix = ""
+                                            _responseBuffer.ReceivedText = ""
                                         Catch ex As Exception
                                         Finally
                                             Threading.Monitor.Exit(_queueLock)
@@ -483,7 +483,7 @@ Namespace SerialDevice
 
                                         If Threading.Monitor.TryEnter(_queueLock, _lockTimeout) Then
                                             Try
-                                                _responseBuffer.Prefix = ""
+                                                _responseBuffer.ReceivedText = ""
                                             Catch ex As Exception
                                             Finally
                                                 Threading.Monitor.Exit(_queueLock)
