@@ -86,7 +86,7 @@ Public Class EngineSettingsTests
             log.SetFilePath(file)
             log.SetLevel(2)
             sms.Engine._lockTimeout = 10
-            Dim held = log.GetType().GetField("myCollection", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(log)
+            Dim held = log.GetType().GetField("myLock", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(log)
             SyncLock held
                 Threading.Tasks.Task.Run(Sub() log.WriteTimestampedLine("line", Date.Now)).Wait()
             End SyncLock

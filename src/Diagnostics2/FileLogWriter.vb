@@ -8,20 +8,20 @@ Namespace Diagnostics2
 	''' </summary>
 	Friend Class FileLogWriter
         Private myGsm As SerialDevice.SerialModem
-		Private dblQueueNr As Integer
+		Private intLogLevel As Integer
 		Private strFilename As String = ""
-        Private myCollection As New Collection 'Das zu synchronisierende Collection-Object
+        Private myLock As New Collection 'Das zu synchronisierende Collection-Object
 
         Friend Sub New(ByRef pGsm As garmeLin.SMS)
             myGsm = pGsm.Engine
         End Sub
 
         Friend Function GetLevel() As Integer
-            Return dblQueueNr
+            Return intLogLevel
         End Function
 
         Friend Sub SetLevel(ByVal Value As Integer)
-            dblQueueNr = Value
+            intLogLevel = Value
         End Sub
 
         Friend Function GetFilePath() As String
@@ -30,9 +30,9 @@ Namespace Diagnostics2
 
         Friend Sub SetFilePath(ByVal pFilename As String)
             Dim tempName As String = strFilename
-            ' myCollection serves only as the lock object. The wait for it is bounded by
+            ' myLock serves only as the lock object. The wait for it is bounded by
             ' _lockTimeout; after a timeout the body runs without it and nothing is released.
-            Dim lockTaken As Boolean = Threading.Monitor.TryEnter(myCollection, myGsm._lockTimeout)
+            Dim lockTaken As Boolean = Threading.Monitor.TryEnter(myLock, myGsm._lockTimeout)
             ' A Nothing name throws here, and the previous name is restored.
             Try
                 ' EndsWith is case-sensitive, so "queue" becomes "queue.mdf" but "queue.MDF"
@@ -47,12 +47,12 @@ Namespace Diagnostics2
                 strFilename = tempName
                 myGsm.ReportError(9007, "cQueueSMS.QueueFileName: " & ex.Message, "cQueueSMS.QueueFileName: ", System.DateTime.Now)
             Finally
-                If lockTaken Then Threading.Monitor.Exit(myCollection)
+                If lockTaken Then Threading.Monitor.Exit(myLock)
             End Try
         End Sub
 
         Friend Function CountLines() As Long
-            Dim lockTaken As Boolean = Threading.Monitor.TryEnter(myCollection, myGsm._lockTimeout)
+            Dim lockTaken As Boolean = Threading.Monitor.TryEnter(myLock, myGsm._lockTimeout)
             Try
                 ' The upper bound plus 1 is the line count, so an empty file gives 0. A missing or
                 ' unreadable file is reported as 9004, and the function then returns 0.
@@ -60,52 +60,52 @@ Namespace Diagnostics2
             Catch ex As System.Exception
                 myGsm.ReportError(9004, "cQueueSMS.CheckGSMQueue Fehler: " & ex.Message, "Queue konnte nicht gelesen werden", System.DateTime.Now)
             Finally
-                If lockTaken Then Threading.Monitor.Exit(myCollection)
+                If lockTaken Then Threading.Monitor.Exit(myLock)
             End Try
         End Function
 
         Friend Sub WriteLogEntry(ByVal ID As Long, ByVal Quote As String, ByVal StoreTime As Date)
-            If dblQueueNr < 1 Then Exit Sub
+            If intLogLevel < garmeLin.LogType.ErrorLog Then Exit Sub
 
             ' Whitespace-only text is skipped. Nothing throws here, outside the Try.
             If Quote.Trim.Length <= 0 Then Exit Sub
             Dim QuoteString As String = ""
-            Dim lockTaken As Boolean = Threading.Monitor.TryEnter(myCollection, myGsm._lockTimeout)
+            Dim lockTaken As Boolean = Threading.Monitor.TryEnter(myLock, myGsm._lockTimeout)
             ' CR is dropped and LF becomes a space so that each entry stays on one line:
             ' "Hi\r\nthere" becomes "Hi there". "HH:mm,ss" puts the seconds in their own comma
             ' field. The text may hold further commas, so only the first three commas separate
             ' fields.
             Try
                 'QuoteString erstellen
-                QuoteString = StoreTime.ToString("dd.MM.yyyy HH:mm,ss") & "," & ID.ToString & "," & Quote.Replace(Chr(13).ToString, "").Replace(Chr(10).ToString, " ") & vbCrLf
+                QuoteString = StoreTime.ToString("dd.MM.yyyy HH:mm,ss") & "," & ID.ToString & "," & Quote.Replace(vbCr, "").Replace(vbLf, " ") & vbCrLf
                 'Logzeile schreiben
                 IO.File.AppendAllText(strFilename & ".def", QuoteString)
             Catch ex As System.Exception
-                dblQueueNr = 0
+                intLogLevel = garmeLin.LogType.NoLog
                 myGsm.ReportError(9005, "cQueueSMS.SendtoGSMQueue: " & ex.Message, "cQueueSMS.SendtoGSMQueue: ", System.DateTime.Now)
             Finally
-                If lockTaken Then Threading.Monitor.Exit(myCollection)
+                If lockTaken Then Threading.Monitor.Exit(myLock)
             End Try
         End Sub
 
         Friend Sub WriteTimestampedLine(ByVal Quote As String, ByVal StoreTime As Date)
-            If dblQueueNr < 2 Then Exit Sub
+            If intLogLevel < garmeLin.LogType.ErrorEventLog Then Exit Sub
 
             If Quote.Trim.Length <= 0 Then Exit Sub
             Dim QuoteString As String = ""
-            Dim lockTaken As Boolean = Threading.Monitor.TryEnter(myCollection, myGsm._lockTimeout)
+            Dim lockTaken As Boolean = Threading.Monitor.TryEnter(myLock, myGsm._lockTimeout)
             ' Breaks are written as the literal text "Chr(13)" and "Chr(10)". This keeps one line
             ' per entry while still showing where the breaks were.
             Try
                 'QuoteString erstellen
-                QuoteString = StoreTime.ToString("dd.MM.yyyy HH:mm,ss") & "," & Quote.Replace(Chr(13).ToString, "Chr(13)").Replace(Chr(10).ToString, "Chr(10)") & vbCrLf
+                QuoteString = StoreTime.ToString("dd.MM.yyyy HH:mm,ss") & "," & Quote.Replace(vbCr, "Chr(13)").Replace(vbLf, "Chr(10)") & vbCrLf
                 'Logzeile schreiben
                 IO.File.AppendAllText(strFilename & ".derr", QuoteString)
             Catch ex As System.Exception
-                dblQueueNr = 0
+                intLogLevel = garmeLin.LogType.NoLog
                 myGsm.ReportError(9005, "cQueueSMS.SendToGSMErrorQueue: " & ex.Message, "cQueueSMS.SendToGSMErrorQueue: ", System.DateTime.Now)
             Finally
-                If lockTaken Then Threading.Monitor.Exit(myCollection)
+                If lockTaken Then Threading.Monitor.Exit(myLock)
             End Try
         End Sub
 
@@ -120,7 +120,7 @@ Namespace Diagnostics2
             Dim AllLines() As String
             Dim strFile As String = ""
             Dim strTemp As String = ""
-            Dim lockTaken As Boolean = Threading.Monitor.TryEnter(myCollection, myGsm._lockTimeout)
+            Dim lockTaken As Boolean = Threading.Monitor.TryEnter(myLock, myGsm._lockTimeout)
 
             TrimLog = False
 
@@ -153,7 +153,7 @@ Namespace Diagnostics2
             Catch ex As System.Exception
                 myGsm.ReportError(9006, "cQueueSMS.DelLines: " & ex.Message, "cQueueSMS.DelLines: ", System.DateTime.Now)
             Finally
-                If lockTaken Then Threading.Monitor.Exit(myCollection)
+                If lockTaken Then Threading.Monitor.Exit(myLock)
             End Try
         End Function
 
