@@ -2,7 +2,7 @@ Namespace MessageQueue
 
     Friend Class MessageQueueAdapter
         Private myQueueSMS As garmeLin.SMS
-        Private myGsm As SerialDevice.SerialModem 'myGSMCore
+        Private myGsm As SerialDevice.SerialModem
 
 
         Friend Sub New(ByRef pGsm As garmeLin.SMS)

@@ -16,12 +16,11 @@ Namespace TrayNotifierApp
 
         Private trayIcon As Icon
 
-#Region " Displayed Folders "
+#Region " Licensee "
 
-        Private hasFolders As Boolean
-        Private showFolders As Boolean
-        Private sourceFolder As String
-        Private targetFolder As String
+        Private isFullMode As Boolean
+        Private companyName As String
+        Private licenseTypeName As String
 #End Region
 
         Private versionInfo As FileVersionInfo
@@ -36,16 +35,16 @@ Namespace TrayNotifierApp
 
         Private disposedValue As Boolean
 
-        Friend Sub New(ByVal foldersShown As Boolean, _
-                       ByVal source As String, ByVal target As String, ByVal fileVersion As System.Diagnostics.FileVersionInfo, _
+        Friend Sub New(ByVal fullMode As Boolean, _
+                       ByVal company As String, ByVal licenseType As String, ByVal fileVersion As System.Diagnostics.FileVersionInfo, _
                        ByVal mode As String, ByVal modeFirst As String, ByVal modeSecond As String, _
                        ByVal modeThird As String, ByVal modeFourth As String)
-            UpdateTrayInfo(foldersShown, source, target, fileVersion, mode, modeFirst, modeSecond, modeThird, modeFourth)
+            UpdateTrayInfo(fullMode, company, licenseType, fileVersion, mode, modeFirst, modeSecond, modeThird, modeFourth)
         End Sub
 
         ''' <summary>
         ''' versionInfo must already be set by UpdateTrayInfo, because ProductName is read here for
-        ''' the tooltip and balloon. The shown code only ever returns True.
+        ''' the tooltip and balloon. It always returns True.
         ''' </summary>
         Friend Function CreateTrayIcon() As Boolean
             If Resources2.StringTable.GetFlag(136) Then
@@ -99,7 +98,7 @@ Namespace TrayNotifierApp
             ntiSysTray.Icon = trayIcon
             ' NotifyIcon.Text throws ArgumentException above 63 characters, so the product name
             ' plus the suffix must stay within that.
-            If showFolders = True Then
+            If isFullMode = True Then
                 ntiSysTray.Text = versionInfo.ProductName & Resources2.StringTable.GetString(49686)
             Else
                 ntiSysTray.Text = versionInfo.ProductName & Resources2.StringTable.GetString(49726)
@@ -111,8 +110,8 @@ Namespace TrayNotifierApp
             ' The icon must be visible before ShowBalloonTip, or no balloon appears. Windows may
             ' apply its own limits to the timeout.
             ntiSysTray.Visible = True
-            If showFolders = True Then
-                ntiSysTray.ShowBalloonTip(2000, versionInfo.ProductName, Resources2.StringTable.GetString(49760) & sourceFolder & Resources2.StringTable.GetString(49794) & targetFolder & Resources2.StringTable.GetString(49830), ToolTipIcon.Info)
+            If isFullMode = True Then
+                ntiSysTray.ShowBalloonTip(2000, versionInfo.ProductName, Resources2.StringTable.GetString(49760) & companyName & Resources2.StringTable.GetString(49794) & licenseTypeName & Resources2.StringTable.GetString(49830), ToolTipIcon.Info)
             Else
                 ntiSysTray.ShowBalloonTip(5000, versionInfo.ProductName, Resources2.StringTable.GetString(49912), ToolTipIcon.Info)
             End If
@@ -126,14 +125,14 @@ Namespace TrayNotifierApp
         ''' CreateTrayIcon to seed them. Once the icon exists, the menu is rebuilt and the balloon
         ''' is shown again.
         ''' </summary>
-        Friend Sub UpdateTrayInfo(ByVal foldersShown As Boolean, _
-                                  ByVal source As String, ByVal target As String, ByVal fileVersion As System.Diagnostics.FileVersionInfo, _
+        Friend Sub UpdateTrayInfo(ByVal fullMode As Boolean, _
+                                  ByVal company As String, ByVal licenseType As String, ByVal fileVersion As System.Diagnostics.FileVersionInfo, _
                                   ByVal mode As String, ByVal modeFirst As String, ByVal modeSecond As String, _
                                   ByVal modeThird As String, ByVal modeFourth As String)
             If Resources2.StringTable.GetFlag(140) Then
-                showFolders = foldersShown
-                sourceFolder = source
-                targetFolder = target
+                isFullMode = fullMode
+                companyName = company
+                licenseTypeName = licenseType
                 versionInfo = fileVersion
 
                 currentMode = mode
@@ -189,7 +188,7 @@ Namespace TrayNotifierApp
                 ntiSysTray.Icon = trayIcon
                 ' The replaced icon is no longer shown, so its handle is released.
                 If oldIcon IsNot Nothing Then oldIcon.Dispose()
-                If showFolders = True Then
+                If isFullMode = True Then
                     ntiSysTray.Text = versionInfo.ProductName & Resources2.StringTable.GetString(50204)
                 Else
                     ntiSysTray.Text = versionInfo.ProductName & Resources2.StringTable.GetString(50244)
@@ -199,8 +198,8 @@ Namespace TrayNotifierApp
                 ctxMenu.ResumeLayout(False)
 
                 ntiSysTray.Visible = True
-                If showFolders = True Then
-                    ntiSysTray.ShowBalloonTip(2000, versionInfo.ProductName, Resources2.StringTable.GetString(50278) & sourceFolder & Resources2.StringTable.GetString(50312) & targetFolder & Resources2.StringTable.GetString(50348), ToolTipIcon.Info)
+                If isFullMode = True Then
+                    ntiSysTray.ShowBalloonTip(2000, versionInfo.ProductName, Resources2.StringTable.GetString(50278) & companyName & Resources2.StringTable.GetString(50312) & licenseTypeName & Resources2.StringTable.GetString(50348), ToolTipIcon.Info)
                 Else
                     ntiSysTray.ShowBalloonTip(5000, versionInfo.ProductName, Resources2.StringTable.GetString(50430), ToolTipIcon.Info)
                 End If
@@ -249,26 +248,19 @@ Namespace TrayNotifierApp
             If Resources2.StringTable.GetFlag(148) Then
                 Dim message As String = ""
 
-                Dim intAsVersion As Integer
-
                 ' Each version part is turned into text; for example file version 2.5.118 gives
                 ' "2", "5" and "118".
-                intAsVersion = versionInfo.FileMajorPart
-                Dim FileMajorPart As String = intAsVersion.ToString
-
-                intAsVersion = versionInfo.FileMinorPart
-                Dim FileMinorPart As String = intAsVersion.ToString
-
-                intAsVersion = versionInfo.FileBuildPart
-                Dim FileBuildPart As String = intAsVersion.ToString
+                Dim FileMajorPart As String = versionInfo.FileMajorPart.ToString
+                Dim FileMinorPart As String = versionInfo.FileMinorPart.ToString
+                Dim FileBuildPart As String = versionInfo.FileBuildPart.ToString
 
                 Dim Comments As String = versionInfo.Comments
                 Dim LegalCopyright As String = versionInfo.LegalCopyright
 
-                ' Only this branch shows the folder paths; the other appends fixed text that
+                ' Only this branch shows the company and licence type; the other appends fixed text that
                 ' passes through Unscramble.
-                If showFolders = True Then
-                    message = Comments & Resources2.StringTable.GetString(53296) & FileMajorPart & Resources2.StringTable.GetString(53320) & FileMinorPart & Resources2.StringTable.GetString(53326) & FileBuildPart & Resources2.StringTable.GetString(53332) & LegalCopyright & Resources2.StringTable.GetString(53342) & sourceFolder & Resources2.StringTable.GetString(53440) & targetFolder
+                If isFullMode = True Then
+                    message = Comments & Resources2.StringTable.GetString(53296) & FileMajorPart & Resources2.StringTable.GetString(53320) & FileMinorPart & Resources2.StringTable.GetString(53326) & FileBuildPart & Resources2.StringTable.GetString(53332) & LegalCopyright & Resources2.StringTable.GetString(53342) & companyName & Resources2.StringTable.GetString(53440) & licenseTypeName
                 Else
                     message = Comments & Resources2.StringTable.GetString(53476) & FileMajorPart & Resources2.StringTable.GetString(53500) & FileMinorPart & Resources2.StringTable.GetString(53506) & FileBuildPart & Resources2.StringTable.GetString(53512) & LegalCopyright & Resources2.StringTable.GetString(53522) & Unscramble(Resources2.StringTable.GetString(53534))
                 End If
